@@ -1,0 +1,5 @@
+Imports BridaTor.VM
+
+Partial Public Class PageSetup
+
+End Class

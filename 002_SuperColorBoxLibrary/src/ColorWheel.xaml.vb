@@ -1,0 +1,58 @@
+Imports System.Windows
+Imports System.Windows.Controls
+Imports System.Windows.Media
+
+Public Class ColorWheel
+    Inherits Grid
+
+    ' Constant.
+    Public Const HSV_INNER_RADIUS As Double = 0.2
+
+    ''' <summary>
+    ''' The wheel is 180 across with its center at (90, 90), and the inner radius is 90 * 0.2 = 18.
+    ''' </summary>
+    Public ReadOnly _OuterRadius As Double = 90
+    Public ReadOnly _InnerRadius As Double = _OuterRadius * HSV_INNER_RADIUS
+    Public ReadOnly _Center As New Point(_OuterRadius, _OuterRadius)
+
+    Public Sub New()
+        InitializeComponent()
+    End Sub
+
+    Public Function PointToColor([p] As Point, value As Double) As Color
+        Dim distFromCenter = HelperFunctions.Distance(_Center, [p])
+
+        ' Only the ring strictly between radius 18 and 90 yields a color; the hole and the area
+        ' outside return Transparent. Saturation runs from 0 at the inner edge to 1 at the outer
+        ' edge, so a distance of 54 gives 0.5.
+        If (distFromCenter > _InnerRadius) AndAlso (distFromCenter < _OuterRadius) Then
+
+            ' Find hue from angle between X-axis and pointer.
+            Dim hue = HelperFunctions.AngleBetween([p], _Center)
+
+            ' Find saturation from distance.
+            Dim saturation = (distFromCenter - _InnerRadius) / (_OuterRadius - _InnerRadius)
+
+            Dim pointColor As Color = HelperFunctions.ColorFromHSV(hue, saturation, value)
+
+            Return pointColor
+        End If
+
+        Return Colors.Transparent
+    End Function
+
+    Public Function ColorToPoint(targetColor As Color, offset As Double) As Point
+        ' Calculate the X and Y center coordinates
+        Dim hsv = HelperFunctions.ColorToHSV(HelperFunctions.WPFColorToSysDrawingColor(targetColor))
+
+        Dim diff = _OuterRadius - _InnerRadius
+
+        ' Hue in degrees is converted to radians, and saturation maps back to a radius on the
+        ' ring, so 0.5 gives 54. Brightness does not affect the position.
+        Dim xOffset = System.Math.Cos(hsv.Item1 * System.Math.PI / 180) * (hsv.Item2 * diff + _InnerRadius) + offset
+        Dim yOffset = System.Math.Sin(hsv.Item1 * System.Math.PI / 180) * (hsv.Item2 * diff + _InnerRadius) + offset
+
+        Return New Point(_OuterRadius + xOffset, _OuterRadius + yOffset)
+    End Function
+
+End Class

@@ -1,0 +1,26 @@
+Imports System.Globalization
+Imports System.Windows.Data
+Imports System.Windows.Media
+
+<ValueConversion(GetType(Boolean), GetType(Color))>
+Public Class BooleanToForegroundConverter
+	Implements IValueConverter
+
+	''' <summary>
+	''' True returns the converter parameter itself as the brush, so the parameter must be a Brush.
+	''' False returns a transparent brush.
+	''' </summary>
+	Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
+
+		If CBool(value) Then
+			Return parameter
+		Else
+			Return Brushes.Transparent
+		End If
+
+	End Function
+
+	Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
+		Return CType(value, Color) = Colors.Transparent
+	End Function
+End Class

@@ -1,0 +1,2 @@
+Partial Friend NotInheritable Class MySettings
+End Class

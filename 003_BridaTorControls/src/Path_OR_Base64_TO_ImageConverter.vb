@@ -1,0 +1,107 @@
+Imports System.Windows
+Imports System.Windows.Media
+Imports System.Windows.Media.Imaging
+Imports System.IO
+Imports System.Net
+Imports System.Windows.Data
+
+Public Class Path_OR_Base64_TO_ImageConverter
+	Implements IMultiValueConverter
+
+	Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
+
+		' Expects exactly three values: the path, Base64 or address text, then the key colour,
+		' then a byte passed on to ColorKeyBitmap. Any missing value leaves the target property
+		' unset.
+		If (values Is Nothing _
+			OrElse values.Length <> 3 _
+			OrElse values(0) Is Nothing _
+			OrElse values(0) Is DependencyProperty.UnsetValue _
+			OrElse values(1) Is Nothing _
+			OrElse values(1) Is DependencyProperty.UnsetValue _
+			OrElse values(2) Is Nothing _
+			OrElse values(2) Is DependencyProperty.UnsetValue _
+			OrElse String.IsNullOrEmpty(CStr(values(0)))) Then
+
+			Return DependencyProperty.UnsetValue
+
+		End If
+
+		Dim sPathOrBase64 As String = CStr(values(0)) 'Base64 string or URL string or file path string
+		Dim binaryValue As Byte()
+
+		' Base64 is tried first. Text under 60 characters, or with a length that is not a multiple
+		' of 4, goes on to address or file handling.
+		If IsValidBase64(sPathOrBase64) Then
+			binaryValue = System.Convert.FromBase64String(sPathOrBase64)
+		Else
+
+			If sPathOrBase64.StartsWith("[@") Then
+				'Image.Path is binding to the data value of the object
+				'EX: [@CELL(1)]
+				'Data is not ready on image yet
+				Return Nothing
+			End If
+
+			' Only plain http addresses are downloaded. A failed download leaves the bytes
+			' Nothing, so building the stream below throws and the message is reported.
+			If sPathOrBase64.StartsWith("http://") Then
+				Try
+					Using myWebClient As WebClient = New WebClient
+						binaryValue = myWebClient.DownloadData(sPathOrBase64)
+					End Using
+				Catch ex As Exception
+
+					binaryValue = Nothing
+
+				End Try
+			Else
+
+				If IO.File.Exists(sPathOrBase64) Then
+					binaryValue = IO.File.ReadAllBytes(sPathOrBase64)
+				Else
+					BridaTor.VM.ViewModelLocator.Main.NotifyStatusUpdate("File not found", 0, BridaTor.VM.StatusIcon.Error)
+					Return DependencyProperty.UnsetValue
+				End If
+
+			End If
+
+		End If
+
+		Dim newImage As New BitmapImage
+
+		Try
+			newImage.BeginInit()
+			newImage.StreamSource = New MemoryStream(binaryValue)
+			newImage.EndInit()
+
+			Dim keyColor As Color = DirectCast(values(1), Color)
+
+			' Transparent means no colour key. Any other colour is keyed out using the byte from
+			' the third value.
+			If keyColor <> Colors.Transparent Then
+				newImage = BridaTor.VM.Image.ColorKeyBitmap(newImage, keyColor, CByte(values(2)))
+			End If
+
+			Return newImage
+
+		Catch ex As Exception
+			BridaTor.VM.ViewModelLocator.Main.NotifyStatusUpdate(ex.Message, 0, BridaTor.VM.StatusIcon.Error)
+			Return DependencyProperty.UnsetValue
+		End Try
+
+	End Function
+
+	Public Function ConvertBack(value As Object, targetTypes() As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack
+		Throw New NotSupportedException()
+	End Function
+
+	''' <summary>
+	''' This is a shape check, not a decode: at least 60 characters, a length divisible by 4, and
+	''' none of the excluded substrings.
+	''' </summary>
+	Public Shared Function IsValidBase64(ByVal s As String) As Boolean
+		Return s IsNot Nothing AndAlso s.Length >= 60 AndAlso s.Length Mod 4 = 0 AndAlso Not s.Contains("http://") AndAlso Not s.Contains(" ") AndAlso Not s.Contains("\") AndAlso Not s.Contains("\r") AndAlso Not s.Contains("\n")
+	End Function
+
+End Class
