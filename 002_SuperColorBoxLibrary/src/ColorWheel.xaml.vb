@@ -17,7 +17,28 @@ Public Class ColorWheel
 
     Public Sub New()
         InitializeComponent()
+        ColorWheel.Fill = New ImageBrush(WheelBitmap())
     End Sub
+
+    ''' <summary>
+    ''' Paints every pixel of the wheel with the colour PointToColor gives its centre at full value,
+    ''' so the wheel shows exactly what a click on it picks.
+    ''' </summary>
+    Private Function WheelBitmap() As Imaging.BitmapSource
+        Dim size = CInt(_OuterRadius * 2)
+        Dim pixels(size * size * 4 - 1) As Byte
+        For y = 0 To size - 1
+            For x = 0 To size - 1
+                Dim c = PointToColor(New Point(x + 0.5, y + 0.5), 1.0)
+                Dim i = (y * size + x) * 4
+                ' Bgra32 order; Transparent leaves the hole and the corners clear.
+                pixels(i) = c.B : pixels(i + 1) = c.G : pixels(i + 2) = c.R : pixels(i + 3) = c.A
+            Next
+        Next
+        Dim bmp = Imaging.BitmapSource.Create(size, size, 96, 96, PixelFormats.Bgra32, Nothing, pixels, size * 4)
+        bmp.Freeze()
+        Return bmp
+    End Function
 
     Public Function PointToColor([p] As Point, value As Double) As Color
         Dim distFromCenter = HelperFunctions.Distance(_Center, [p])

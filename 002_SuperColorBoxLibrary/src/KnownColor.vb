@@ -253,8 +253,11 @@ End Class
 
 ''' <summary>
 ''' A changeable point that raises change notifications, unlike the System.Windows.Point
-''' structure. It converts to and from that structure.
+''' structure. It converts to and from that structure. Its data contract sits in the drawing
+''' model's namespace, where saved drawings (and DrawingSerializer's recovery of old files) put
+''' a Location's X and Y.
 ''' </summary>
+<System.Runtime.Serialization.DataContract(Namespace:="http://schemas.datacontract.org/2004/07/BridaTor.VM")>
 Public Class PointClass : Implements INotifyPropertyChanged, System.IEquatable(Of PointClass), System.IEquatable(Of System.Windows.Point)
     Private Sub RaisePropertyChanged(ByVal prop As String)
         RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs(prop))
@@ -270,6 +273,7 @@ Public Class PointClass : Implements INotifyPropertyChanged, System.IEquatable(O
         End Get
     End Property
     Private _X As Double = 0.0
+    <System.Runtime.Serialization.DataMember>
     Public Property X As Double
         Get
             Return _X
@@ -285,6 +289,7 @@ Public Class PointClass : Implements INotifyPropertyChanged, System.IEquatable(O
     End Property
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
     Private _Y As Double = 0.0
+    <System.Runtime.Serialization.DataMember>
     Public Property Y As Double
         Get
             Return _Y
@@ -312,6 +317,15 @@ Public Class PointClass : Implements INotifyPropertyChanged, System.IEquatable(O
     Public Shared Function FromPoint(p As System.Windows.Point) As PointClass
         Return New PointClass(p.X, p.Y)
     End Function
+    ''' <summary>
+    ''' A new instance with the same values and no listeners.
+    ''' </summary>
+    Public Function Clone() As PointClass
+        Return New PointClass(_X, _Y)
+    End Function
+    Public Shared Operator +(a As PointClass, b As PointClass) As PointClass
+        Return New PointClass(a._X + b._X, a._Y + b._Y)
+    End Operator
     Public Overrides Function ToString() As String
         ' The numbers use the current culture, so 1.5 and 2 give "1,5, 2" where a comma is the
         ' decimal separator.

@@ -106,7 +106,10 @@ Partial Public Class SuperBrushBox
                 SetCurrentValue(SelectedBrushProperty, LinearRectangle.Brush)
             End If
         ElseIf TC.SelectedIndex = 2 Then
-            If RadialRectangle.SelectedGradientStopColor <> SCB.SelectedColorWithAlpha Then RadialRectangle.SelectedGradientStopColor = SCB.SelectedColorWithAlpha
+            If RadialRectangle.SelectedGradientStopColor <> SCB.SelectedColorWithAlpha Then
+                RadialRectangle.SelectedGradientStopColor = SCB.SelectedColorWithAlpha
+                SetCurrentValue(SelectedBrushProperty, RadialRectangle.Brush)
+            End If
         End If
     End Sub
 

@@ -65,7 +65,7 @@ Public Class SuperColorBox
         "SelectedColor", GetType(Color), GetType(SuperColorBox), New PropertyMetadata(Colors.Red))
 
     Public Shared ReadOnly SelectedColorWithAlphaProperty As DependencyProperty = DependencyProperty.Register(
-        "SelectedColorWithAlpha", GetType(Color), GetType(SuperColorBox), New PropertyMetadata(Colors.Red, AddressOf SelectedColorWithAlphaChanged))
+        "SelectedColorWithAlpha", GetType(Color), GetType(SuperColorBox), New PropertyMetadata(Colors.Red, AddressOf SelectedColorWithAlphaChanged, AddressOf CoerceSelectedColorWithAlpha))
 
     Public Property SelectedWheelColor As Color
         Get
@@ -101,7 +101,7 @@ Public Class SuperColorBox
             SuperColorBox.SelectedWheelColor = GetValueVariant(CType(e.NewValue, Color), 1)
             SuperColorBox.SelectedColor = CType(e.NewValue, Color)
             SuperColorBox.ValueSlider.Value = HelperFunctions.GetValue(WPFColorToSysDrawingColor(CType(e.NewValue, Color)))
-            SuperColorBox.TransparencySlider.Value = CType(e.NewValue, Color).A
+            SuperColorBox.TransparencySlider.Value = CType(e.NewValue, Color).A / 255.0
         End If
         ' Each change stores a new ParametricColor instance, so ParametricColorChanged attaches
         ' its handler to every new instance in turn.
@@ -125,6 +125,34 @@ Public Class SuperColorBox
         SuperColorBox.ColorSearchTextBox.SelectAll()
     End Sub
 
+
+    ''' <summary>
+    ''' When False the transparency slider hides and SelectedColorWithAlpha is coerced to alpha 255.
+    ''' </summary>
+    Public Shared ReadOnly IsWithAlphaProperty As DependencyProperty = DependencyProperty.Register(
+        "IsWithAlpha", GetType(Boolean), GetType(SuperColorBox), New PropertyMetadata(True, AddressOf IsWithAlphaChanged))
+
+    Public Property IsWithAlpha As Boolean
+        Get
+            Return CBool(GetValue(IsWithAlphaProperty))
+        End Get
+        Set(value As Boolean)
+            SetValue(IsWithAlphaProperty, value)
+        End Set
+    End Property
+
+    Private Shared Sub IsWithAlphaChanged(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
+        Dim SuperColorBox = CType(d, SuperColorBox)
+        SuperColorBox.TransparencySlider.Visibility = If(CBool(e.NewValue), Visibility.Visible, Visibility.Collapsed)
+        If Not CBool(e.NewValue) Then SuperColorBox.TransparencySlider.Value = 1.0
+        SuperColorBox.CoerceValue(SelectedColorWithAlphaProperty)
+    End Sub
+
+    Private Shared Function CoerceSelectedColorWithAlpha(d As DependencyObject, baseValue As Object) As Object
+        Dim clr = CType(baseValue, Color)
+        If CType(d, SuperColorBox).IsWithAlpha Then Return clr
+        Return Color.FromArgb(255, clr.R, clr.G, clr.B)
+    End Function
 
     Public Shared ReadOnly ParametricColorProperty As DependencyProperty = DependencyProperty.Register(
         "ParametricColor", GetType(ParametricColor), GetType(SuperColorBox), New FrameworkPropertyMetadata(Nothing, FrameworkPropertyMetadataOptions.BindsTwoWayByDefault, AddressOf ParametricColorChanged))
