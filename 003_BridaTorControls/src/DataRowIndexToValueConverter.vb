@@ -17,7 +17,7 @@ Public Class DataRowIndexToValueConverter
 			values(0) Is DependencyProperty.UnsetValue OrElse
 			values(1) Is Nothing OrElse
 			values(1) Is DependencyProperty.UnsetValue) Then
-			Return Geometry.Empty
+			Return DependencyProperty.UnsetValue
 		Else
 			Dim dvIPB As System.Data.DataRowView = CType(values(0), System.Data.DataRowView)
 			Dim index As Integer = DirectCast(values(1), Integer)

@@ -69,6 +69,7 @@ Public Class DrawingPrinter
                 requestedDuplexing = pr.PrintTicket.Duplexing.Value
             End If
             CheckAndReportDuplex(capabilities.DuplexingCapability, requestedDuplexing, dvm)
+            pr.PrintTicket.Duplexing = requestedDuplexing
             paginator1 = New DrawingPaginator(dvm, capabilities)
             paginator1.PageSize = New Size(pr.PrintableAreaWidth, pr.PrintableAreaHeight)
 
@@ -101,8 +102,8 @@ Public Class DrawingPrinter
                 Throw New Exception("Failed to get Print Capabilities from Printer")
             End If
 
-            ' On this path the request is always one-sided, so the check reports only on
-            ' whether the badge has a back side and whether the printer can duplex.
+            ' On this path the request starts one-sided; the check turns it two-sided when the
+            ' badge has a back side and the printer can duplex.
             Dim requestedDuplexing As System.Printing.Duplexing = System.Printing.Duplexing.OneSided
 
             ' This replaces the ticket wholesale. Copy count and orientation must be set after
@@ -110,6 +111,7 @@ Public Class DrawingPrinter
             pr.PrintTicket = pq.DefaultPrintTicket
             pr.PrintTicket.CopyCount = settings.PrinterSettings.Copies
             CheckAndReportDuplex(capabilities.DuplexingCapability, requestedDuplexing, dvm)
+            pr.PrintTicket.Duplexing = requestedDuplexing
             If settings.Landscape = True Then
                 pr.PrintTicket.PageOrientation = PageOrientation.Landscape
             Else
@@ -136,11 +138,11 @@ Public Class DrawingPrinter
     End Sub
 
     ''' <summary>
-    ''' Posts status messages only. A badge with a back side and a one-sided request gets
-    ''' message 1 if the printer supports two-sided printing, or message 2 if it does not. A
-    ''' badge with no back side and a two-sided request gets message 3.
+    ''' A badge with a back side and a one-sided request gets message 1 and a two-sided request
+    ''' (long edge first) if the printer supports two-sided printing, or message 2 if it does
+    ''' not. A badge with no back side and a two-sided request gets message 3.
     ''' </summary>
-    Private Sub CheckAndReportDuplex(ByVal printerDuplexing As System.Collections.ObjectModel.ReadOnlyCollection(Of Duplexing), ByVal requestedDuplexing As Duplexing, dvm As DrawingVM)
+    Private Sub CheckAndReportDuplex(ByVal printerDuplexing As System.Collections.ObjectModel.ReadOnlyCollection(Of Duplexing), ByRef requestedDuplexing As Duplexing, dvm As DrawingVM)
         If dvm.BackChildren.Count > 0 Then
             If requestedDuplexing = Duplexing.OneSided Then
                 If printerDuplexing.Contains(Duplexing.TwoSidedLongEdge) OrElse printerDuplexing.Contains(Duplexing.TwoSidedShortEdge) Then

@@ -18,7 +18,7 @@ Public Class DrawingPaginator
     Private _PC As PrintCapabilities
     Private _SZ As Size
 
-    Public Sub New(ByVal dvm As DrawingVM, ByVal pc As PrintCapabilities)
+    Public Sub New(ByVal dvm As DrawingVM, Optional ByVal pc As PrintCapabilities = Nothing)
         _DVM = dvm
         _PC = pc
     End Sub
@@ -155,7 +155,7 @@ Public Class DrawingPaginator
     ''' designerVersion renders the design once with designer data, plus a back page when it has
     ''' back children. Otherwise every selected row is laid out as GetPage does.
     ''' </summary>
-    Public Function ExportToFixedDocument(ByVal designerVersion As Boolean, ByVal pc As PrintCapabilities) As System.Windows.Documents.FixedDocument
+    Public Function ExportToFixedDocument(ByVal designerVersion As Boolean, Optional ByVal pc As PrintCapabilities = Nothing) As System.Windows.Documents.FixedDocument
         Dim result As New System.Windows.Documents.FixedDocument
         result.DocumentPaginator.PageSize = New Size(_DVM.PrintSettings.PageWidth, _DVM.PrintSettings.PageHeight)
 
@@ -211,7 +211,7 @@ Public Class DrawingPaginator
                     fp.Height = _DVM.PrintSettings.PageHeight
                     fp.Children.Add(cnv)
 
-                    SetCurPageCanvasTopLeft(cnv, _PC)
+                    SetCurPageCanvasTopLeft(cnv, pc)
 
                     AddTransparentOverlay(cnv, fp.Width, fp.Height)
 

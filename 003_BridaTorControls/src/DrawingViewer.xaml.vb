@@ -57,7 +57,7 @@ Public Class DrawingViewer
             m_DVM.Dispose()
             m_DVM = Nothing
         End If
-        m_DVM = DrawingVM.Parse(sXML, False)
+        m_DVM = DrawingVM.Parse(sXML, False, "")
         Dim rm As ReadonlyDrawingVM = BridaTor.VM.DrawingBaker.BakeWithDesignerData(m_DVM)
         AI.DataContext = rm
         If m_DVM IsNot Nothing Then bRetVal = True
@@ -146,13 +146,14 @@ Public Class DrawingViewer
     Public Sub ToPrinter(sProvider As String, sConnString As String, sQuery As String)
         If m_DVM IsNot Nothing Then
             m_DVM.RaiseExceptionOnError = True
+            ' IsQuery is set last: switching to query mode loads the rows at once, so Table
+            ' holds them when it is read below.
             Dim ds As New DataSource() With {.Drawing = m_DVM,
                                              .RaiseExceptionOnError = True,
                                              .SelectedProvider = sProvider,
                                              .ConnectionString = sConnString,
-                                             .IsQuery = True,
                                              .Query = sQuery,
-                                             .SelectedTable = "TABLE"
+                                             .IsQuery = True
                                             }
             If ds.Table IsNot Nothing AndAlso ds.Table.Rows.Count > 0 Then
                 Dim tbl As System.Data.DataTable = ds.Table
@@ -183,13 +184,14 @@ Public Class DrawingViewer
     Public Sub ToPrinter(sProvider As String, sConnString As String, sQuery As String, settings As System.Drawing.Printing.PageSettings)
         If m_DVM IsNot Nothing Then
             m_DVM.RaiseExceptionOnError = True
+            ' IsQuery is set last: switching to query mode loads the rows at once, so Table
+            ' holds them when it is read below.
             Dim ds As New DataSource() With {.Drawing = m_DVM,
                                              .RaiseExceptionOnError = True,
                                              .SelectedProvider = sProvider,
                                              .ConnectionString = sConnString,
-                                             .IsQuery = True,
                                              .Query = sQuery,
-                                             .SelectedTable = "TABLE"
+                                             .IsQuery = True
                                             }
             If ds.Table IsNot Nothing AndAlso ds.Table.Rows.Count > 0 Then
                 Dim tbl As System.Data.DataTable = ds.Table
@@ -222,7 +224,7 @@ Public Class DrawingViewer
                 rm = BridaTor.VM.DrawingBaker.BakeWithDesignerData(m_DVM)
             Else
                 If row IsNot Nothing Then
-                    rm = BridaTor.VM.DrawingBaker.Bake(m_DVM, values, m_DVM.MatchedPhotos.GetPhotos(DirectCast(row, DataRowSelect)))
+                    rm = BridaTor.VM.DrawingBaker.Bake(m_DVM, values, m_DVM.MatchedPhotos.GetPhotos(row))
                 Else
                     rm = BridaTor.VM.DrawingBaker.Bake(m_DVM, values, Nothing)
                 End If

@@ -101,7 +101,7 @@ Public Class Path_OR_Base64_TO_ImageConverter
 	''' none of the excluded substrings.
 	''' </summary>
 	Public Shared Function IsValidBase64(ByVal s As String) As Boolean
-		Return s IsNot Nothing AndAlso s.Length >= 60 AndAlso s.Length Mod 4 = 0 AndAlso Not s.Contains("http://") AndAlso Not s.Contains(" ") AndAlso Not s.Contains("\") AndAlso Not s.Contains("\r") AndAlso Not s.Contains("\n")
+		Return s IsNot Nothing AndAlso s.Length >= 60 AndAlso s.Length Mod 4 = 0 AndAlso Not s.Contains("http://") AndAlso Not s.Contains(" ") AndAlso Not s.Contains("\") AndAlso Not s.Contains(vbCr) AndAlso Not s.Contains(vbLf)
 	End Function
 
 End Class

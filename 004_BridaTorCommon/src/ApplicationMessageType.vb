@@ -24,4 +24,23 @@ Public Enum ApplicationMessageType
     AppRegistered
     DataSourceTableChanged
     LiveDataChanged
+    Flipping
+    UpdateStatus
+    UpdateStatusBar
+    RedrawRuler
+    RegistrationChanged
+    PrintPreview
+    PrintDrawingWithPageSettings
+    NewLayout
+    NewTemplate
+    SettingsChanged
+    SaveAsImage
+    DataSourceChanged
+    ClosingProgram
+    CancelDrawing
+    SelectedDrawingObjectChanged
+    SelectedToolChanged
+    AddObject
+    Pan
+    EndPan
 End Enum

@@ -10,4 +10,9 @@ Public Enum FileFilterType
     PNG
     Sqlite_and_All
     FlatDataFile_and_All
+    Image
+    Drawing
+    SQLiteDB
+    CommaSeparatedData
+    AllSupportedPictures
 End Enum

@@ -34,7 +34,7 @@ Public Class Barcode
             Return _Data
         End Get
         Set(ByVal value As String)
-            MyBase.Set(Of String)(_Data, value, "Data")
+            MyBase.Set(Of String)(_Data, value, propertyName:="Data")
         End Set
     End Property
 
@@ -44,7 +44,7 @@ Public Class Barcode
             Return _DesignerData
         End Get
         Set(ByVal value As String)
-            MyBase.Set(Of String)(_DesignerData, value, "DesignerData")
+            MyBase.Set(Of String)(_DesignerData, value, propertyName:="DesignerData")
         End Set
     End Property
 

@@ -25,6 +25,8 @@ Public Class DataRowSelectChangingEventArgs
     End Sub
 End Class
 
+Public Delegate Sub DataRowSelectChangingHandler(sender As Object, e As DataRowSelectChangingEventArgs)
+
 Public Class DataTableSelect
     Inherits DataTable
     Implements INotifyPropertyChanged

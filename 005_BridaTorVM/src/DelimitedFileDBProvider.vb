@@ -136,16 +136,18 @@ Public Class DelimitedFileDBProvider
                     HasHeaders = _TextFileHasHeaders.Value
                 End If
                 ' Opening the StreamWriter truncates the file, so it is rewritten from scratch:
-                ' one line of column names, then every row in Rows order.
+                ' a line of column names when the file has headers, then every row in Rows order.
                 Using w = New StreamWriter(connString)
                     ' The delimiter is set explicitly so the culture's list separator is not used.
                     ' Field values are still formatted with the current culture.
-                    Dim config = New CsvConfiguration(Globalization.CultureInfo.CurrentCulture, Nothing) With {.Delimiter = delimeter}
-                    Using csv = New CsvWriter(w, config)
-                        For Each col As DataColumn In dataTable.Columns
-                            csv.WriteField(col.ColumnName)
-                        Next
-                        csv.NextRecord()
+                    Dim config = New CsvConfiguration(Globalization.CultureInfo.CurrentCulture) With {.Delimiter = delimeter}
+                    Using csv = New CsvWriter(w, config, True)
+                        If HasHeaders Then
+                            For Each col As DataColumn In dataTable.Columns
+                                csv.WriteField(col.ColumnName)
+                            Next
+                            csv.NextRecord()
+                        End If
                         ' The table must hold no Deleted rows. Reading one throws, which lands in
                         ' the catch after the file has already been truncated.
                         For Each row As DataRow In dataTable.Rows

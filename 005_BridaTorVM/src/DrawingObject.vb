@@ -23,7 +23,7 @@ Public MustInherit Class DrawingObject
             Return _Name
         End Get
         Set(ByVal value As String)
-            MyBase.Set(Of String)(_Name, value, "Name")
+            MyBase.Set(Of String)(_Name, value, propertyName:="Name")
         End Set
     End Property
 
@@ -130,7 +130,7 @@ Public MustInherit Class DrawingObject
 
     Private _IsGroup As Boolean = False
     <Browsable(False)>
-    Public Property IsGroup() As Boolean
+    Public Property IsGroup() As Boolean Implements IGroupable.IsGroup
         Get
             Return _IsGroup
         End Get
@@ -141,7 +141,7 @@ Public MustInherit Class DrawingObject
 
     Private _ParentID As Object = Nothing
     <Browsable(False)>
-    Public Property ParentID() As Object
+    Public Property ParentID() As Object Implements IGroupable.ParentID
         Get
             Return _ParentID
         End Get
@@ -152,7 +152,7 @@ Public MustInherit Class DrawingObject
 
     Private _IsSelected As Boolean = False
     <Browsable(False)>
-    Public Property IsSelected() As Boolean
+    Public Property IsSelected() As Boolean Implements ISelectable.IsSelected
         Get
             Return _IsSelected
         End Get
@@ -259,6 +259,14 @@ Public MustInherit Class DrawingObject
         End If
 
         Return Copy
+    End Function
+
+    ''' <summary>
+    ''' A copy that shares nothing with this object: it goes through the drawing serializer and
+    ''' back, so brushes, sizes and bindings are new instances.
+    ''' </summary>
+    Public Function DeepCopy() As DrawingObject
+        Return DrawingSerializer.ImportObjectsFromXML(DrawingSerializer.ExportToXML(New List(Of DrawingObject) From {Me}))(0)
     End Function
 
     Public Overridable Function Bake() As DrawingObject

@@ -14,6 +14,7 @@ Public Module General
     ''' <summary>
     ''' Convert a DataRowView to a Dictionary Object
     ''' </summary>
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToDictionary(ByVal drv As DataRowView) As Dictionary(Of String, String)
         Dim result As Dictionary(Of String, String) = New Dictionary(Of String, String)
 
@@ -29,6 +30,7 @@ Public Module General
         Return result
     End Function
 
+    <System.Runtime.CompilerServices.Extension()>
     Public Function ToDictionary(ByVal dr As DataRow) As Dictionary(Of String, String)
         Dim result As Dictionary(Of String, String) = New Dictionary(Of String, String)
 

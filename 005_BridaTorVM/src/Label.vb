@@ -441,7 +441,7 @@ Inherits BridaTor.VM.RectangularObject
     ''' with its property name. Text is assigned first through its setter, so an auto-fit uses the
     ''' copy's font as it was then. A baked FontSize that parses overrides that fitted size.
     ''' </summary>
-    Public Overrides Function Bake(ByVal drv As Data.DataRowView) As DrawingObject
+    Public Overrides Function Bake(ByVal drv As System.Data.DataRowView) As DrawingObject
         Dim d As DrawingObject = MyBase.Bake(drv)
         With DirectCast(d, Label)
             .Text = BakeInternal("Text", Text, drv.ToDictionary)

@@ -374,7 +374,7 @@ Public Class EditableKeyValue
         End Get
 
         Set(ByVal value As String)
-            [Set](Of String)(_key, value, "Key")
+            [Set](Of String)(_key, value, propertyName:="Key")
         End Set
     End Property
 

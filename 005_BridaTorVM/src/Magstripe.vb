@@ -35,7 +35,7 @@ Public Class Magstripe
             Return _Track1
         End Get
         Set(value As String)
-            [Set](Of String)(_Track1, value, "Track1")
+            [Set](Of String)(_Track1, value, propertyName:="Track1")
         End Set
     End Property
 
@@ -46,7 +46,7 @@ Public Class Magstripe
             Return _Track2
         End Get
         Set(value As String)
-            [Set](Of String)(_Track2, value, "Track2")
+            [Set](Of String)(_Track2, value, propertyName:="Track2")
         End Set
     End Property
 
@@ -57,7 +57,7 @@ Public Class Magstripe
             Return _Track3
         End Get
         Set(value As String)
-            [Set](Of String)(_Track3, value, "Track3")
+            [Set](Of String)(_Track3, value, propertyName:="Track3")
         End Set
     End Property
 

@@ -124,7 +124,7 @@ Public Class MainWindowVM
         Dim m = License.Check(licenseFile)
 
         Select Case m.Status
-            Case License.Manager.LicenseCheckStatus.ValidLicense
+            Case License.LicenseStatus.Registered
                 ' File.Copy without overwrite throws when the destination file already exists.
                 IO.File.Copy(licenseFile, Path.Combine(General.APP_DATA_FOLDER_PATH, "BridaTor.lic"))
                 Messenger.Default.Send(New ApplicationMessage(Common.ApplicationMessageType.RegistrationChanged, Nothing))
@@ -201,7 +201,7 @@ Public Class MainWindowVM
         Else
             ' Only a callback that runs before Send returns can set the template. Otherwise
             ' selectedTemplate stays Nothing and no drawing is created.
-            Dim dlgMsg As New ApplicationMessageAction(Of dsTemplates.TemplateRow)(ApplicationMessageType.SelectTemplate, Sub(r) If r IsNot Nothing Then selectedTemplate = r)
+            Dim dlgMsg As New ApplicationMessageAction(Of dsTemplates.TemplateRow)(ApplicationMessageType.NewTemplate, Sub(r) If r IsNot Nothing Then selectedTemplate = r)
             Messenger.Default.Send(dlgMsg)
         End If
 
@@ -361,7 +361,7 @@ Public Class MainWindowVM
             End While
             doc.Save(layoutFileName)
 
-            Messenger.Default.Send(New ApplicationMessage(Of String)(Common.ApplicationMessageType.LoadLayout, layoutFileName))
+            Messenger.Default.Send(New ApplicationMessage(Of String)(Common.ApplicationMessageType.NewLayout, layoutFileName))
 
         End If
 
@@ -461,7 +461,7 @@ Public Class MainWindowVM
         Get
             Dim licenseFile = Path.Combine(General.APP_DATA_FOLDER_PATH, "BridaTor.lic")
 
-            If File.Exists(licenseFile) Then Return License.Check(licenseFile).Status <> License.Manager.LicenseCheckStatus.ValidLicense
+            If File.Exists(licenseFile) Then Return License.Check(licenseFile).Status <> License.LicenseStatus.Registered
 
             Return True
 

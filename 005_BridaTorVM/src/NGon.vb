@@ -86,7 +86,7 @@ Public Class NGon
         Return MyBase.Bake()
     End Function
 
-    Public Overrides Function Bake(ByVal drv As Data.DataRowView) As DrawingObject
+    Public Overrides Function Bake(ByVal drv As System.Data.DataRowView) As DrawingObject
         Return MyBase.Bake(drv)
     End Function
 

@@ -33,12 +33,12 @@ Public Class ReadonlyDrawingVM
     End Property
 
     Public Sub New()
-        Me.FrontChildren = New List(Of Common.DrawingObject)
-        Me.BackChildren = New List(Of Common.DrawingObject)
+        Me.FrontChildren = New List(Of DrawingObject)
+        Me.BackChildren = New List(Of DrawingObject)
     End Sub
 
-    Public Property FrontChildren As List(Of Common.DrawingObject)
+    Public Property FrontChildren As List(Of DrawingObject)
 
 
-    Public Property BackChildren As List(Of Common.DrawingObject)
+    Public Property BackChildren As List(Of DrawingObject)
 End Class

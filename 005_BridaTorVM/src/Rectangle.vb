@@ -70,7 +70,7 @@ Public Class Rectangle
         Return MyBase.Bake()
     End Function
 
-    Public Overrides Function Bake(ByVal drv As Data.DataRowView) As DrawingObject
+    Public Overrides Function Bake(ByVal drv As System.Data.DataRowView) As DrawingObject
         Return MyBase.Bake(drv)
     End Function
 

@@ -1370,6 +1370,12 @@ Public Class Selection
             Return _Drawing.FaceupChildren.LongCount(Function(DObj) DObj.IsSelected)
         End Get
     End Property
+    ''' <summary>
+    ''' The selected objects that are of type T.
+    ''' </summary>
+    Public Function GetItemsOfType(Of T)() As IEnumerable(Of T)
+        Return CurrentSelection.OfType(Of T)()
+    End Function
     Private Function GetClosestType(ByVal candidate As Type, ByVal other As Type) As Type
         ' Walks up from candidate through its base types until one accepts other. Every class
         ' chain ends at Object, which accepts any class, so Nothing comes back only when

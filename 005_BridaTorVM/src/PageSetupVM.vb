@@ -1,0 +1,28 @@
+Imports System.ComponentModel
+
+''' <summary>
+''' The page setup pane: the active drawing's size and print settings.
+''' </summary>
+Public Class PageSetupVM
+    Inherits ToolVM
+
+    Public Const ToolContentId As String = "PageSetupTool"
+
+    Public Sub New(mainVM As MainWindowVM)
+        MyBase.New(mainVM, "Page Setup")
+        ContentId = ToolContentId
+        If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As PropertyChangedEventArgs)
+                                                                          If e.PropertyName = "Unit" Then RaisePropertyChanged("Increment")
+                                                                      End Sub
+    End Sub
+
+    ''' <summary>
+    ''' One tenth of the current unit, in device-independent units: 9.6 for inches, 3.78 for
+    ''' centimetres.
+    ''' </summary>
+    Public ReadOnly Property Increment As Double
+        Get
+            Return ViewModelLocator.Main.FromUnits(0.1)
+        End Get
+    End Property
+End Class

@@ -1,0 +1,132 @@
+Imports System.Data
+Imports System.Data.SQLite
+Imports System.IO
+Imports BridaTor.VM
+Imports Xunit
+
+<Collection("Main status")>
+Public Class SQLiteDBProviderTests
+    Implements IDisposable
+
+    Private ReadOnly _File As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".db3")
+    Private ReadOnly _ConnString As String
+    Private ReadOnly _DB As New SQLiteDBProvider
+
+    Public Sub New()
+        MainStatus.Install()
+        _ConnString = "data source=" & _File
+        Using conn As New SQLiteConnection(_ConnString)
+            conn.Open()
+            Using cmd As New SQLiteCommand("CREATE TABLE People (Id INTEGER PRIMARY KEY, Name TEXT NOT NULL, Title TEXT);" &
+                                           "INSERT INTO People VALUES (1, 'Ann', 'Chief'), (2, 'Bo', 'Clerk');" &
+                                           "CREATE VIEW Clerks AS SELECT Name FROM People WHERE Title = 'Clerk';", conn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        SQLiteConnection.ClearAllPools()
+        File.Delete(_File)
+    End Sub
+
+    <Fact>
+    Public Sub ListsViewsThenTables()
+        Using conn = _DB.CreateDbConnection("System.Data.SQLite", _ConnString)
+            conn.Open()
+            Dim names = _DB.GetAllTablesAndViews("System.Data.SQLite", conn)
+            Assert.Equal({Tuple.Create("Clerks", False), Tuple.Create("People", True)}, names)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SchemaMarksTheKeyColumn()
+        Dim schema = _DB.GetQuerySchema("System.Data.SQLite", _ConnString, "People")
+        Assert.Equal({"Id", "Name", "Title"}, schema.Select(Function(c) c.Name))
+        Assert.Equal({True, False, False}, schema.Select(Function(c) c.IsPrimaryKey))
+        Assert.False(schema.Single(Function(c) c.Name = "Name").Nullable)
+    End Sub
+
+    <Fact>
+    Public Sub QueriesTablesAndSelects()
+        Dim all = _DB.ExecuteQuery("System.Data.SQLite", _ConnString, "People")
+        Assert.Equal(2, all.Rows.Count)
+        Assert.Equal("Id", all.PrimaryKey.Single().ColumnName)
+        Dim one = _DB.ExecuteQuery("System.Data.SQLite", _ConnString, "SELECT Name FROM People WHERE Id = 2")
+        Assert.Equal("Bo", one.Rows(0)("Name"))
+        Assert.Null(_DB.ExecuteQuery("System.Data.SQLite", _ConnString, "NoSuchTable"))
+        Assert.Equal(StatusIcon.Error, ViewModelLocator.Main.StatusIcon)
+    End Sub
+
+    <Fact>
+    Public Sub UpdateWritesModifiedRowsByKey()
+        Dim table As New DataTableSelect(_DB.ExecuteQuery("System.Data.SQLite", _ConnString, "People"))
+        table.Rows.Find(2L)("Title") = "Boss"
+
+        Assert.True(_DB.ExecuteUpdate("System.Data.SQLite", _ConnString, table, "People"))
+
+        Dim reread = _DB.ExecuteQuery("System.Data.SQLite", _ConnString, "SELECT Id, Title FROM People ORDER BY Id")
+        Assert.Equal({"Chief", "Boss"}, reread.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Title"))))
+    End Sub
+End Class
+
+<Collection("Main status")>
+Public Class DelimitedFileDBProviderTests
+    Implements IDisposable
+
+    Private ReadOnly _File As String = Path.GetTempFileName()
+
+    Public Sub New()
+        MainStatus.Install()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        File.Delete(_File)
+    End Sub
+
+    <Fact>
+    Public Sub ReadsCsvWithHeadersAndFilters()
+        File.WriteAllText(_File, "Id,Name" & vbCrLf & "1,Ann" & vbCrLf & "2,""Bo, Jr""" & vbCrLf)
+        Dim db As New DelimitedFileDBProvider With {.TextFileHasHeaders = True}
+
+        Dim dt = db.ExecuteQuery("CSV File", "data source=" & _File, "")
+        Assert.Equal({"Id", "Name"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
+        Assert.Equal("Bo, Jr", dt.Rows(1)("Name"))
+
+        Assert.Equal(1, db.ExecuteQuery("CSV File", _File, "Name = 'Ann'").Rows.Count)
+        Assert.Equal({"Id", "Name"}, db.GetQuerySchema("CSV File", _File, "").Select(Function(c) c.Name))
+    End Sub
+
+    <Fact>
+    Public Sub ReadsAndWritesBackTabFileWithoutHeaders()
+        File.WriteAllText(_File, "1" & vbTab & "Ann" & vbCrLf & "2" & vbTab & "Bo" & vbCrLf)
+        Dim db As New DelimitedFileDBProvider With {.TextFileHasHeaders = False}
+
+        Dim dt = db.ExecuteQuery("Tab-delimited File", _File, "")
+        Assert.Equal(2, dt.Rows.Count)
+        Assert.Equal(2, db.GetQuerySchema("Tab-delimited File", _File, "").Count)
+        dt.Rows(1)(1) = "Cy"
+
+        Assert.True(db.ExecuteUpdate("Tab-delimited File", _File, dt, ""))
+        Assert.Equal({"1" & vbTab & "Ann", "2" & vbTab & "Cy"}, File.ReadAllLines(_File))
+    End Sub
+
+    <Fact>
+    Public Sub WritesBackCsvWithItsHeaderLine()
+        File.WriteAllText(_File, "Id,Name" & vbCrLf & "1,Ann" & vbCrLf)
+        Dim db As New DelimitedFileDBProvider With {.TextFileHasHeaders = True}
+        Dim dt = db.ExecuteQuery("CSV File", _File, "")
+        dt.Rows(0)("Name") = "An, N"
+
+        Assert.True(db.ExecuteUpdate("CSV File", _File, dt, ""))
+        Assert.Equal({"Id,Name", "1,""An, N"""}, File.ReadAllLines(_File))
+    End Sub
+
+    <Fact>
+    Public Sub MissingFileGivesNothing()
+        Dim db As New DelimitedFileDBProvider With {.TextFileHasHeaders = True}
+        File.Delete(_File)
+        Assert.Null(db.ExecuteQuery("CSV File", _File, ""))
+        Assert.Null(db.GetQuerySchema("CSV File", _File, ""))
+    End Sub
+End Class

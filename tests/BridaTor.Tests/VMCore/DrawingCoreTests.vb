@@ -1,0 +1,49 @@
+Imports BridaTor.VM
+Imports Xunit
+
+''' <summary>
+''' The drawing core's WPF-free rules: the page layout follows the card size, and a cloned undo
+''' history is the clone's own.
+''' </summary>
+Public Class DrawingCoreTests
+
+    ' PrintSettings spaces the cards by the drawing's size: changing the size in place must
+    ' reach it, and a size it no longer holds must not.
+    <Fact>
+    Public Sub PageSpacingFollowsTheCardSizeInPlace()
+        Dim size As New SizeClass(100, 50)
+        Dim ps As New PrintSettings With {.PageWidth = 500, .PageHeight = 300, .Columns = 3, .Rows = 2, .DrawingSize = size}
+        Dim raised As New List(Of String)
+        AddHandler ps.PropertyChanged, Sub(s, e) raised.Add(e.PropertyName)
+
+        size.Width = 120
+        size.Height = 100
+        Assert.Equal({"SpacingH", "SpacingV", "SpacingH", "SpacingV"}, raised)
+        Assert.Equal(70.0F, ps.SpacingH)
+        Assert.Equal(100.0F, ps.SpacingV)
+
+        ps.DrawingSize = New SizeClass(100, 50)
+        raised.Clear()
+        size.Width = 10
+        Assert.Empty(raised)
+        Assert.Equal(100.0F, ps.SpacingH)
+    End Sub
+
+    ' The Clone command gives the new drawing a copy of the history: undoing in one and
+    ' changing a state's bytes must leave the other as it was.
+    <Fact>
+    Public Sub ClonedHistoryIsIndependent()
+        Dim history As New UndoRedoObservableCollection(Of DrawingVM.Memento)
+        history.Push(New DrawingVM.Memento With {.Description = "Drawing created", .Data = Compression.Zip("A")})
+        history.Push(New DrawingVM.Memento With {.Description = "Name changed", .Data = Compression.Zip("B")})
+
+        Dim copy = DirectCast(history.Clone(), UndoRedoObservableCollection(Of DrawingVM.Memento))
+        copy.Undo()
+        copy(1).Data(0) = 0
+
+        Assert.Equal(1, history.CurrentIndex)
+        Assert.Equal("B", Compression.Unzip(history(1).Data))
+        Assert.Equal("Name changed", copy(1).Description)
+    End Sub
+
+End Class
