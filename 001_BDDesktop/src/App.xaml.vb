@@ -22,6 +22,7 @@ Public Class Application
         SimpleIoc.Default.Register(Of IDialogService, DialogService)()
         SimpleIoc.Default.Register(Of IScreenService, ScreenService)()
         SimpleIoc.Default.Register(Of ICamCaptureService(Of Media.Imaging.BitmapSource), CapPlayer)()
+        SimpleIoc.Default.Register(Of IEnvironmentService, EnvironmentService)()
         AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf Application_UnhandledException
 
         ' Without a licence file, License.Check never runs, _LicenseInfo keeps its default, and
@@ -32,16 +33,16 @@ Public Class Application
             checkLicense = True
             _LicenseInfo = License.Check(licFile)
         End If
+        DispatcherHelper.Initialize()
         ViewModelLocator.Main.Unit = My.Settings.DefaultUnit
         ViewModelLocator.Main.Initialize(ViewModelLocator.Environment)
-        DispatcherHelper.Initialize()
         Dim mw As New MainWindow()
         ' True makes SimpleIoc create the printer immediately, bound to this main window.
         SimpleIoc.Default.Register(Of DrawingPrinter)(Function() DrawingPrinter.Create(mw), True)
 
         ' OrElse stops evaluation when there is no file, so the default _LicenseInfo status is not
         ' consulted.
-        If Not checkLicense OrElse _LicenseInfo.Status = License.LicenseStatus.Expired OrElse _LicenseInfo.Status = License.LicenseStatus.NotLicensed Then
+        If Not checkLicense OrElse _LicenseInfo.Status = License.LicenseStatus.Expired OrElse _LicenseInfo.Status = License.LicenseStatus.Unregistered Then
             Dim autoKillDelay = 15 'in minutes
             _AutoKill = Nothing
             ' 15 * 60 * 1000 = 900000 ms. ContinueWith runs on cancellation as well as on
@@ -64,7 +65,7 @@ Public Class Application
                     End If
                 End Sub)
             If _AutoKill IsNot Nothing Then
-                System.Windows.Forms.MessageBox.Show(New System.Windows.Forms.NativeWindow(), String.Format("This copy of BridaTor is not registered. The program will automatically close after {0} minutes.", autoKillDelay), "BridaTor", Windows.Forms.MessageBoxButtons.OK, Windows.Forms.MessageBoxIcon.Warning)
+                System.Windows.Forms.MessageBox.Show(New System.Windows.Forms.NativeWindow(), String.Format("This copy of BridaTor is not registered. The program will automatically close after {0} minutes.", autoKillDelay), "BridaTor", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Warning)
             End If
         End If
         ' A ClosingProgram message cancels the pending delay, so the shutdown code does not run

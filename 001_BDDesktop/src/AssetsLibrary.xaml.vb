@@ -25,4 +25,13 @@ Partial Public Class AssetsLibrary
             m.CopyToDrawingCommand.Execute(o)
         End If
     End Sub
+
+    ''' <summary>
+    ''' Saves the drawing's selected objects as a new asset in the current folder.
+    ''' </summary>
+    Private Sub AddAsset_Click(sender As Object, e As RoutedEventArgs)
+        Dim m As AssetsLibraryVM = CType(DataContext, AssetsLibraryVM)
+        Dim objs = m.Drawing?.Selection.CurrentSelection.ToArray()
+        If m.AddAssetCommand.CanExecute(objs) Then m.AddAssetCommand.Execute(objs)
+    End Sub
 End Class

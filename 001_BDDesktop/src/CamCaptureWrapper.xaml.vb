@@ -90,7 +90,7 @@ Public Class CamCaptureWrapper
     End Sub
 
     Private Shared Sub PlayCaptureSound()
-        Dim resourceStream = Application.GetResourceStream(New Uri("pack://application:,,,/BD_Desktop;component/Resources/CameraShutter.wav"))
+        Dim resourceStream = Application.GetResourceStream(New Uri("pack://application:,,,/BDDesktop;component/Resources/CameraShutter.wav"))
         If Not resourceStream Is Nothing Then
             Using stream As Stream = resourceStream.Stream
                 Dim playbox As New SoundPlayer(stream)

@@ -41,7 +41,7 @@ Public Class DataSourceSelector
     Private Sub txtQuery_PreviewKeyDown(sender As Object, e As KeyEventArgs)
 
         ' While Alt is held, the real key arrives in SystemKey and Key reads Key.System.
-        Dim key = If(e.Key = Key.System, e.SystemKey, e.Key)
+        Dim key = If(e.Key = Input.Key.System, e.SystemKey, e.Key)
 
         Select Case key
             Case Key.LeftShift, Key.RightShift, Key.LeftCtrl, Key.RightCtrl, Key.LeftAlt, Key.RightAlt, Key.LWin, Key.RWin
@@ -88,7 +88,7 @@ Public Class DataSourceSelector
         Dim item = GetDataFromListBox(lstColumns, e.GetPosition(lstColumns))
 
         ' A press on empty space finds no row and is passed on.
-        If item IsNot Nothing AndAlso TypeOf item Is Data.DataRowView Then
+        If item IsNot Nothing AndAlso TypeOf item Is System.Data.DataRowView Then
 
             Dim schemaRow As dsImport.QuerySchemaRow = CType(CType(item, DataRowView).Row, dsImport.QuerySchemaRow)
 

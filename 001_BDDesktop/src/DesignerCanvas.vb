@@ -78,7 +78,7 @@ Public Class DesignerCanvas
 
         Messenger.Default.Register(Of ApplicationMessage)(Me,
                                      Sub(d As ApplicationMessage)
-                                         If d.Content = ApplicationMessageType.EndPan Then
+                                         If d.Content = ApplicationMessageType.CancelDrawing Then
                                              Cursor = Cursors.Arrow
                                          End If
                                      End Sub)

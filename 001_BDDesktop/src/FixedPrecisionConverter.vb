@@ -18,8 +18,8 @@ Public Class FixedPrecisionConverter
             With DirectCast(value, Point)
                 Return .X.ToString(precision) & ", " & .Y.ToString(precision)
             End With
-        ElseIf TypeOf value Is VM.PointClass Then
-            With DirectCast(value, VM.PointClass)
+        ElseIf TypeOf value Is PointClass Then
+            With DirectCast(value, PointClass)
                 Return .X.ToString(precision) & ", " & .Y.ToString(precision)
             End With
         ElseIf TypeOf value Is Size Then

@@ -10,7 +10,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Input
 Imports System.Windows.Media
 Imports Xceed.Wpf.AvalonDock.Layout.Serialization
-Imports Xceed.Wpf.AvalonDock.Data
 Imports BridaTor.Controls
 Imports BridaTor.VM.dsTemplates
 
@@ -70,14 +69,26 @@ Public Class MainWindow
 
 
         Messenger.Default.Register(Of ApplicationMessageType)(Me, Sub(m)
-                                                                      If m = ApplicationMessageType.SettingsChanged Then
-                                                                          ' Keeps the current unit as the default for the next
-                                                                          ' start.
+                                                                      If m = ApplicationMessageType.RedrawRuler Then
+                                                                          ' Sent when the unit changes; keeps the current unit as
+                                                                          ' the default for the next start.
                                                                           My.Settings.DefaultUnit = ViewModelLocator.Main.Unit
                                                                           My.Settings.Save()
                                                                       End If
                                                                   End Sub)
 
+
+        ' The window shows whether this copy is unregistered, and checks again when a licence is
+        ' registered; the status bar reports the new state.
+        txtUnregistered.Visibility = If(ViewModelLocator.Main.IsUnregistered, Visibility.Visible, Visibility.Collapsed)
+        Messenger.Default.Register(Of ApplicationMessage)(Me, Sub(m)
+                                                                  If m.Content = ApplicationMessageType.RegistrationChanged Then
+                                                                      Dim unregistered = ViewModelLocator.Main.IsUnregistered
+                                                                      txtUnregistered.Visibility = If(unregistered, Visibility.Visible, Visibility.Collapsed)
+                                                                      Messenger.Default.Send(New ApplicationMessage(Of Tuple(Of String, Integer, StatusIcon))(ApplicationMessageType.UpdateStatus,
+                                                                                                                                                            Tuple.Create(If(unregistered, "Unregistered", "Registered"), 0, StatusIcon.Message)))
+                                                                  End If
+                                                              End Sub)
 
         Messenger.Default.Register(Of ApplicationMessage(Of DrawingVM))(Me, Sub(m)
 
@@ -112,48 +123,48 @@ Public Class MainWindow
 
                                                                             End Sub)
 
-        ' Maps each saved ContentId back to the live tool view model. An unknown ID gets no
-        ' content.
+        ' Maps each saved ContentId back to the live tool view model, by the ToolContentId each
+        ' view model sets. An unknown ID gets no content.
         AddHandler layoutSerializer.LayoutSerializationCallback,
             Sub(s, e)
 
                 Dim vm = DirectCast(Me.DataContext, MainWindowVM)
                 Select Case e.Model.ContentId
-                    Case "ColorBoxTool"
+                    Case ColorBoxVM.ToolContentId
                         e.Content = vm.ColorBox
-                    Case "ToolboxTool"
+                    Case ToolBoxVM.ToolContentId
                         e.Content = vm.ToolBox
-                    Case "PropertiesTool"
+                    Case PropertiesVM.ToolContentId
                         e.Content = vm.Properties
-                    Case "ExplorerTool"
+                    Case ExplorerVM.ToolContentId
                         e.Content = vm.Explorer
-                    Case "ActionHistoryTool"
+                    Case ActionHistoryVM.ToolContentId
                         e.Content = vm.ActionHistory
-                    Case "DataSourceSelectorTool"
+                    Case DataSourceSelectorVM.ToolContentId
                         e.Content = vm.DataSource
 
-                    Case "DataPreviewTool"
+                    Case DataPreviewVM.ToolContentId
                         e.Content = vm.DataPreview
 
-                    Case "AlbumTool"
+                    Case AlbumVM.ToolContentId
                         e.Content = vm.Album
 
-                    Case "CamCaptureTool"
+                    Case CamCaptureVM.ToolContentId
                         e.Content = vm.CamCapture
 
-                    Case "DuplicateTransformTool"
+                    Case DuplicateTransformVM.ToolContentId
                         e.Content = vm.DuplicateTransform
 
-                    Case "AssetsLibraryTool"
+                    Case AssetsLibraryVM.ToolContentId
                         e.Content = vm.AssetsLibrary
 
-                    Case "PageSetupTool"
+                    Case PageSetupVM.ToolContentId
                         e.Content = vm.PageSetup
 
-                    Case "PhotosTool"
+                    Case PhotosVM.ToolContentId
                         e.Content = vm.PhotosManager
 
-                    Case "LivePrintTool"
+                    Case LivePrintVM.ToolContentId
                         e.Content = vm.LivePrint
 
                 End Select
@@ -201,11 +212,13 @@ Public Class MainWindow
 
         End If
 
-        ' Without a usable default layout, the bundled design layout is loaded instead.
+        ' Without a usable default layout, the design layout shipped beside the program is loaded
+        ' instead.
         If load_layout_farm Then
             Dim vm = DirectCast(Me.DataContext, MainWindowVM)
-            If vm.LoadLayoutCommand.CanExecute("Design.Layout.xml") Then
-                vm.LoadLayoutCommand.Execute("Design.Layout.xml")
+            Dim designLayout = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Design.Layout.xml")
+            If vm.LoadLayoutCommand.CanExecute(designLayout) Then
+                vm.LoadLayoutCommand.Execute(designLayout)
             End If
         End If
     End Sub
@@ -262,6 +275,18 @@ Public Class MainWindow
     Private Sub Ribbon_Loaded(sender As Object, e As RoutedEventArgs)
     End Sub
 
+    ''' <summary>
+    ''' The Properties pane shows the drawing's one Selection object, which stays the same while
+    ''' the selected objects change; when its Type changes, the per-type template is chosen again.
+    ''' </summary>
+    Private Sub PropertiesContent_TargetUpdated(sender As Object, e As System.Windows.Data.DataTransferEventArgs)
+        If e.Property IsNot FrameworkElement.TagProperty Then Exit Sub
+        Dim cc = CType(sender, ContentControl)
+        Dim selector = cc.ContentTemplateSelector
+        cc.ContentTemplateSelector = Nothing
+        cc.ContentTemplateSelector = selector
+    End Sub
+
     Private Sub Window_Closing(sender As Object, e As CancelEventArgs)
         Dim dirty_docs = (From d In ViewModelLocator.Main.Drawings
                           Where d.IsDirty).ToArray
@@ -276,6 +301,10 @@ Public Class MainWindow
                     Exit For
                 End If
             Next
+        End If
+        ' A close that goes ahead is announced, so the trial's pending auto-close is cancelled.
+        If Not e.Cancel Then
+            Messenger.Default.Send(New ApplicationMessage(ApplicationMessageType.ClosingProgram, Me))
         End If
         ' Runs even when the close was cancelled, and replaces any existing default layout.
         SaveLayout("Default.Layout.xml", True)

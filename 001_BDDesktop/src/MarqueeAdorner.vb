@@ -4,7 +4,7 @@ Imports System.Windows.Media
 Imports BridaTor.VM
 
 Public Class MarqueeAdorner
-    Inherits AdornerBase(Of Canvas)
+    Inherits AdornerBase(Of FrameworkElement)
 
     Dim _zoom As Double
     Private _StartPoint As Point
@@ -60,12 +60,11 @@ Public Class MarqueeAdorner
 
         InvalidateVisual()
     End Sub
-    Dim _adornedElement As Canvas
+    Dim _adornedElement As FrameworkElement
     Dim _mousePosition As Point
 
     ''' <summary>
-    ''' _adornedElement is typed Canvas, so the DesignerItem passed here must also convert to
-    ''' Canvas.
+    ''' Adorns a single designer item instead of the canvas; both are FrameworkElements.
     ''' </summary>
     Public Sub New(designerItem As DesignerItem, mousePosition As Point, zoom As Double)
         MyBase.New(designerItem)

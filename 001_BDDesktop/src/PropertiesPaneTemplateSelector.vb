@@ -1,7 +1,7 @@
 Imports System.Windows
 
 Public Class PropertiesPaneTemplateSelector
-    Inherits Controls.DataTemplateSelector
+    Inherits DataTemplateSelector
 
     Public Overrides Function SelectTemplate(item As Object, container As DependencyObject) As Windows.DataTemplate
 
@@ -29,7 +29,7 @@ Public Class PropertiesPaneTemplateSelector
         If dataTemplateKey <> "" Then
             ' This assumes the container is a ContentPresenter whose templated parent is a
             ' ContentControl that holds the keyed templates.
-            Return CType(CType(container, Controls.ContentPresenter).TemplatedParent, Controls.ContentControl).Resources(dataTemplateKey)
+            Return CType(CType(container, ContentPresenter).TemplatedParent, ContentControl).Resources(dataTemplateKey)
         End If
 
         Return Nothing

@@ -5,7 +5,7 @@ Imports GalaSoft.MvvmLight.Messaging
 Imports BridaTor.Common
 Imports BridaTor.VM
 
-Public Class ToolBox
+Partial Public Class ToolBox
 	Inherits ListBox
 
 
@@ -60,7 +60,7 @@ Public Class ToolBox
 		Dim toolboxVM = ViewModelLocator.Main.ToolBox
 		If toolboxVM.SelectedTool IsNot Nothing Then
 			'a drag operation has ended.
-			Messenger.Default.Send(Of ApplicationMessage(Of DrawingObject))(New ApplicationMessage(Of DrawingObject)(ApplicationMessageType.SelectedDrawingObjectChanged, Nothing))
+			Messenger.Default.Send(Of ApplicationMessage(Of DrawingObject))(New ApplicationMessage(Of DrawingObject)(ApplicationMessageType.Pan, Nothing))
             Exit Sub
 		End If
 
@@ -94,12 +94,25 @@ Public Class ToolBox
     ''' </summary>
     Private Sub ListBoxItem_MouseDoubleClick(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
 
-        Messenger.Default.Send(Of ApplicationMessage(Of DrawingObject))(New ApplicationMessage(Of DrawingObject)(ApplicationMessageType.SelectedToolChanged, CType(dragItem.Clone(), DrawingObject)))
+        Messenger.Default.Send(Of ApplicationMessage(Of DrawingObject))(New ApplicationMessage(Of DrawingObject)(ApplicationMessageType.AddObject, CType(dragItem.Clone(), DrawingObject)))
 
         UnselectAll()
 
         e.Handled = True
 
+    End Sub
+    ''' <summary>
+    ''' This runs on every mouse move over a tool entry. The selected tool and the "SelectTool"
+    ''' message both get the same DeepCopy result, with False as the tuple flag.
+    ''' </summary>
+    Private Sub StackPanel_PreviewMouseMove(sender As Object, e As Input.MouseEventArgs)
+        Dim sp As StackPanel = TryCast(sender, StackPanel)
+        Dim model As DrawingObject = TryCast(sp.DataContext, DrawingObject)
+        Dim o = model.DeepCopy
+        Dim t As New Tuple(Of DrawingObject, Boolean)(o, False)
+        ViewModelLocator.Main.ToolBox.SelectedTool = o
+        Me.Cursor = Cursors.Cross
+        Messenger.Default.Send(New Tuple(Of String, Object)("ToolBox", t), "SelectTool")
     End Sub
 End Class
 

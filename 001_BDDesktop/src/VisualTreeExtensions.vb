@@ -5,6 +5,7 @@ Module VisualTreeExtensions
     ''' <summary>
     ''' Returns the first visual ancestor of the given type
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function GetVisualAncestor(Of T As Class)(d As DependencyObject) As T
         d = VisualTreeHelper.GetParent(d)
         While d IsNot Nothing
@@ -18,6 +19,7 @@ Module VisualTreeExtensions
     ''' <summary>
     ''' Only an exact runtime type match counts here, so subclasses of type are not returned.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function GetVisualAncestor(d As DependencyObject, type As Type) As DependencyObject
         d = VisualTreeHelper.GetParent(d)
         While d IsNot Nothing
@@ -32,6 +34,7 @@ Module VisualTreeExtensions
     ''' <summary>
     ''' Returns the first visual descendent of the given type
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function GetVisualDescendent(Of T As DependencyObject)(d As DependencyObject) As T
         ' Returns the first match in pre-order, i.e. the first match along the leftmost branch of
         ' the tree.
@@ -44,6 +47,7 @@ Module VisualTreeExtensions
     ''' further, so its descendants are skipped. A null or empty name returns the first T found. A
     ''' null parent returns Nothing.
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Function FindChild(Of T As DependencyObject)(parent As DependencyObject, childName As String) As T
 
         ' Confirm parent is valid. 
@@ -88,6 +92,7 @@ Module VisualTreeExtensions
     ''' <summary>
     ''' Returns a collection of descendent elements of the given type
     ''' </summary>
+    <Runtime.CompilerServices.Extension()>
     Public Iterator Function GetVisualDescendents(Of T As DependencyObject)(d As DependencyObject) As IEnumerable(Of T)
         For i = 0 To VisualTreeHelper.GetChildrenCount(d) - 1
             Dim child As DependencyObject = VisualTreeHelper.GetChild(d, i)

@@ -223,7 +223,7 @@ Public Class DataSource : Inherits ObservableObject
                 [_Table] = value
                 If [_Table] IsNot Nothing Then AddHandler [_Table].SelectionColumnChanging, AddressOf Table_SelectionChanging
                 RaisePropertyChanged("Table")
-                [Messenger].Default.Send(ApplicationMessageType.UpdateStatusBar)
+                [Messenger].Default.Send(ApplicationMessageType.DataSourceChanged)
             End If
         End Set
     End Property

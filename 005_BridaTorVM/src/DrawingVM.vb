@@ -1105,6 +1105,7 @@ Partial Public Class DrawingVM
 
                 RaisePropertyChanged("IsFront")
                 RaisePropertyChanged("Selection")
+                RaisePropertyChanged("FaceupChildren")
             End If
         End Set
     End Property

@@ -17,9 +17,8 @@ Public Class ToolBoxVM
         ContentId = ToolContentId
         Me.Tools = If(tools, New DrawingObject() {New Label(), New Rectangle(), New Ellipse(), New NGon(), New Symbol(), New Line(), New Image(), New Barcode(), New Magstripe()}).ToList()
 
-        Messenger.Default.Register(Of ApplicationMessage(Of DrawingObject))(Me, Sub(m)
-                                                                                    If m.Message = ApplicationMessageType.SelectedToolChanged Then SelectedTool = m.Content
-                                                                                End Sub)
+        ' The toolbox sends the tool under the pointer with the "SelectTool" token.
+        Messenger.Default.Register(Of Tuple(Of String, Object))(Me, "SelectTool", Sub(m) SelectedTool = CType(m.Item2, Tuple(Of DrawingObject, Boolean)).Item1)
         Messenger.Default.Register(Of ApplicationMessage)(Me, Sub(m)
                                                                   If m.Content = ApplicationMessageType.CancelDrawing Then SelectedTool = Nothing
                                                               End Sub)

@@ -4,11 +4,9 @@ Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
-Imports BD_Desktop.BadgeDesigner
 Imports System.Windows.Media
 Imports System.Windows.Shapes
 Imports BridaTor.VM
-Imports BD_Desktop.Messages
 Imports Xceed.Wpf.Toolkit
 
 Namespace Controls

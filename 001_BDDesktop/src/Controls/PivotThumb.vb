@@ -4,7 +4,6 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Input
 Imports BridaTor.VM
-Imports BD_Desktop.BadgeDesigner
 Namespace Controls
     ''' <summary>
     ''' Moves the rotation pivot of each selected, unlocked item. An adorner previews the move, and
