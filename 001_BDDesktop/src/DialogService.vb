@@ -39,9 +39,10 @@ Public Class DialogService
                 Return "License files (*.lic)|*.lic|" & ALL_FILES
             Case FileFilterType.Badge_and_All, FileFilterType.Drawing
                 Return "Drawing files (*.badge;*.bdz;*.xml)|*.badge;*.bdz;*.xml|" & ALL_FILES
-            Case FileFilterType.Images_and_All, FileFilterType.AllSupportedPictures
+            Case FileFilterType.Images_and_All, FileFilterType.AllSupportedPictures, FileFilterType.Image
+                ' PNG comes first, so a saved image without an extension gets ".png".
                 Return "Pictures (*.png;*.jpg;*.jpeg;*.bmp;*.gif)|*.png;*.jpg;*.jpeg;*.bmp;*.gif|" & ALL_FILES
-            Case FileFilterType.PNG, FileFilterType.Image
+            Case FileFilterType.PNG
                 Return "PNG images (*.png)|*.png|" & ALL_FILES
             Case FileFilterType.Sqlite_and_All, FileFilterType.SQLiteDB
                 Return "SQLite databases (*.db;*.sqlite;*.db3)|*.db;*.sqlite;*.db3|" & ALL_FILES

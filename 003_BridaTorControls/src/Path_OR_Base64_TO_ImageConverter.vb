@@ -21,13 +21,13 @@ Public Class Path_OR_Base64_TO_ImageConverter
 			OrElse values(1) Is DependencyProperty.UnsetValue _
 			OrElse values(2) Is Nothing _
 			OrElse values(2) Is DependencyProperty.UnsetValue _
-			OrElse String.IsNullOrEmpty(CStr(values(0)))) Then
+			OrElse String.IsNullOrEmpty(System.Convert.ToString(values(0)))) Then
 
 			Return DependencyProperty.UnsetValue
 
 		End If
 
-		Dim sPathOrBase64 As String = CStr(values(0)) 'Base64 string or URL string or file path string
+		Dim sPathOrBase64 As String = System.Convert.ToString(values(0)) 'Base64 string or URL string or file path string
 		Dim binaryValue As Byte()
 
 		' Base64 is tried first. Text under 60 characters, or with a length that is not a multiple

@@ -452,7 +452,7 @@ Partial Public Class DrawingVM
             If Not OrphanPhotos.Any(Function(p) p.Path = f) Then OrphanPhotos.Add(New PhotoItem(f))
         Next
         RaisePropertyChanged("OrphanPhotos")
-        IsDirty = True
+        SaveStateAndMarkDirty(Nothing, "", "Photos imported")
         CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
     End Sub
 
@@ -460,7 +460,7 @@ Partial Public Class DrawingVM
         OrphanPhotos.Remove(SelectedPhoto)
         SelectedPhoto = Nothing
         RaisePropertyChanged("OrphanPhotos")
-        IsDirty = True
+        SaveStateAndMarkDirty(Nothing, "", "Photo removed")
         CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
     End Sub
 
@@ -497,7 +497,7 @@ Partial Public Class DrawingVM
         Next
         RaisePropertyChanged("MatchedPhotos")
         RaisePropertyChanged("OrphanPhotos")
-        If mapped > 0 Then IsDirty = True
+        If mapped > 0 Then SaveStateAndMarkDirty(Nothing, "", "Photos mapped to data rows")
         ViewModelLocator.Main.NotifyStatusUpdate(mapped.ToString & " photos mapped to data rows", 0, StatusIcon.Message)
         CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
     End Sub
@@ -514,7 +514,7 @@ Partial Public Class DrawingVM
         Next
         MatchedPhotosSerialized = Nothing
         RaisePropertyChanged("OrphanPhotos")
-        IsDirty = True
+        SaveStateAndMarkDirty(Nothing, "", "Photo mappings reset")
         CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
     End Sub
 

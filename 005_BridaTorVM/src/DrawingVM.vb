@@ -649,13 +649,14 @@ Partial Public Class DrawingVM
 
     ''' <summary>
     ''' Records an undo entry when a stored setting of the drawing itself changes. Nothing is
-    ''' recorded while a snapshot is being restored.
+    ''' recorded while a snapshot is being restored, nor for the photo name columns, which the
+    ''' photos pane picks by itself when a drawing becomes active.
     ''' </summary>
     Public Sub SaveStateOnDrawingPropertyChange(prop As String)
         If _InSetMemento Then Return
         Select Case prop
             Case "Size", "PrintSettings", "DataSource", "SnapToGrid", "SnapToGuides", "FrontSideOpacity", "DefaultFontFamily",
-                 "DefaultFontSize", "Field1SelectedIndex", "Field2SelectedIndex", "HGuides", "VGuides"
+                 "DefaultFontSize", "HGuides", "VGuides"
                 SaveStateAndMarkDirty(Me, prop, "")
         End Select
     End Sub
@@ -675,7 +676,8 @@ Partial Public Class DrawingVM
     ''' <summary>
     ''' Asks what to do with unsaved changes before the drawing closes. Returns True when it may
     ''' close: nothing unsaved, the user declined to save, or the save went through. With
-    ''' CloseContainsCancel the user can also cancel, which returns False.
+    ''' CloseContainsCancel the user can also cancel, and a save that did not go through keeps the
+    ''' drawing open; both return False.
     ''' </summary>
     Public Function CloseInternal() As Boolean
         If Not IsDirty Then Return True
@@ -689,7 +691,8 @@ Partial Public Class DrawingVM
         If Not answer.HasValue Then Return False
         If answer.Value Then
             SaveCommand.Execute(False)
-            Return Not IsDirty
+            ' Without CloseContainsCancel (the trial's forced close) a failed save does not stop it.
+            Return Not IsDirty OrElse Not CloseContainsCancel
         End If
         Return True
     End Function
@@ -859,13 +862,18 @@ Partial Public Class DrawingVM
             ' calls below re-read the file, so they get the text without this mapping.
             If badgeD.Contains("BD_Desktop_VM") Then badgeD = badgeD.Replace("BD_Desktop_VM", "BridaTor.VM")
 
-            ' Text containing "Size xmlns:" is the old format. A drawing recovered here is
-            ' returned without InitializeDVM, so Open does not set its path, temp folder or
-            ' data source.
+            ' Text containing "Size xmlns:" is the old format. A drawing recovered here counts
+            ' as new, as a converted one does, so saving it asks for a path.
             If badgeD.Contains("Size xmlns:") Then
                 If ViewModelLocator.DlgService.AskBooleanQuestion("File appears to be in old format. Try to recover the file?") Then
                     drawing = DrawingSerializer.ImportFromXML(File.ReadAllText(fileInArchive), True)
                     If drawing Is Nothing Then ViewModelLocator.DlgService.ShowMessage("Badge file could not be recovered.", True)
+                    If drawing IsNot Nothing Then
+                        drawing.mSaveStateDisabled = True
+                        InitializeDVM(drawing, filePath, tmpPath, notifyProgress)
+                        drawing.mSaveStateDisabled = False
+                        drawing.IsNew = True
+                    End If
                 End If
             Else
                 ' The second argument is True only on the recovery attempts.
@@ -1106,6 +1114,8 @@ Partial Public Class DrawingVM
                 RaisePropertyChanged("IsFront")
                 RaisePropertyChanged("Selection")
                 RaisePropertyChanged("FaceupChildren")
+                ' The side shown holds another selection and other objects.
+                UpdateCommands()
             End If
         End Set
     End Property
@@ -1213,7 +1223,7 @@ Partial Public Class DrawingVM
 
 
     Private Sub DeleteCurrentSelection()
-        Dim s = Selection.CurrentSelection
+        Dim s = Selection.CurrentSelection.ToList
         ' If any selected object is being transformed by the user, nothing is deleted.
         If Not s.Any(Function(selected) selected.IsUserTransforming) Then
             For Each dObj In s
@@ -1236,6 +1246,7 @@ Partial Public Class DrawingVM
             _Selection.Clear()
             ' Renumbers only the children of ActiveLayer.
             UpdateZIndex()
+            RaiseChildrenChanged()
         End If
     End Sub
 
@@ -1420,6 +1431,7 @@ Partial Public Class DrawingVM
             PrintSettings = dvm.PrintSettings
             DataSource = dvm.DataSource
             MatchedPhotosSerialized = dvm.MatchedPhotosSerialized
+            OrphanPhotos = dvm.OrphanPhotos
             Layers = dvm._Layers
             ActiveLayer = dvm._activeLayer
             ActiveLayerBack = dvm._activeLayerBack

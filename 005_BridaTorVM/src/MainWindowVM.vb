@@ -54,6 +54,7 @@ Public Class MainWindowVM
                                                                       Dim d = DirectCast(msgData.Sender, DrawingVM)
                                                                       _drawings.Remove(d)
                                                                       d.Dispose()
+                                                                      SaveAllCommand.RaiseCanExecuteChanged()
 
                                                                       Me.ActiveContent = _drawings.FirstOrDefault
                                                                       RaisePropertyChanged("ActiveDrawing")
@@ -166,12 +167,42 @@ Public Class MainWindowVM
         ' DrawingVM.Memento).
         cloneddrawing.UndoStack = DirectCast(Me.ActiveDrawing.UndoStack.Clone, UndoRedoObservableCollection(Of DrawingVM.Memento))
 
+        ' The copy's objects and settings record undo states and keep its commands current, as
+        ' those of an opened drawing do.
+        AttachChangeHandlers(cloneddrawing)
+
         'add new drawing to collection
         _drawings.Add(cloneddrawing)
 
         'assign new drawing as active drawing
         Me.ActiveDrawing = cloneddrawing
+        SaveAllCommand.RaiseCanExecuteChanged()
 
+    End Sub
+
+    ''' <summary>
+    ''' Only objects present when the drawing is opened or cloned get this handler. Each handler records
+    ''' undo state, and a change to IsSelected also refreshes Selection and the
+    ''' drawing's commands.
+    ''' </summary>
+    Private Sub AttachChangeHandlers(d As DrawingVM)
+        For Each o In d.FrontChildren.Concat(d.BackChildren)
+            AddHandler o.PropertyChanged,
+                Sub(sender, e)
+                    d.SaveStateOnObjectPropertyChange(o, e.PropertyName)
+                    If e.PropertyName = "IsSelected" Then
+                        d.RaisePropertyChanged("Selection")
+                        d.UpdateCommands()
+                    End If
+                End Sub
+
+        Next
+
+        AddHandler d.PropertyChanged,
+            Sub(sender, e)
+                d.SaveStateOnDrawingPropertyChange(e.PropertyName)
+                If e.PropertyName = "IsDirty" Then SaveAllCommand.RaiseCanExecuteChanged()
+            End Sub
     End Sub
 
     Private Sub SetActiveWindow_Executed(p As PaneVM)
@@ -212,6 +243,9 @@ Public Class MainWindowVM
         Dim d As New DrawingVM(Path.Combine(If(String.IsNullOrEmpty(My.Settings.DefaultDrawingsPath), Path.GetTempPath, My.Settings.DefaultDrawingsPath), "Drawing" & mLastGeneratedDrawingNumber.ToString & ".badge"))
 
         d.InitPrintSettings(selectedTemplate)
+        ' The base undo entry is taken again, so that it holds the template's size and page.
+        d.UndoStack = New UndoRedoObservableCollection(Of DrawingVM.Memento)
+        d.SaveInitialState()
 
         AddHandler d.PropertyChanged, Sub(sender, e)
                                           ' SaveAllCommand's CanExecute depends on IsDirty, so
@@ -250,25 +284,7 @@ Public Class MainWindowVM
                 'check if open operation raised an exception
                 If d Is Nothing Then Exit Sub
 
-                ' Only objects present at open time get this handler. Each handler records
-                ' undo state, and a change to IsSelected also refreshes Selection and the
-                ' drawing's commands.
-                For Each o In d.FrontChildren.Concat(d.BackChildren)
-                    AddHandler o.PropertyChanged,
-                        Sub(sender, e)
-                            d.SaveStateOnObjectPropertyChange(o, e.PropertyName)
-                            If e.PropertyName = "IsSelected" Then
-                                d.RaisePropertyChanged("Selection")
-                                d.UpdateCommands()
-                            End If
-                        End Sub
-
-                Next
-
-                AddHandler d.PropertyChanged,
-                    Sub(sender, e)
-                        d.SaveStateOnDrawingPropertyChange(e.PropertyName)
-                    End Sub
+                AttachChangeHandlers(d)
 
                 ' When a file is opened, an untouched new drawing in the first slot is closed.
                 ' This lets the blank drawing created at startup be replaced.
