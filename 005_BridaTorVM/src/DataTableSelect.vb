@@ -83,6 +83,13 @@ Public Class DataTableSelect
         Me.Rows.Remove(dataRow)
     End Sub
 
+    ''' <summary>
+    ''' Clone and Copy make the new table through this; the class has no parameterless constructor.
+    ''' </summary>
+    Protected Overrides Function CreateInstance() As DataTable
+        Return New DataTableSelect(New DataTable())
+    End Function
+
     Protected Overrides Function GetRowType() As Type
         Return GetType(DataRowSelect)
     End Function

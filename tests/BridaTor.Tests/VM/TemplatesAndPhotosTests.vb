@@ -72,6 +72,25 @@ Public Class DataRowPhotosTests
         Assert.Empty(photos.GetPhotos(shown(1)))
         Assert.Null(photos(shown(1)))
     End Sub
+
+    ' A drawing file keeps each mapping as the row's XML and its photo paths; read back against
+    ' the loaded table, the row must find its photos again.
+    <Fact>
+    Public Sub MappingsSurviveTheSavedRowFormat()
+        Dim source As New DataTable()
+        source.Columns.Add("Name", GetType(String))
+        source.Columns.Add("Age", GetType(Integer))
+        source.Rows.Add("Ann", 30)
+        source.Rows.Add("Bo", 40)
+        Dim shown As New DataTableSelect(source)
+        Dim photos As New DataRowPhotos
+
+        Dim saved As String = General.ExportToXMLString(shown(1))
+        photos.AddPhotoItem(General.ImportRowFromXMLString(shown, saved), New PhotoItem("bo.jpg"), -1)
+
+        Assert.Equal({"bo.jpg"}, photos.GetPhotos(shown(1)))
+        Assert.Empty(photos.GetPhotos(shown(0)))
+    End Sub
 End Class
 
 Public Class UndoHistoryTests
