@@ -68,6 +68,21 @@ Public Class SQLiteDBProviderTests
         Dim reread = _DB.ExecuteQuery("System.Data.SQLite", _ConnString, "SELECT Id, Title FROM People ORDER BY Id")
         Assert.Equal({"Chief", "Boss"}, reread.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Title"))))
     End Sub
+
+    ' The data source pane's job: list the tables and views, then load rows by a query. (Editing a
+    ' row reaches the drawing, which needs WPF.)
+    <Fact>
+    Public Sub DataSourceListsAndLoadsThroughItsCommands()
+        Dim ds As New DataSource With {.SelectedProvider = "System.Data.SQLite", .ConnectionString = _ConnString}
+        ds.RefreshTablesCommand.Execute(Nothing)
+        Assert.Equal({"Clerks", "People"}, ds.Tables.Select(Function(t) t.Item1))
+
+        ds.IsQuery = True
+        ds.Query = "SELECT * FROM People"
+        ds.GetDataCommand.Execute(Nothing)
+        Assert.Equal(2, ds.Table.Rows.Count)
+        Assert.Equal({"Id", "Name", "Title"}, ds.ColumnNames)
+    End Sub
 End Class
 
 <Collection("Main status")>
