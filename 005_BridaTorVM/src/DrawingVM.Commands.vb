@@ -172,7 +172,7 @@ Partial Public Class DrawingVM
             IsNew = False
             IsDirty = False
             SaveStateDisabled = wasDisabled
-            AddToMRU(filePath)
+            ViewModelLocator.Main.AddToMRU(filePath)
             If notifyProgress Then ViewModelLocator.Main.NotifyStatusUpdate("Done", 100, StatusIcon.Message)
             Return True
         Catch ex As Exception
@@ -182,25 +182,6 @@ Partial Public Class DrawingVM
             If notifyProgress Then ViewModelLocator.Main.NotifyStatusDefault()
         End Try
     End Function
-
-    ''' <summary>
-    ''' Puts the path first in the recent-files list, as MainWindowVM does for an opened file.
-    ''' </summary>
-    Private Shared Sub AddToMRU(filePath As String)
-        Dim idx As Integer = -1
-        Do
-            idx = My.Settings.MRU.IndexOf(filePath)
-            If idx >= 0 Then
-                My.Settings.MRU.RemoveAt(idx)
-            End If
-        Loop While (idx >= 0)
-        If My.Settings.MRU.Count >= 20 Then
-            My.Settings.MRU.RemoveAt(My.Settings.MRU.Count - 1)
-        End If
-        My.Settings.MRU.Insert(0, filePath)
-        My.Settings.Save()
-        ViewModelLocator.Main.RaisePropertyChanged("MRU")
-    End Sub
 
     ''' <summary>
     ''' MainWindowVM removes and disposes the drawing on DrawingClosed.

@@ -205,6 +205,32 @@ Public Class MainWindowVM
             End Sub
     End Sub
 
+    ''' <summary>
+    ''' Puts the path first in the recent-files list; an opened and a saved drawing both land here.
+    ''' </summary>
+    Friend Sub AddToMRU(filePath As String)
+        'avoid dups in MRU list
+        Dim idx As Integer = -1
+        ' Every copy of the path is removed, not just the first one.
+        ' StringCollection.IndexOf is case-sensitive.
+        Do
+            idx = My.Settings.MRU.IndexOf(filePath)
+            If idx >= 0 Then
+                My.Settings.MRU.RemoveAt(idx)
+            End If
+        Loop While (idx >= 0)
+
+        'maintain max size of mru (20)
+        If My.Settings.MRU.Count >= 20 Then
+            My.Settings.MRU.RemoveAt(My.Settings.MRU.Count - 1)
+        End If
+
+        My.Settings.MRU.Insert(0, filePath)
+        My.Settings.Save()
+
+        RaisePropertyChanged("MRU")
+    End Sub
+
     Private Sub SetActiveWindow_Executed(p As PaneVM)
         If p Is Nothing Then Exit Sub
 
@@ -294,26 +320,7 @@ Public Class MainWindowVM
                 _drawings.Add(d)
                 Me.ActiveDrawing = d
 
-                'avoid dups in MRU list
-                Dim idx As Integer = -1
-                ' Every copy of the path is removed, not just the first one.
-                ' StringCollection.IndexOf is case-sensitive.
-                Do
-                    idx = My.Settings.MRU.IndexOf(d.FullPath)
-                    If idx >= 0 Then
-                        My.Settings.MRU.RemoveAt(idx)
-                    End If
-                Loop While (idx >= 0)
-
-                'maintain max size of mru (20)
-                If My.Settings.MRU.Count >= 20 Then
-                    My.Settings.MRU.RemoveAt(My.Settings.MRU.Count - 1)
-                End If
-
-                My.Settings.MRU.Insert(0, d.FullPath)
-                My.Settings.Save()
-
-                RaisePropertyChanged("MRU")
+                AddToMRU(d.FullPath)
 
             End If
 
