@@ -63,7 +63,8 @@ Public Class GridViewWithSearchHighlight
                         .Binding = New Binding("[" & col.ColumnName & "]"),
                         .CellStyle = cellStyle})
         Next
-        ItemsSource = dt.DefaultView
+        ' The grid sorts a view of its own: the baker finds a row's values by its index in DefaultView.
+        ItemsSource = New System.Data.DataView(dt)
     End Sub
 
 End Class

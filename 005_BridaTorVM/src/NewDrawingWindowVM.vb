@@ -5,7 +5,7 @@ Imports DynamicExpresso
 
 ''' <summary>
 ''' Keeps the editable list of card templates. The list is loaded from SAMPLE_TEMPLATES_PATH, or
-''' else from SampleTemplates.csv in the working folder. If neither file exists, the list starts
+''' else from SampleTemplates.csv in the program's folder. If neither file exists, the list starts
 ''' empty.
 ''' </summary>
 Public Class NewDrawingWindowVM
@@ -17,8 +17,8 @@ Public Class NewDrawingWindowVM
             ' Marks the loaded rows as unchanged, so SaveCommand (enabled only while GetChanges is
             ' not Nothing) starts disabled.
             _Templates.AcceptChanges()
-        ElseIf IO.File.Exists("SampleTemplates.csv") Then
-            _Templates.LoadCSV("SampleTemplates.csv")
+        ElseIf IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv")) Then
+            _Templates.LoadCSV(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv"))
             _Templates.AcceptChanges()
         End If
         If _Templates.Count > 0 Then SelectedTemplate = _Templates.DefaultView(0)

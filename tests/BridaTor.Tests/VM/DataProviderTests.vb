@@ -58,12 +58,16 @@ Public Class SQLiteDBProviderTests
         Assert.Equal(StatusIcon.Error, ViewModelLocator.Main.StatusIcon)
     End Sub
 
+    ' The data source pane's Save Changes: an edited cell reaches its row by key. (A cell edited in
+    ' the pane's table tells the drawing, which needs WPF, so the row is edited before the pane
+    ' takes the table.)
     <Fact>
-    Public Sub UpdateWritesModifiedRowsByKey()
+    Public Sub DataSourceWritesEditedRowsBackByKey()
         Dim table As New DataTableSelect(_DB.ExecuteQuery("System.Data.SQLite", _ConnString, "People"))
         table.Rows.Find(2L)("Title") = "Boss"
+        Dim ds As New DataSource With {.SelectedProvider = "System.Data.SQLite", .SelectedTable = "People", .ConnectionString = _ConnString, .Table = table}
 
-        Assert.True(_DB.ExecuteUpdate("System.Data.SQLite", _ConnString, table, "People"))
+        ds.UpdateDataSourceCommand.Execute(Nothing)
 
         Dim reread = _DB.ExecuteQuery("System.Data.SQLite", _ConnString, "SELECT Id, Title FROM People ORDER BY Id")
         Assert.Equal({"Chief", "Boss"}, reread.Rows.Cast(Of DataRow).Select(Function(r) CStr(r("Title"))))

@@ -7,14 +7,20 @@ Imports Xunit
 
 Public Class TemplatesTests
 
+    ' The program starts its first drawing from the default template, whatever folder it was
+    ' started from.
     <Fact>
-    Public Sub ShippedFileHoldsTheIdOneCard()
-        Dim t As New dsTemplates.TemplateDataTable
-        t.LoadCSV(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv"))
-        Dim id1 = t.Single(Function(r) r.Name = "ID-1")
-        Assert.Equal(85.6, id1.LabelWidth * 25.4, 2)
-        Assert.Equal(53.98, id1.LabelHeight * 25.4, 2)
-        Assert.True(id1.System)
+    Public Sub ShippedFileGivesTheIdOneCardFromAnyFolder()
+        Dim folder = Environment.CurrentDirectory
+        Environment.CurrentDirectory = Path.GetTempPath()
+        Try
+            Dim id1 = New NewDrawingWindowVM().DefaultTemplate
+            Assert.Equal(85.6, id1.LabelWidth * 25.4, 2)
+            Assert.Equal(53.98, id1.LabelHeight * 25.4, 2)
+            Assert.True(id1.System)
+        Finally
+            Environment.CurrentDirectory = folder
+        End Try
     End Sub
 
     <Fact>
