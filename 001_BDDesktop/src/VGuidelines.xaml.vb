@@ -60,8 +60,8 @@ Partial Public Class VGuidelines
     End Sub
 
     Private Sub RemoveButton_Click(sender As System.Object, e As System.Windows.RoutedEventArgs)
-        ' DataContext must be an IList of ValueByRef(Of Double), and e.Source must be a Thumb
-        ' bound to the guide being removed.
-        CType(DataContext, IList(Of ValueByRef(Of Double))).Remove(CType(CType(e.Source, Thumb).DataContext, ValueByRef(Of Double)))
+        ' DataContext must be an IList of ValueByRef(Of Double). The click comes from the button in
+        ' the guide's template; sender is the guide's Thumb, bound to the guide being removed.
+        CType(DataContext, IList(Of ValueByRef(Of Double))).Remove(CType(CType(sender, Thumb).DataContext, ValueByRef(Of Double)))
     End Sub
 End Class

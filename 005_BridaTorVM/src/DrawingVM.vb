@@ -971,6 +971,7 @@ Partial Public Class DrawingVM
             RaisePropertyChanged("BackLayers")
             RaisePropertyChanged("FrontChildren")
             RaisePropertyChanged("BackChildren")
+            RaisePropertyChanged("FaceupChildren")
             RaisePropertyChanged("Selection")
             UpdateCommands()
         End Set
@@ -1444,20 +1445,22 @@ Partial Public Class DrawingVM
             ' the selected layer on a change.
             SelectedLayer = If(IsFront, ActiveLayer, ActiveLayerBack)
 
-            ' The restored objects come from a fresh import, so undo tracking has to be
-            ' attached to them here.
+            ' The restored objects come from a fresh import, so undo tracking and the selection
+            ' watch have to be attached to them here.
             For Each itm In FrontChildren.Concat(BackChildren)
                 AddHandler itm.PropertyChanged, Sub(sender, e) SaveStateOnObjectPropertyChange(itm, e.PropertyName)
+                WatchSelection(itm)
             Next
         End If
         _InSetMemento = False
     End Sub
 
     Friend Sub SaveStateOnObjectPropertyChange(item As DrawingObject, prop As String)
-        ' Selection changes never create undo entries. This list is wider than the one in
+        ' Selection changes never create undo entries, nor does a symbol's outline, which follows
+        ' its SymbolType. This list is wider than the one in
         ' SaveStateAndMarkDirty, so MinX, MaxY, Width and similar are also skipped during a
         ' user transform.
-        If prop <> "IsSelected" Then
+        If prop <> "IsSelected" AndAlso Not (TypeOf item Is Symbol AndAlso prop = "Data") Then
             If prop = "Location" OrElse prop = "Size" OrElse prop = "Rotation" OrElse prop = "X1" OrElse prop = "X2" OrElse
                 prop = "Y1" OrElse prop = "Y2" OrElse prop = "MinX" OrElse prop = "MinY" OrElse prop = "MaxX" OrElse
                 prop = "MaxY" OrElse prop = "Width" OrElse prop = "Height" OrElse prop = "PivotX" OrElse

@@ -1146,13 +1146,9 @@ Public Class Selection
     ''' </summary>
     Public Sub Clear()
         ClearInternal()
-        RaisePropertyChanged("CurrentSelection")
-        RaisePropertyChanged("FirstSelectedObject")
-        ' Fill, Stroke and OpacityMask are computed from the selection's membership, so they
-        ' are re-announced along with it whenever objects are selected or deselected.
-        RaisePropertyChanged("Fill")
-        RaisePropertyChanged("Stroke")
-        RaisePropertyChanged("OpacityMask")
+        ' Every property is read from the selected objects, so all are announced again whenever
+        ' objects are selected or deselected.
+        RaisePropertyChanged(String.Empty)
     End Sub
     Private Sub ClearInternal()
         For Each DObj As DrawingObject In CurrentSelection
@@ -1169,11 +1165,7 @@ Public Class Selection
             ' here.
             If Not DObj.IsLocked Then DObj.IsSelected = True
         Next DObj
-        RaisePropertyChanged("CurrentSelection")
-        RaisePropertyChanged("FirstSelectedObject")
-        RaisePropertyChanged("Fill")
-        RaisePropertyChanged("Stroke")
-        RaisePropertyChanged("OpacityMask")
+        RaisePropertyChanged(String.Empty)
     End Sub
     ''' <summary>
     ''' Select only an item and not any other object.
@@ -1183,11 +1175,7 @@ Public Class Selection
         ' Clears first, so only the item, or its whole group, stays selected.
         ClearInternal()
         AddInternal(item)
-        RaisePropertyChanged("CurrentSelection")
-        RaisePropertyChanged("FirstSelectedObject")
-        RaisePropertyChanged("Fill")
-        RaisePropertyChanged("Stroke")
-        RaisePropertyChanged("OpacityMask")
+        RaisePropertyChanged(String.Empty)
     End Sub
     ''' <summary>
     ''' Add an item to the selection.  If it is a group then all members are selected as well.
@@ -1195,11 +1183,7 @@ Public Class Selection
     ''' <param name="item">The item(s) to add.</param>
     Public Sub Add(ByVal item As ISelectable)
         AddInternal(item)
-        RaisePropertyChanged("CurrentSelection")
-        RaisePropertyChanged("FirstSelectedObject")
-        RaisePropertyChanged("Fill")
-        RaisePropertyChanged("Stroke")
-        RaisePropertyChanged("OpacityMask")
+        RaisePropertyChanged(String.Empty)
     End Sub
     ''' <summary>
     ''' The actual logic of adding to the selection.
@@ -1234,11 +1218,7 @@ Public Class Selection
         Else
             item.IsSelected = False
         End If
-        RaisePropertyChanged("CurrentSelection")
-        RaisePropertyChanged("FirstSelectedObject")
-        RaisePropertyChanged("Fill")
-        RaisePropertyChanged("Stroke")
-        RaisePropertyChanged("OpacityMask")
+        RaisePropertyChanged(String.Empty)
     End Sub
 #End Region
 #Region "Common properties"

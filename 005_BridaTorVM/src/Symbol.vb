@@ -8,10 +8,19 @@ Partial Public Class Symbol
 
     Private _Category As String = "Symbol"
 
+    Private _SymbolType As SymbolType = SymbolType.Five_point_star
+
     ''' <summary>
-    ''' New symbols default to the five-point star.
+    ''' New symbols default to the five-point star. A change also announces Data, the outline drawn.
     ''' </summary>
-    Public Property SymbolType As SymbolType = SymbolType.Five_point_star
+    Public Property SymbolType As SymbolType
+        Get
+            Return _SymbolType
+        End Get
+        Set(value As SymbolType)
+            If MyBase.Set(Of SymbolType)(_SymbolType, value, propertyName:="SymbolType") Then RaisePropertyChanged("Data")
+        End Set
+    End Property
 
     ''' <summary>
     ''' Outlines in path markup on a 100 x 100 box; the view stretches them to Size.

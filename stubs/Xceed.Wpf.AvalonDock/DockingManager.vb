@@ -1,6 +1,7 @@
 ' Stand-in for AvalonDock: a plain docking area. Documents are tabs on the left, the tool panes
 ' tabs on the right, with a splitter between them. Each item's view comes from
-' LayoutItemTemplateSelector and each tab (a LayoutItem) gets its style from
+' LayoutItemTemplateSelector, is made once and kept while the item is open, and each tab (a
+' LayoutItem) gets its style from
 ' LayoutItemContainerStyleSelector. Panes do not float or move between sides.
 Imports System.Collections
 Imports System.ComponentModel
@@ -45,7 +46,6 @@ Namespace Xceed.Wpf.AvalonDock
 
             For Each l_Pane In {_Documents, _Anchorables}
                 l_Pane.SetBinding(ItemsControl.ItemContainerStyleSelectorProperty, New Binding(NameOf(LayoutItemContainerStyleSelector)) With {.Source = Me})
-                l_Pane.SetBinding(TabControl.ContentTemplateSelectorProperty, New Binding(NameOf(LayoutItemTemplateSelector)) With {.Source = Me})
                 AddHandler l_Pane.ItemContainerGenerator.StatusChanged, AddressOf Generator_StatusChanged
             Next
             _Documents.SetBinding(ItemsControl.ItemsSourceProperty, New Binding(NameOf(DocumentsSource)) With {.Source = Me})

@@ -154,6 +154,27 @@ Namespace Xceed.Wpf.AvalonDock.Controls
             Return TypeOf item Is LayoutItem
         End Function
 
+        ' One view per item, made by the manager's LayoutItemTemplateSelector when its tab is made
+        ' and kept until the item leaves, so a tab switch builds nothing new.
+        Private ReadOnly _Views As New Dictionary(Of Object, ContentPresenter)
+
+        Protected Overrides Sub PrepareContainerForItemOverride(element As DependencyObject, item As Object)
+            Dim l_View As ContentPresenter = Nothing
+            If Not _Views.TryGetValue(item, l_View) Then
+                l_View = New ContentPresenter With {.Content = item}
+                l_View.SetBinding(ContentPresenter.ContentTemplateSelectorProperty, New Binding(NameOf(DockingManager.LayoutItemTemplateSelector)) With {.Source = Manager})
+                _Views(item) = l_View
+            End If
+            ' Set before the base call, which then leaves the tab's content as it is.
+            DirectCast(element, LayoutItem).Content = l_View
+            MyBase.PrepareContainerForItemOverride(element, item)
+        End Sub
+
+        Protected Overrides Sub ClearContainerForItemOverride(element As DependencyObject, item As Object)
+            MyBase.ClearContainerForItemOverride(element, item)
+            _Views.Remove(item)
+        End Sub
+
         Friend Iterator Function LayoutItems() As IEnumerable(Of LayoutItem)
             For Each l_Content In Items
                 Dim l_Item = TryCast(ItemContainerGenerator.ContainerFromItem(l_Content), LayoutItem)

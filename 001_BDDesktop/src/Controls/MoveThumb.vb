@@ -73,7 +73,8 @@ Namespace Controls
                 drobj.SetIsUserTransforming(BridaTor.VM.ManipulationModes.Translate, False)
             Next
 
-            _DVM.Selection.RaisePropertyChanged("Location")
+            _DVM.Selection.RaisePropertyChanged("LocationX")
+            _DVM.Selection.RaisePropertyChanged("LocationY")
         End Sub
     End Class
 End Namespace

@@ -74,8 +74,10 @@ Namespace Controls
                 ro.SetIsUserTransforming(BridaTor.VM.ManipulationModes.Scale, False)
             Next
 
-            _DVM.Selection.RaisePropertyChanged("Size")
-            _DVM.Selection.RaisePropertyChanged("Location")
+            _DVM.Selection.RaisePropertyChanged("Width")
+            _DVM.Selection.RaisePropertyChanged("Height")
+            _DVM.Selection.RaisePropertyChanged("LocationX")
+            _DVM.Selection.RaisePropertyChanged("LocationY")
         End Sub
 
         ''' <summary>
