@@ -38,7 +38,10 @@ Public MustInherit Class DrawingObject
 
     Public MustOverride Property LastPivot() As PointClass
 
-    Private _Layer As Layer = Nothing
+    ''' <summary>
+    ''' The layer whose Children hold the object; the layer sets it.
+    ''' </summary>
+    Friend _Layer As Layer = Nothing
 
     Protected _IsUserTransforming As Boolean = False
     <Browsable(False)>
@@ -257,6 +260,8 @@ Public MustInherit Class DrawingObject
                 RemoveHandler Copy.PropertyChanged, DirectCast(del, PropertyChangedEventHandler)
             Next
         End If
+        ' The copy's expression bindings are its own.
+        Copy._ExpressionBindings = New Dictionary(Of String, String)(_ExpressionBindings)
 
         Return Copy
     End Function

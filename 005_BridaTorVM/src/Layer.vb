@@ -22,8 +22,14 @@ Public Class Layer
         End Get
         Set(ByVal value As ObservableCollection(Of VM.DrawingObject))
             ' The CollectionChanged handler from New stays on the collection created with the
-            ' layer. A collection assigned here gets no handler and raises no notification.
+            ' layer. A collection assigned here gets no handler and raises no notification; its
+            ' objects (those of an opened or restored drawing) learn their layer here.
             mChildren = value
+            If value IsNot Nothing Then
+                For Each d As VM.DrawingObject In value
+                    d._Layer = Me
+                Next d
+            End If
         End Set
     End Property
     Private mChildren As ObservableCollection(Of VM.DrawingObject) = New ObservableCollection(Of VM.DrawingObject)
@@ -113,6 +119,7 @@ Public Class Layer
 
 
     Public Sub AddDrawingObject(ByVal d As DrawingObject)
+        d._Layer = Me
         mChildren.Add(d)
         ' The object is already in the list, so Count is never 0 here and its own old ZOrder
         ' counts in the maximum. Children at 0, 1, 2 plus a new one at 0 gives it 3.

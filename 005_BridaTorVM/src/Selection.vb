@@ -1282,16 +1282,15 @@ Public Class Selection
             Dim items As IEnumerable(Of DrawingObject) = From x As DrawingObject In CurrentSelection Where TypeOf x Is Shape OrElse TypeOf x Is Label OrElse TypeOf x Is Barcode OrElse TypeOf x Is Line
             For Each item As DrawingObject In items
                 If TypeOf item Is Shape Then
-                    ' Unlike Fill, each object gets its own clone of the brush, so no two
-                    ' objects share one Stroke instance and later changes to one object's
-                    ' stroke stay on that object.
-                    CType(item, Shape).Stroke = value.Clone()
+                    ' As with Fill, all matching objects are given the brush instance itself: the
+                    ' gradient designers edit that brush in place and send the same instance again.
+                    CType(item, Shape).Stroke = value
                 ElseIf TypeOf item Is Label Then
-                    CType(item, Label).Stroke = value.Clone()
+                    CType(item, Label).Stroke = value
                 ElseIf TypeOf item Is Barcode Then
-                    CType(item, Barcode).Stroke = value.Clone()
+                    CType(item, Barcode).Stroke = value
                 ElseIf TypeOf item Is Line Then
-                    CType(item, Line).Stroke = value.Clone()
+                    CType(item, Line).Stroke = value
                 End If
             Next item
         End Set

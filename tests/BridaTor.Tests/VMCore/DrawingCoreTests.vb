@@ -1,3 +1,4 @@
+Imports System.Runtime.Serialization
 Imports BridaTor.VM
 Imports Xunit
 
@@ -44,6 +45,40 @@ Public Class DrawingCoreTests
         Assert.Equal(1, history.CurrentIndex)
         Assert.Equal("B", Compression.Unzip(history(1).Data))
         Assert.Equal("Name changed", copy(1).Description)
+    End Sub
+
+    ' Objects placed from one toolbox prototype are clones of it: binding one to an expression
+    ' must leave the others unbound.
+    <Fact>
+    Public Sub ClonesKeepTheirOwnExpressionBindings()
+        Dim prototype As New Magstripe
+        Dim placed = DirectCast(prototype.Clone(), Magstripe)
+        placed.ExpressionBindings("Track1") = "[@Name]"
+
+        Assert.Empty(prototype.ExpressionBindings)
+        Assert.Empty(DirectCast(prototype.Clone(), Magstripe).ExpressionBindings)
+    End Sub
+
+    ' The canvas stacks objects by GlobalZOrder: every object of a higher layer lies above every
+    ' object of a lower one, for objects added to a layer and for those of a layer read back from a
+    ' file or an undo state.
+    <Fact>
+    Public Sub ObjectsStackByTheirLayerFirst()
+        Dim lower As New Layer With {.ZOrder = 0}
+        Dim upper As New Layer With {.ZOrder = 1}
+        For i = 1 To 3
+            lower.AddDrawingObject(New Magstripe)
+        Next
+        upper.AddDrawingObject(New Magstripe)
+        Assert.True(upper.Children(0).GlobalZOrder > lower.Children.Max(Function(o) o.GlobalZOrder))
+
+        Dim serializer As New DataContractSerializer(GetType(Layer), {GetType(Magstripe)})
+        Using stream As New IO.MemoryStream
+            serializer.WriteObject(stream, upper)
+            stream.Position = 0
+            Dim readBack = DirectCast(serializer.ReadObject(stream), Layer)
+            Assert.Equal(upper.Children(0).GlobalZOrder, readBack.Children(0).GlobalZOrder)
+        End Using
     End Sub
 
 End Class
