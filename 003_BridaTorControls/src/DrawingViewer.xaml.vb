@@ -15,7 +15,7 @@ Public Class DrawingViewer
     ''' <summary>
     ''' When no WPF Application exists, as when hosted from another UI framework, one is
     ''' created. This makes Application.Current and the generic theme resources available to the
-    ''' item templates.
+    ''' item templates. The screen service is registered when the host has none.
     ''' </summary>
     Shared Sub New()
         If Application.Current Is Nothing Then
@@ -23,6 +23,9 @@ Public Class DrawingViewer
             Dim resources = TryCast(Application.LoadComponent(New System.Uri("BridaTor.Controls;component/themes/generic.xaml", UriKind.Relative)), ResourceDictionary)
             Application.Current.Resources.MergedDictionaries.Add(resources)
         End If
+        ' Label auto-fit measures text through the screen service; a host other than the designer
+        ' has not registered it.
+        If Not SimpleIoc.Default.IsRegistered(Of IScreenService)() Then SimpleIoc.Default.Register(Of IScreenService, ScreenService)()
 
     End Sub
     Private m_DVM As DrawingVM = Nothing

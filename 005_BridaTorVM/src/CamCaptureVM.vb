@@ -25,6 +25,8 @@ Public Class CamCaptureVM
     Public Sub New(mainVM As MainWindowVM)
         MyBase.New(mainVM, "Photo Capture")
         ContentId = ToolContentId
+        ' The first available camera is chosen, so Connect streams from the one the list shows.
+        _SelectedDevice = CapService?.Devices.FirstOrDefault()
     End Sub
 #End Region
 

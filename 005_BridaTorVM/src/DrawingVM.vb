@@ -437,7 +437,7 @@ Partial Public Class DrawingVM
             Return _Field1SelectedIndex
         End Get
         Set(value As Integer)
-            [Set](Of Integer)(_Field1SelectedIndex, value, propertyName:="Field1SelectedIndex")
+            If [Set](Of Integer)(_Field1SelectedIndex, value, propertyName:="Field1SelectedIndex") Then CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
         End Set
     End Property
 
@@ -446,7 +446,7 @@ Partial Public Class DrawingVM
             Return _Field2SelectedIndex
         End Get
         Set(value As Integer)
-            [Set](Of Integer)(_Field2SelectedIndex, value, propertyName:="Field2SelectedIndex")
+            If [Set](Of Integer)(_Field2SelectedIndex, value, propertyName:="Field2SelectedIndex") Then CreatePhotoMappingsForSelectedRowsCommand.RaiseCanExecuteChanged()
         End Set
     End Property
 

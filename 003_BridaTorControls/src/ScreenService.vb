@@ -5,7 +5,7 @@ Imports BridaTor.Common
 ''' <summary>
 ''' Screen information for the view models: the primary monitor's pixels per device-independent
 ''' pixel, read from the main window when it exists and from the system DPI otherwise (also
-''' off the UI thread).
+''' off the UI thread). The designer registers it at start; DrawingViewer does in other hosts.
 ''' </summary>
 Public Class ScreenService
     Implements IScreenService
