@@ -12,13 +12,14 @@ Public Class NewDrawingWindowVM
     Inherits ViewModelBase
     Private _Templates As New dsTemplates.TemplateDataTable
     Public Sub New()
+        Dim shippedTemplates As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv")
         If IO.File.Exists(General.SAMPLE_TEMPLATES_PATH) Then
             _Templates.LoadCSV(General.SAMPLE_TEMPLATES_PATH)
             ' Marks the loaded rows as unchanged, so SaveCommand (enabled only while GetChanges is
             ' not Nothing) starts disabled.
             _Templates.AcceptChanges()
-        ElseIf IO.File.Exists(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv")) Then
-            _Templates.LoadCSV(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SampleTemplates.csv"))
+        ElseIf IO.File.Exists(shippedTemplates) Then
+            _Templates.LoadCSV(shippedTemplates)
             _Templates.AcceptChanges()
         End If
         If _Templates.Count > 0 Then SelectedTemplate = _Templates.DefaultView(0)
