@@ -409,7 +409,8 @@ Partial Public Class DrawingVM
     End Sub
 
     ''' <summary>
-    ''' Runs a change with snapshots held back, then records it as one undo entry.
+    ''' Runs a change with snapshots held back, then records it as one undo entry. The selection
+    ''' announces every property again, as the change may have moved or resized its objects.
     ''' </summary>
     Private Sub ApplyChange(description As String, change As Action)
         Dim wasDisabled As Boolean = SaveStateDisabled
@@ -420,6 +421,7 @@ Partial Public Class DrawingVM
             SaveStateDisabled = wasDisabled
         End Try
         SaveStateAndMarkDirty(Nothing, "", description)
+        _Selection.RaisePropertyChanged(String.Empty)
     End Sub
 
 #End Region

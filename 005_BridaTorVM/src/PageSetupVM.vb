@@ -11,8 +11,12 @@ Public Class PageSetupVM
     Public Sub New(mainVM As MainWindowVM)
         MyBase.New(mainVM, "Page Setup")
         ContentId = ToolContentId
+        ' The page's sizes are shown in the unit, so they are read again through Drawing.
         If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As PropertyChangedEventArgs)
-                                                                          If e.PropertyName = "Unit" Then RaisePropertyChanged("Increment")
+                                                                          If e.PropertyName = "Unit" Then
+                                                                              RaisePropertyChanged("Increment")
+                                                                              RaisePropertyChanged("Drawing")
+                                                                          End If
                                                                       End Sub
     End Sub
 
