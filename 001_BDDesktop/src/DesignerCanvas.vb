@@ -93,10 +93,11 @@ Public Class DesignerCanvas
     ''' <summary>
     ''' This is the preview (tunnelling) handler, so it sees the click before the item does. Locked
     ''' items are ignored. A click whose source is not inside a DesignerItem template starts a
-    ''' marquee instead.
+    ''' marquee instead. The canvas takes the keyboard focus, so the arrow keys reach it.
     ''' </summary>
     Protected Overrides Sub OnPreviewMouseDown(e As Input.MouseButtonEventArgs)
         MyBase.OnPreviewMouseDown(e)
+        Focus()
         Dim VM = CType(DataContext, DrawingVM)
         If TypeOf e.Source Is FrameworkElement Then
             If TypeOf CType(e.Source, FrameworkElement).TemplatedParent Is DesignerItem Then
@@ -131,6 +132,27 @@ Public Class DesignerCanvas
             Else
                 _SelectionAdorner = New MarqueeAdorner(Me, e.GetPosition(Me), VM.Zoom)
             End If
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' An arrow key moves the selection one device-independent pixel that way, one undo step per
+    ''' press. With nothing selected the key is left to the scroll viewer.
+    ''' </summary>
+    Protected Overrides Sub OnKeyDown(e As Input.KeyEventArgs)
+        MyBase.OnKeyDown(e)
+        Dim offset As Point
+        Select Case e.Key
+            Case Key.Left : offset = New Point(-1, 0)
+            Case Key.Right : offset = New Point(1, 0)
+            Case Key.Up : offset = New Point(0, -1)
+            Case Key.Down : offset = New Point(0, 1)
+            Case Else : Exit Sub
+        End Select
+        Dim VM = CType(DataContext, DrawingVM)
+        If VM.MoveSelectionByOffsetCommand.CanExecute(offset) Then
+            VM.MoveSelectionByOffsetCommand.Execute(offset)
+            e.Handled = True
         End If
     End Sub
 
