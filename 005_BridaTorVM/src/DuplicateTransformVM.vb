@@ -99,13 +99,13 @@ Public Class DuplicateTransformVM : Inherits ToolVM
         MyBase.New(mainVM, "Duplicate Transform")
         ApplyCommand = New RelayCommand(AddressOf ApplyCommand_Executed, Function() _Drawing IsNot Nothing, False)
         ContentId = ToolContentId
-        ' The move and size deltas are shown in the unit, so they are announced again.
-        If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-                                                                          If e.PropertyName = "Unit" Then
-                                                                              RaisePropertyChanged(NameOf(Location))
-                                                                              RaisePropertyChanged(NameOf(Size))
-                                                                          End If
-                                                                      End Sub
+    End Sub
+    ''' <summary>
+    ''' The move and size deltas are shown in the unit, so they are announced again.
+    ''' </summary>
+    Protected Overrides Sub OnUnitChanged()
+        RaisePropertyChanged(NameOf(Location))
+        RaisePropertyChanged(NameOf(Size))
     End Sub
     Protected Overrides Sub OnDrawingChanged(value As DrawingVM)
         MyBase.OnDrawingChanged(value)

@@ -1,5 +1,3 @@
-Imports System.ComponentModel
-
 ''' <summary>
 ''' The page setup pane: the active drawing's size and print settings.
 ''' </summary>
@@ -11,13 +9,14 @@ Public Class PageSetupVM
     Public Sub New(mainVM As MainWindowVM)
         MyBase.New(mainVM, "Page Setup")
         ContentId = ToolContentId
-        ' The page's sizes are shown in the unit, so they are read again through Drawing.
-        If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As PropertyChangedEventArgs)
-                                                                          If e.PropertyName = "Unit" Then
-                                                                              RaisePropertyChanged("Increment")
-                                                                              RaisePropertyChanged("Drawing")
-                                                                          End If
-                                                                      End Sub
+    End Sub
+
+    ''' <summary>
+    ''' The page's sizes are shown in the unit, so they are read again through Drawing.
+    ''' </summary>
+    Protected Overrides Sub OnUnitChanged()
+        RaisePropertyChanged("Increment")
+        RaisePropertyChanged("Drawing")
     End Sub
 
     ''' <summary>

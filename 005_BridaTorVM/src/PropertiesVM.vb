@@ -9,9 +9,12 @@ Public Class PropertiesVM
     Public Sub New(mainVM As MainWindowVM)
         MyBase.New(mainVM, "Properties")
         ContentId = ToolContentId
-        ' Positions and sizes are shown in the unit, so the selection announces them again.
-        If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-                                                                          If e.PropertyName = "Unit" AndAlso Drawing IsNot Nothing Then Drawing.Selection.RaisePropertyChanged(String.Empty)
-                                                                      End Sub
+    End Sub
+
+    ''' <summary>
+    ''' Positions and sizes are shown in the unit, so the selection announces them again.
+    ''' </summary>
+    Protected Overrides Sub OnUnitChanged()
+        If Drawing IsNot Nothing Then Drawing.Selection.RaisePropertyChanged(String.Empty)
     End Sub
 End Class

@@ -17,6 +17,10 @@ Public Class ToolVM
         Messenger.Default.Register(Of ApplicationMessage(Of DrawingVM))(Me, Sub(msg)
                                                                                 If msg.Message = ApplicationMessageType.ActiveDrawingChanged Then Drawing = msg.Content
                                                                             End Sub)
+        ' Panes that show lengths in the chosen unit read them again through OnUnitChanged.
+        If mainVM IsNot Nothing Then AddHandler mainVM.PropertyChanged, Sub(s As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+                                                                          If e.PropertyName = "Unit" Then OnUnitChanged()
+                                                                      End Sub
     End Sub
 
     Public Property Drawing As DrawingVM
@@ -43,5 +47,11 @@ Public Class ToolVM
     ''' Runs once Drawing holds the new drawing.
     ''' </summary>
     Protected Overridable Sub OnDrawingChanged(value As DrawingVM)
+    End Sub
+
+    ''' <summary>
+    ''' Runs after the main window's Unit has changed.
+    ''' </summary>
+    Protected Overridable Sub OnUnitChanged()
     End Sub
 End Class
