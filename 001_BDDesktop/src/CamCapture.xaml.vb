@@ -160,6 +160,10 @@ Partial Public Class CamCapture
     Public Shared Function capCreateCaptureWindowA(ByVal lpszWindowName As String, ByVal dwStyle As Integer, ByVal x As Integer, ByVal y As Integer, ByVal nWidth As Integer, ByVal nHeight As Integer, ByVal hwndParent As IntPtr, ByVal nID As Integer) As IntPtr
     End Function
 
+    <DllImport("user32")>
+    Public Shared Function DestroyWindow(ByVal hWnd As IntPtr) As Boolean
+    End Function
+
 #End Region
 
     ''' <summary>
@@ -234,7 +238,9 @@ Partial Public Class CamCapture
             ' the handle being released.
             tmrRefreshFrame.Stop()
             SendMessage(m_CapHwnd, WM_CAP_DRIVER_DISCONNECT, 0, 0)
-            ' Resetting to Zero makes the next start or tick create and connect a new window.
+            ' The window is destroyed, and resetting to Zero makes the next start or tick create
+            ' and connect a new one.
+            DestroyWindow(m_CapHwnd)
             m_CapHwnd = IntPtr.Zero
             Me.SetValue(IsStreamingPropertyKey, False)
         Catch er As Exception

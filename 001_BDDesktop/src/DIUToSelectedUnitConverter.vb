@@ -12,11 +12,11 @@ Public Class DIUToSelectedUnitConverter
                 Convert = 0
             Else
                 ' DirectCast needs a boxed Double. Any other type throws and falls to the Catch,
-                ' which yields 0.
+                ' which yields 0, breaking into a debugger only when one is attached.
                 Convert = VM.ViewModelLocator.Main.ToUnits(DirectCast(value, Double))
             End If
         Catch ex As Exception
-            Debugger.Break()
+            If Debugger.IsAttached Then Debugger.Break()
             Convert = 0
         End Try
     End Function

@@ -86,24 +86,36 @@ Partial Public Class DrawingExplorer
                     aTextBox.Focus()
                     aTextBox.SelectAll()
 
-                    AddHandler aTextBox.KeyDown, Sub(sender2, e2)
-                                                     If e2.Key = Input.Key.Enter Then
-                                                         aTextBlock.Visibility = Windows.Visibility.Visible
-                                                         aTextBox.Visibility = Windows.Visibility.Collapsed
-                                                     ElseIf e2.Key = Input.Key.Escape Then ' Cancel
-                                                         ' Escape puts the saved name back before switching
-                                                         ' to the label.
-                                                         aTextBox.Text = aTextBox.Tag
-                                                         aTextBlock.Visibility = Windows.Visibility.Visible
-                                                         aTextBox.Visibility = Windows.Visibility.Collapsed
-                                                     End If
-                                                 End Sub
+                    ' Each edit's two handlers take themselves off when it ends, so they never
+                    ' pile up over repeated edits.
+                    Dim onKeyDown As Input.KeyEventHandler = Nothing
+                    Dim onLostFocus As RoutedEventHandler = Nothing
+                    onKeyDown = Sub(sender2, e2)
+                                    If e2.Key = Input.Key.Enter Then
+                                        aTextBlock.Visibility = Windows.Visibility.Visible
+                                        aTextBox.Visibility = Windows.Visibility.Collapsed
+                                    ElseIf e2.Key = Input.Key.Escape Then ' Cancel
+                                        ' Escape puts the saved name back before switching
+                                        ' to the label.
+                                        aTextBox.Text = aTextBox.Tag
+                                        aTextBlock.Visibility = Windows.Visibility.Visible
+                                        aTextBox.Visibility = Windows.Visibility.Collapsed
+                                    Else
+                                        Return
+                                    End If
+                                    RemoveHandler aTextBox.KeyDown, onKeyDown
+                                    RemoveHandler aTextBox.LostFocus, onLostFocus
+                                End Sub
+                    AddHandler aTextBox.KeyDown, onKeyDown
 
                     ' Clicking away ends editing and keeps whatever was typed.
-                    AddHandler aTextBox.LostFocus, Sub(sender, e)
-                                                       aTextBlock.Visibility = Windows.Visibility.Visible
-                                                       aTextBox.Visibility = Windows.Visibility.Collapsed
-                                                   End Sub
+                    onLostFocus = Sub(sender, e)
+                                      aTextBlock.Visibility = Windows.Visibility.Visible
+                                      aTextBox.Visibility = Windows.Visibility.Collapsed
+                                      RemoveHandler aTextBox.KeyDown, onKeyDown
+                                      RemoveHandler aTextBox.LostFocus, onLostFocus
+                                  End Sub
+                    AddHandler aTextBox.LostFocus, onLostFocus
 
                 Else
                     ' Force update

@@ -32,24 +32,25 @@ Public Class FolderDialogBehavior
     End Sub
 
     Private Sub OnClick(sender As Object, e As RoutedEventArgs)
-        Dim dialog As System.Windows.Forms.FolderBrowserDialog = New System.Windows.Forms.FolderBrowserDialog()
-        Dim result
+        Using dialog As System.Windows.Forms.FolderBrowserDialog = New System.Windows.Forms.FolderBrowserDialog()
+            Dim result
 
-        result = dialog.ShowDialog()
+            result = dialog.ShowDialog()
 
-        ' On Cancel, the bound property is left untouched.
-        If result <> System.Windows.Forms.DialogResult.OK Then
-            Exit Sub
-        End If
+            ' On Cancel, the bound property is left untouched.
+            If result <> System.Windows.Forms.DialogResult.OK Then
+                Exit Sub
+            End If
 
-        If AssociatedObject.DataContext Is Nothing Then Exit Sub
+            If AssociatedObject.DataContext Is Nothing Then Exit Sub
 
-        Dim collection As Reflection.PropertyInfo() = AssociatedObject.DataContext.GetType().GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
+            Dim collection As Reflection.PropertyInfo() = AssociatedObject.DataContext.GetType().GetProperties(Reflection.BindingFlags.Public Or Reflection.BindingFlags.Instance)
 
-        ' First throws InvalidOperationException when no property matches SetterName.
-        Dim prop As Reflection.PropertyInfo = collection.Where(Function(p) p.CanRead AndAlso p.CanWrite).First(Function(p) p.Name.Equals(SetterName))
+            ' First throws InvalidOperationException when no property matches SetterName.
+            Dim prop As Reflection.PropertyInfo = collection.Where(Function(p) p.CanRead AndAlso p.CanWrite).First(Function(p) p.Name.Equals(SetterName))
 
-        prop.SetValue(AssociatedObject.DataContext, dialog.SelectedPath)
+            prop.SetValue(AssociatedObject.DataContext, dialog.SelectedPath)
+        End Using
 
     End Sub
 End Class

@@ -109,11 +109,13 @@ Public Class LabelControlGrid
 
 
         If visualRemoved IsNot Nothing Then
-            ' Children in column 0, such as separators, are not looked up here.
+            ' Children in column 0, such as separators, are not looked up here. The generated
+            ' label goes with its child; the row stays.
             If Grid.GetColumn(visualRemoved) <> 0 Then
                 If _Labels.ContainsKey(visualRemoved) Then
                     Dim l As TextBlock = _Labels(visualRemoved)
                     _Labels.Remove(visualRemoved)
+                    Children.Remove(l)
                 End If
             End If
         End If

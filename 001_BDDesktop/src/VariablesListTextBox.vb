@@ -14,12 +14,13 @@ Partial Public Class VariablesListTextBox
         CreatePopup()
 
         ' Refills the list when the active drawing changes, so the data columns match the new
-        ' drawing's data source.
-        AddHandler BridaTor.VM.ViewModelLocator.Main.PropertyChanged, Sub(sender, e)
+        ' drawing's data source. The view model holds the handler weakly, so a discarded box can
+        ' still be collected.
+        System.ComponentModel.PropertyChangedEventManager.AddHandler(BridaTor.VM.ViewModelLocator.Main, Sub(sender, e)
                                                                               If e.PropertyName = "ActiveDrawing" Then
                                                                                   LST.FillDropDownItems()
                                                                               End If
-                                                                          End Sub
+                                                                          End Sub, "ActiveDrawing")
 
     End Sub
 

@@ -5,30 +5,33 @@ Imports System.Management
 
 Public Module modLoggingHelper
     ''' <summary>
-    ''' Returns the value of the first property of the last object the query yields, or Nothing when
+    ''' Returns the value of the named property of the last object the query yields, or Nothing when
     ''' the query yields no objects.
     ''' </summary>
     Public Function GetHardwareInfo(ByVal vstrWMIClass As String, ByVal vstrWMIItem As String) As String
-        Dim searchProcedure As New ManagementObjectSearcher(
-          "SELECT * FROM " & vstrWMIClass)
-        Dim item As ManagementObject
-        Dim itemProperties As PropertyDataCollection
+        Using searchProcedure As New ManagementObjectSearcher(
+          "SELECT * FROM " & vstrWMIClass), items As ManagementObjectCollection = searchProcedure.Get()
+            Dim item As ManagementObject
+            Dim itemProperties As PropertyDataCollection
 
-        Dim strItemProperty As String = Nothing
+            Dim strItemProperty As String = Nothing
 
-        For Each item In searchProcedure.Get()
+            For Each item In items
 
-            itemProperties = item.Properties
+                itemProperties = item.Properties
 
-            Dim itemProperty As PropertyData
-            For Each itemProperty In itemProperties
-                strItemProperty = itemProperty.Value
+                Dim itemProperty As PropertyData
+                For Each itemProperty In itemProperties
+                    If Not String.Equals(itemProperty.Name, vstrWMIItem, StringComparison.OrdinalIgnoreCase) Then Continue For
+                    strItemProperty = itemProperty.Value
 
-                Exit For
+                    Exit For
 
+                Next
+                item.Dispose()
             Next
-        Next
-        Return strItemProperty
+            Return strItemProperty
+        End Using
     End Function
     ''' <summary>
     ''' comma separated lists of cpu, graphics subsystem and hard disk device.
@@ -61,7 +64,8 @@ Public Module modLoggingHelper
          processorName & commaDelimiter & _
          processorManufacturer & commaDelimiter & _
          processorCaption & commaDelimiter & _
-         processorDeviceID
+         processorDeviceID & commaDelimiter & _
+         vbCrLf
 
         '#End Region
 
@@ -133,6 +137,8 @@ Public Module modLoggingHelper
 
 
         Next
+        diskDrives.Dispose()
+        searchForDiskDrives.Dispose()
 
         Return strHardwareDevices
     End Function

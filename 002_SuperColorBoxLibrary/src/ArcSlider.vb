@@ -114,9 +114,9 @@ Partial Public Class ArcSlider
         ' Atan2 with y pointing down. The usable quarter arc runs from -π to -π/2.
         Dim ThumbAngle As Double = Math.Atan2(ThumbPosition.Y - _Center.Y, ThumbPosition.X - _Center.X)
 
-        ' Pointer angles in (π/4, π) pin to the left end, and angles in [-π/2, π/4) pin to the top
+        ' Pointer angles in (π/4, π] pin to the left end, and angles in [-π/2, π/4) pin to the top
         ' end.
-        If ThumbAngle > 0.25 * Math.PI AndAlso ThumbAngle < Math.PI OrElse ThumbAngle > -Math.PI AndAlso ThumbAngle < -Math.PI Then
+        If ThumbAngle > 0.25 * Math.PI AndAlso ThumbAngle <= Math.PI OrElse ThumbAngle > -Math.PI AndAlso ThumbAngle < -Math.PI Then
             ThumbAngle = -Math.PI
         ElseIf ThumbAngle >= -0.5 * Math.PI AndAlso ThumbAngle < 0.25 * Math.PI OrElse ThumbAngle < -0.5 * Math.PI AndAlso ThumbAngle > -0.5 * Math.PI Then
             ThumbAngle = -0.5 * Math.PI

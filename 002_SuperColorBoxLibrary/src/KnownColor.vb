@@ -241,7 +241,7 @@ Public Class BooleanToColorTypeConverter : Implements IValueConverter
     End Function
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object _
         Implements IValueConverter.ConvertBack
-        Return New NotSupportedException
+        Throw New NotSupportedException
     End Function
 End Class
 

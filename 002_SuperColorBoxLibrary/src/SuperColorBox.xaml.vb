@@ -171,13 +171,16 @@ Public Class SuperColorBox
 
         Dim SuperColorBox = CType(d, SuperColorBox)
         Dim Color = CType(e.NewValue, ParametricColor)
+        ' A binding may set Nothing, which has no edits to follow.
+        If Color Is Nothing Then Return
         ' Edits to this instance's Color are copied into all three colour properties and both
-        ' sliders. The flag is held so the callback does not derive them a second time.
+        ' sliders, the wheel taking the hue at full value. The flag is held so the callback does
+        ' not derive them a second time.
         AddHandler Color.PropertyChanged, Sub(sender, e2)
 
                                               If e2.PropertyName = "Color" Then
                                                   SuperColorBox._SelectedColorWithAlphaSetInternally = True
-                                                  SuperColorBox.SelectedWheelColor = Color.Color
+                                                  SuperColorBox.SelectedWheelColor = GetValueVariant(Color.Color, 1)
                                                   SuperColorBox.SelectedColor = Color.Color
                                                   SuperColorBox.SelectedColorWithAlpha = Color.Color
                                                   SuperColorBox.TransparencySlider.Value = Color.A / 255.0
@@ -201,9 +204,10 @@ Public Class SuperColorBox
 
         Dim ContentPresenter = CType(sender, ContentPresenter)
         Dim KnownColor = CType(ContentPresenter.DataContext, KnownColor)
-        SelectedWheelColor = KnownColor.Color
+        ' The wheel holds the hue at full value, so the value slider darkens it only once.
+        SelectedWheelColor = GetValueVariant(KnownColor.Color, 1)
         ValueSlider.Value = HelperFunctions.GetValue(WPFColorToSysDrawingColor(KnownColor.Color))
-        SelectedColor = SelectedWheelColor
+        SelectedColor = KnownColor.Color
         _SelectedColorWithAlphaSetInternally = True
         SelectedColorWithAlpha = GetTransparencyVariant(SelectedColor, TransparencySlider.Value)
         _SelectedColorWithAlphaSetInternally = False
@@ -334,7 +338,7 @@ Public Class SuperColorBox
         If String.IsNullOrEmpty(FilterTextBox.Text) Then
             e.Accepted = True
         Else
-            e.Accepted = CType(e.Item, KnownColor).NameLower.Contains(FilterTextBox.Text)
+            e.Accepted = CType(e.Item, KnownColor).NameLower.Contains(FilterTextBox.Text.ToLower())
         End If
     End Sub
 

@@ -18,7 +18,8 @@ Public Class AlbumItemContentTemplateSelector
 				stKey = "Readonly" & stKey
 			End If
 			Dim dt As DataTemplate = CType(CType(container, FrameworkElement).FindResource(stKey), DataTemplate)
-			Dim fe As FrameworkElement = CType(dt.LoadContent, FrameworkElement)
+			' The container that shows the content is what stops taking hits.
+			Dim fe As FrameworkElement = TryCast(container, FrameworkElement)
 			If fe IsNot Nothing Then
 				fe.IsHitTestVisible = False
 			End If

@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Windows.Data
 Imports System.Windows.Media
 
-<ValueConversion(GetType(Boolean), GetType(Color))>
+<ValueConversion(GetType(Boolean), GetType(Brush))>
 Public Class BooleanToForegroundConverter
 	Implements IValueConverter
 
@@ -21,6 +21,7 @@ Public Class BooleanToForegroundConverter
 	End Function
 
 	Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-		Return CType(value, Color) = Colors.Transparent
+		' Only the transparent brush that Convert gives for False converts back to False.
+		Return value IsNot Brushes.Transparent
 	End Function
 End Class

@@ -70,12 +70,13 @@ Public Class DrawingPrinter
             End If
             CheckAndReportDuplex(capabilities.DuplexingCapability, requestedDuplexing, dvm)
             pr.PrintTicket.Duplexing = requestedDuplexing
-            paginator1 = New DrawingPaginator(dvm, capabilities)
-            paginator1.PageSize = New Size(pr.PrintableAreaWidth, pr.PrintableAreaHeight)
-
+            ' The orientation is set before the printable area is read, so a landscape drawing
+            ' is laid out on landscape pages.
             If dvm.PrintSettings.IsLandscape Then
                 pr.PrintTicket.PageOrientation = PageOrientation.Landscape
             End If
+            paginator1 = New DrawingPaginator(dvm, capabilities)
+            paginator1.PageSize = New Size(pr.PrintableAreaWidth, pr.PrintableAreaHeight)
 
         Else
             Dim types As EnumeratedPrintQueueTypes() = New EnumeratedPrintQueueTypes() {EnumeratedPrintQueueTypes.Local, EnumeratedPrintQueueTypes.Connections}

@@ -27,10 +27,11 @@ Public Module Extensions
 	End Function
 
 	''' <summary>
-	''' iDPI scales the pixel size: a 300x200 element at 300 DPI gives 938x625 pixels.
+	''' iDPI scales the pixel size: a 300x200 element at 300 DPI gives 938x625 pixels, and the
+	''' default of 96 DPI gives 300x200.
 	''' </summary>
 	<System.Runtime.CompilerServices.Extension>
-	Public Function ToRenderTargetBitmapWithDPI(ByVal v As FrameworkElement, Optional iDPI As Integer = 1) As RenderTargetBitmap
+	Public Function ToRenderTargetBitmapWithDPI(ByVal v As FrameworkElement, Optional iDPI As Integer = 96) As RenderTargetBitmap
 
 		Dim bounds As Rect = VisualTreeHelper.GetDescendantBounds(v)
 		Dim dpiFactor As Double = iDPI / 96
@@ -67,7 +68,7 @@ Public Module Extensions
 	Public Sub SaveAsPNG(ByVal bmp As RenderTargetBitmap, ByVal fileName As String)
 		Dim encoder As New PngBitmapEncoder()
 		encoder.Frames.Add(BitmapFrame.Create(bmp))
-		Using stm As New FileStream(fileName, FileMode.OpenOrCreate, FileAccess.Write)
+		Using stm As New FileStream(fileName, FileMode.Create, FileAccess.Write)
 			encoder.Save(stm)
 		End Using
 

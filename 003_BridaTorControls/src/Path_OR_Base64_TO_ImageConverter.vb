@@ -30,8 +30,8 @@ Public Class Path_OR_Base64_TO_ImageConverter
 		Dim sPathOrBase64 As String = System.Convert.ToString(values(0)) 'Base64 string or URL string or file path string
 		Dim binaryValue As Byte()
 
-		' Base64 is tried first. Text under 60 characters, or with a length that is not a multiple
-		' of 4, goes on to address or file handling.
+		' Base64 is tried first. Text under 60 characters, with a length that is not a multiple
+		' of 4, or with a character outside the Base64 alphabet goes on to address or file handling.
 		If IsValidBase64(sPathOrBase64) Then
 			binaryValue = System.Convert.FromBase64String(sPathOrBase64)
 		Else
@@ -43,8 +43,8 @@ Public Class Path_OR_Base64_TO_ImageConverter
 				Return Nothing
 			End If
 
-			' Only plain http addresses are downloaded. A failed download leaves the bytes
-			' Nothing, so building the stream below throws and the message is reported.
+			' Only plain http addresses are downloaded. A failed download reports its own error
+			' and leaves the target property unset.
 			If sPathOrBase64.StartsWith("http://") Then
 				Try
 					Using myWebClient As WebClient = New WebClient
@@ -53,6 +53,8 @@ Public Class Path_OR_Base64_TO_ImageConverter
 				Catch ex As Exception
 
 					binaryValue = Nothing
+					BridaTor.VM.ViewModelLocator.Main.NotifyStatusUpdate(ex.Message, 0, BridaTor.VM.StatusIcon.Error)
+					Return DependencyProperty.UnsetValue
 
 				End Try
 			Else
@@ -98,10 +100,11 @@ Public Class Path_OR_Base64_TO_ImageConverter
 
 	''' <summary>
 	''' This is a shape check, not a decode: at least 60 characters, a length divisible by 4, and
-	''' none of the excluded substrings.
+	''' only characters of the Base64 alphabet (A-Z, a-z, 0-9, +, / and =), so addresses such as
+	''' https://... and paths such as /photos/a.jpg are not taken for Base64.
 	''' </summary>
 	Public Shared Function IsValidBase64(ByVal s As String) As Boolean
-		Return s IsNot Nothing AndAlso s.Length >= 60 AndAlso s.Length Mod 4 = 0 AndAlso Not s.Contains("http://") AndAlso Not s.Contains(" ") AndAlso Not s.Contains("\") AndAlso Not s.Contains(vbCr) AndAlso Not s.Contains(vbLf)
+		Return s IsNot Nothing AndAlso s.Length >= 60 AndAlso s.Length Mod 4 = 0 AndAlso s.All(Function(c) AscW(c) < 128 AndAlso (Char.IsLetterOrDigit(c) OrElse "+/=".IndexOf(c) >= 0))
 	End Function
 
 End Class

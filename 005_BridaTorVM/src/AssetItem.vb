@@ -67,17 +67,17 @@ Public Class AssetItem
 
             ' The file must be XML. Each child of the root needs Location/X,Y and
             ' Size/Width,Height in the root's default namespace; a missing element or a non-number
-            ' throws here.
+            ' throws here. The numbers are written with a decimal point whatever the culture.
             Dim doc = XElement.Parse(_Content)
             Dim defaultNS = doc.GetDefaultNamespace
 
             Dim q = From xel In doc.Elements
                     Let L = xel.Element(defaultNS + "Location")
                     Let S = xel.Element(defaultNS + "Size")
-                    Let X = Double.Parse(L.Element(defaultNS + "X").Value)
-                    Let Y = Double.Parse(L.Element(defaultNS + "Y").Value)
-                    Let W = Double.Parse(S.Element(defaultNS + "Width").Value)
-                    Let H = Double.Parse(S.Element(defaultNS + "Height").Value)
+                    Let X = Double.Parse(L.Element(defaultNS + "X").Value, Globalization.CultureInfo.InvariantCulture)
+                    Let Y = Double.Parse(L.Element(defaultNS + "Y").Value, Globalization.CultureInfo.InvariantCulture)
+                    Let W = Double.Parse(S.Element(defaultNS + "Width").Value, Globalization.CultureInfo.InvariantCulture)
+                    Let H = Double.Parse(S.Element(defaultNS + "Height").Value, Globalization.CultureInfo.InvariantCulture)
                     Select New Rect(X, Y, W, H)
 
             ' This is the bounding box extent. Rects (10,20,100,50) and (50,0,30,30) give width

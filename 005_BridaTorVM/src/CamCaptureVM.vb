@@ -182,7 +182,8 @@ Public Class CamCaptureVM
     <XmlIgnore>
     Public Property StopStreamingCommand As New RelayCommand(AddressOf StopStreaming_Executed, Function() True)
     Private Sub StartStreaming_Executed()
-        If Not CapService.IsStreaming Then
+        ' With no camera chosen there is nothing to stream from.
+        If Not CapService.IsStreaming AndAlso Me.SelectedDevice IsNot Nothing Then
             CapService.StartStreaming(Me.SelectedDevice.ID)
             Me.RaisePropertyChanged("IsStreaming")
         End If
@@ -212,11 +213,11 @@ Public Class CamCaptureVM
         If CapService.IsStreaming AndAlso _Drawing IsNot Nothing Then
             Dim imgFolder As String
             ' An unsaved drawing has no file location, so photos go under My Documents, with
-            ' invalid path characters in the title replaced by "_".
+            ' characters that a folder name cannot hold replaced by "_".
             If _Drawing.IsNew Then
                 'IF the drawing has not yet been saved
                 Dim title = _Drawing.Title
-                For Each c In Path.GetInvalidPathChars
+                For Each c In Path.GetInvalidFileNameChars
                     title = title.Replace(c, "_")
                 Next
                 imgFolder = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments), $"{title}_Images")

@@ -379,6 +379,7 @@ Public Class DataSource : Inherits ObservableObject
                 Else
                     ViewModelLocator.DlgService.ShowMessage("Database connection could not be opened. Make sure you have selected correct provider and the connection string is valid.", True)
                 End If
+                DBCon.Dispose()
             Else
                 ViewModelLocator.DlgService.ShowMessage("Database connection could not be created. Make sure you have selected correct provider and the connection string is valid.", True)
             End If
@@ -487,7 +488,8 @@ Public Class DataSource : Inherits ObservableObject
         End If
 
         Me.Columns = l_DB.GetQuerySchema([_SelectedProvider], [_ConnectionString], If([_IsQuery], [_Query], [_SelectedTable]))
-        ' No fetch starts when the schema cannot be read, and IsQueryExecuting stays False.
+        ' No fetch starts when the schema cannot be read, and IsQueryExecuting stays False. As in
+        ' GetData_Executed, Table is then cleared, since its rows were released above.
         If Me.Columns IsNot Nothing Then
             ' This blocks a second async load until the continuation clears it, and the raise
             ' below lets bound controls disable.
@@ -505,8 +507,11 @@ Public Class DataSource : Inherits ObservableObject
                             Me.GetDataAsyncCommand.RaiseCanExecuteChanged()
                             Try
                                 'The DataTableSelect existing instance (if any) should be disposed BEFORE we claim new memory for a new instance
-                                Me.Table = New DataTableSelect(Tsk.Result)
+                                ' GetResult throws the fetch's own exception, not one wrapping it.
+                                Me.Table = New DataTableSelect(Tsk.GetAwaiter().GetResult())
                             Catch ex As Exception
+                                ' The released rows are not left bound.
+                                Me.Table = Nothing
                                 If TypeOf ex Is OutOfMemoryException Then
                                     ViewModelLocator.DlgService.ShowMessage("System is out of memory. If you're fetching a large set of data, try to filter unnecessary rows/columns by using a Query instead.", True)
                                 Else
@@ -520,6 +525,8 @@ Public Class DataSource : Inherits ObservableObject
                     )
                 End Sub
             )
+        Else
+            Me.Table = Nothing
         End If
     End Sub
 

@@ -68,16 +68,16 @@ Public Class DrawingBaker
     Public Shared Function Bake(dvm As DrawingVM, dr As DataRow, photos As String()) As ReadonlyDrawingVM
         Dim rdvm = New ReadonlyDrawingVM
         rdvm.Size = dvm.Size
+        ' The row's own view is found in a fresh view of the table, which neither the sort nor the
+        ' filter of the table's DefaultView (a sorted grid column, say) can reorder or hide.
+        Dim drv As DataRowView = New DataView(dr.Table).Cast(Of DataRowView)().First(Function(v) v.Row Is dr)
 
         If dvm.FrontChildren IsNot Nothing AndAlso dvm.FrontChildren.Count > 0 Then
             For Each obj In dvm.FrontChildren
                 If TypeOf obj Is Image Then
-                    ' The row is looked up in the table's DefaultView by its Rows index. This
-                    ' matches the intended row only while that view is neither sorted nor
-                    ' filtered.
-                    rdvm.FrontChildren.Add(DirectCast(obj, Image).Bake(dr.Table.DefaultView(dr.Table.Rows.IndexOf(dr)), photos))
+                    rdvm.FrontChildren.Add(DirectCast(obj, Image).Bake(drv, photos))
                 Else
-                    rdvm.FrontChildren.Add(obj.Bake(dr.Table.DefaultView(dr.Table.Rows.IndexOf(dr))))
+                    rdvm.FrontChildren.Add(obj.Bake(drv))
                 End If
             Next
         End If
@@ -85,9 +85,9 @@ Public Class DrawingBaker
         If dvm.BackChildren IsNot Nothing AndAlso dvm.BackChildren.Count > 0 Then
             For Each obj In dvm.BackChildren
                 If TypeOf obj Is Image Then
-                    rdvm.BackChildren.Add(DirectCast(obj, Image).Bake(dr.Table.DefaultView(dr.Table.Rows.IndexOf(dr)), photos))
+                    rdvm.BackChildren.Add(DirectCast(obj, Image).Bake(drv, photos))
                 Else
-                    rdvm.BackChildren.Add(obj.Bake(dr.Table.DefaultView(dr.Table.Rows.IndexOf(dr))))
+                    rdvm.BackChildren.Add(obj.Bake(drv))
                 End If
             Next
         End If

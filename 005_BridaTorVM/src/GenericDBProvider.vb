@@ -132,7 +132,7 @@ Public Class GenericDBProvider
                 Dim dt = ExecuteQuery(provider, conn.ConnectionString, "SELECT * FROM Information_Schema.Tables")
                 ' ExecuteQuery has already reported the error in the status bar.
                 If dt Is Nothing Then Return Nothing
-                Dim arrTables = DataTableColumnAsArray(Of String)(dt, "tableName").Select(Function(x) New Tuple(Of String, Boolean)(x, True))
+                Dim arrTables = DataTableColumnAsArray(Of String)(dt, "TABLE_NAME").Select(Function(x) New Tuple(Of String, Boolean)(x, True))
 
                 Return arrTables.OrderBy(Function(x) x.Item2).ThenBy(Function(x) x.Item1).ToArray
 
@@ -209,16 +209,17 @@ Public Class GenericDBProvider
         Dim bRetVal As Boolean = False
 
         Try
-            ' Key columns are left out of SET and used only in WHERE. With Id as key and columns
-            ' Name and Title, this builds "UPDATE T SET Name = @Name,Title = @Title WHERE Id =
-            ' @Id".
+            ' Key columns are left out of SET and used only in WHERE. Names are bracketed as in the
+            ' select, and parameters are named by column position. With Id as key and columns
+            ' Name and Title, this builds "UPDATE [T] SET [Name] = @p1,[Title] = @p2 WHERE [Id] =
+            ' @p0".
             Dim colsWithoutPK = dataTable.Columns.Cast(Of DataColumn)().Where(Function(c) dataTable.PrimaryKey.Contains(c) = False)
-            Dim colsForSetClause = String.Join(",", colsWithoutPK.Select(Function(c) c.ColumnName))
-            Dim paramList = String.Join(",", colsWithoutPK.Select(Function(c) String.Format("@{0}", c.ColumnName)))
+            Dim colsForSetClause = String.Join(",", colsWithoutPK.Select(Function(c) "[" & c.ColumnName & "]"))
+            Dim paramList = String.Join(",", colsWithoutPK.Select(Function(c) String.Format("@p{0}", c.Ordinal)))
 
 
             Dim sb As New StringBuilder
-            sb.Append("UPDATE " & TableName & " SET ")
+            sb.Append("UPDATE " & String.Join(".", TableName.Split("."c).Select(Function(x) "[" & x.Trim("[]".ToCharArray) & "]")) & " SET ")
 
             ' Both lists come from the same column sequence in the same order, so cols(i) pairs
             ' with params(i).
@@ -234,7 +235,7 @@ Public Class GenericDBProvider
             sbStr &= " WHERE "
 
             For Each column In dataTable.PrimaryKey
-                sbStr &= column.ColumnName & " = " & String.Format("@{0}", column.ColumnName) & " AND "
+                sbStr &= "[" & column.ColumnName & "] = " & String.Format("@p{0}", column.Ordinal) & " AND "
             Next
 
             If sbStr.EndsWith(" AND ") Then
@@ -263,7 +264,7 @@ Public Class GenericDBProvider
                             ' to match the @ placeholders in the SQL.
                             For Each c As DataColumn In dataTable.Columns
                                 Dim newParam = factory.CreateParameter()
-                                newParam.ParameterName = "@" & c.ColumnName
+                                newParam.ParameterName = "@p" & c.Ordinal
                                 newParam.Value = row(c)
                                 cmd.Parameters.Add(newParam)
                             Next

@@ -386,6 +386,8 @@ Public Class Image
             Dim encoder As PngBitmapEncoder = New PngBitmapEncoder()
             encoder.Frames.Add(BitmapFrame.Create(wbm))
             encoder.Save(stream)
+            ' Saving leaves the position at the end; the decoder reads from the start.
+            stream.Position = 0
             bmp.BeginInit()
             ' OnLoad makes EndInit read the whole stream, so the image stays usable after the
             ' Using block disposes it. Freeze makes it read-only and usable from other

@@ -439,7 +439,8 @@ Inherits BridaTor.VM.RectangularObject
     ''' <summary>
     ''' Resolves Text, FontFamilyAsString and FontSize against the row, passing each current value
     ''' with its property name. Text is assigned first through its setter, so an auto-fit uses the
-    ''' copy's font as it was then. A baked FontSize that parses overrides that fitted size.
+    ''' copy's font as it was then. Only a FontSize expression binding that parses overrides that
+    ''' fitted size; without one the copy keeps it.
     ''' </summary>
     Public Overrides Function Bake(ByVal drv As System.Data.DataRowView) As DrawingObject
         Dim d As DrawingObject = MyBase.Bake(drv)
@@ -447,9 +448,9 @@ Inherits BridaTor.VM.RectangularObject
             .Text = BakeInternal("Text", Text, drv.ToDictionary)
             .FontFamilyAsString = BakeInternal("FontFamilyAsString", FontFamilyAsString, drv.ToDictionary)
             Dim val As Double
-            ' Parsed with the current culture. If parsing fails, the copy keeps the FontSize it
-            ' got from the base bake.
-            If Double.TryParse(BakeInternal("FontSize", FontSize.ToString, drv.ToDictionary), val) Then .FontSize = val
+            ' Parsed with the current culture. Without a binding, or if parsing fails, the copy keeps
+            ' the FontSize it got from the base bake or the auto-fit.
+            If ExpressionBindings.ContainsKey("FontSize") AndAlso Double.TryParse(BakeInternal("FontSize", FontSize.ToString, drv.ToDictionary), val) Then .FontSize = val
         End With
         Return d
     End Function
@@ -460,7 +461,7 @@ Inherits BridaTor.VM.RectangularObject
             .Text = BakeInternal("Text", Text, values)
             .FontFamilyAsString = BakeInternal("FontFamilyAsString", FontFamilyAsString, values)
             Dim val As Double
-            If Double.TryParse(BakeInternal("FontSize", FontSize.ToString, values), val) Then .FontSize = val
+            If ExpressionBindings.ContainsKey("FontSize") AndAlso Double.TryParse(BakeInternal("FontSize", FontSize.ToString, values), val) Then .FontSize = val
         End With
         Return d
     End Function

@@ -21,15 +21,17 @@ Public Class Layer
             Return mChildren
         End Get
         Set(ByVal value As ObservableCollection(Of VM.DrawingObject))
-            ' The CollectionChanged handler from New stays on the collection created with the
-            ' layer. A collection assigned here gets no handler and raises no notification; its
-            ' objects (those of an opened or restored drawing) learn their layer here.
+            ' A collection assigned here (that of an opened or restored drawing) gets the same
+            ' CollectionChanged handler as the one created with the layer, and its objects learn
+            ' their layer here.
             mChildren = value
             If value IsNot Nothing Then
                 For Each d As VM.DrawingObject In value
                     d._Layer = Me
                 Next d
+                AddHandler value.CollectionChanged, Sub(sender, e) RaisePropertyChanged("Children")
             End If
+            RaisePropertyChanged("Children")
         End Set
     End Property
     Private mChildren As ObservableCollection(Of VM.DrawingObject) = New ObservableCollection(Of VM.DrawingObject)

@@ -47,21 +47,42 @@ Public Class LivePrintVM
         ContentId = ToolContentId
     End Sub
 
+    Protected Overrides Sub OnDrawingChanging()
+        MyBase.OnDrawingChanging()
+
+        ' The drawing that is left, its data source and its table stop driving this pane.
+        If _Drawing IsNot Nothing Then
+            RemoveHandler _Drawing.PropertyChanged, AddressOf Drawing_PropertyChanged
+            If _Drawing.DataSource IsNot Nothing Then
+                RemoveHandler _Drawing.DataSource.PropertyChanged, AddressOf DataSource_PropertyChanged
+                If _Drawing.DataSource.Table IsNot Nothing Then RemoveHandler _Drawing.DataSource.Table.PropertyChanged, AddressOf DataTableSelect_PropertyChanged
+            End If
+        End If
+    End Sub
+
     Protected Overrides Sub OnDrawingChanged(value As DrawingVM)
         MyBase.OnDrawingChanged(value)
 
         ' The table is hooked only after the drawing and then its data source raise
         ' PropertyChanged. This means a data source or table assigned later is also reached.
         If value IsNot Nothing Then
-            AddHandler value.PropertyChanged, Sub(sender2, e2)
-                                                  If value.DataSource IsNot Nothing Then
-                                                      AddHandler value.DataSource.PropertyChanged, Sub(sender, e)
-                                                                                                       If value.DataSource.Table IsNot Nothing Then
-                                                                                                           AddHandler value.DataSource.Table.PropertyChanged, AddressOf DataTableSelect_PropertyChanged
-                                                                                                       End If
-                                                                                                   End Sub
-                                                  End If
-                                              End Sub
+            AddHandler value.PropertyChanged, AddressOf Drawing_PropertyChanged
+        End If
+    End Sub
+
+    ' Each handler is removed before it is added, so a data source or table that raises many
+    ' changes is hooked once.
+    Private Sub Drawing_PropertyChanged(sender2 As Object, e2 As System.ComponentModel.PropertyChangedEventArgs)
+        If _Drawing?.DataSource IsNot Nothing Then
+            RemoveHandler _Drawing.DataSource.PropertyChanged, AddressOf DataSource_PropertyChanged
+            AddHandler _Drawing.DataSource.PropertyChanged, AddressOf DataSource_PropertyChanged
+        End If
+    End Sub
+
+    Private Sub DataSource_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If _Drawing?.DataSource?.Table IsNot Nothing Then
+            RemoveHandler _Drawing.DataSource.Table.PropertyChanged, AddressOf DataTableSelect_PropertyChanged
+            AddHandler _Drawing.DataSource.Table.PropertyChanged, AddressOf DataTableSelect_PropertyChanged
         End If
     End Sub
 
@@ -122,10 +143,11 @@ Public Class LivePrintVM
                         End If
                         Dim validValues As String() = m.Groups("val").Captures.Cast(Of Capture).Select(Function(c) c.Value).ToArray()
 
-                        ' Non-photo keys are shortened to the part before the colon, so this
-                        ' repeats the duplicate check on the short name. Two variables "size:S,M"
-                        ' and "size:L" yield one entry, and the first one seen wins.
-                        If Not _LiveData.Any(Function(d) d.Key = varName) Then
+                        ' Non-photo keys are shortened to the part before the colon, and photo keys
+                        ' lose their "sys:" prefix, so this repeats the duplicate check on the key
+                        ' as stored. Two variables "size:S,M" and "size:L" yield one entry, and the
+                        ' first one seen wins; so do two uses of "sys:PHOTO(1)".
+                        If Not _LiveData.Any(Function(d) d.Key = varName.Replace("sys:", "")) Then
                             If varName.StartsWith("sys:PHOTO") Then
                                 ekv = New EditableKeyValue(varName.Replace("sys:", ""), Nothing)
 

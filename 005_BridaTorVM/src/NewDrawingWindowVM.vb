@@ -79,9 +79,9 @@ Public Class NewDrawingWindowVM
         If sName <> "" Then
             Dim t As dsTemplates.TemplateRow = Me._Templates.AddTemplateRow(sName, 0.5, 0.5, 1.0, 1.0, 3.75, 3.0,
                                                                             3, 2, False, 8.5, 11, "")
-            ' Assumes DefaultView keeps the order of Rows, with no sort or filter, so the Rows
-            ' index points at the new row.
-            Me.SelectedTemplate = Me._Templates.DefaultView(Me._Templates.Rows.IndexOf(t))
+            ' The new row's own view in DefaultView, wherever a sort puts it and whatever deleted
+            ' rows the table still holds.
+            Me.SelectedTemplate = Me._Templates.DefaultView.Cast(Of DataRowView)().FirstOrDefault(Function(v) v.Row Is t)
             Me.RaisePropertyChanged("Templates")
             SaveCommand.RaiseCanExecuteChanged()
         End If
@@ -107,7 +107,7 @@ Public Class NewDrawingWindowVM
             If e.Row Is Me._SelectedTemplate.Row Then
                 Me.SelectedTemplate = Nothing
                 Me.RaisePropertyChanged("SelectedTemplate")
-                Me.SelectedTemplate = Me._Templates.DefaultView(Me._Templates.Rows.IndexOf(e.Row))
+                Me.SelectedTemplate = Me._Templates.DefaultView.Cast(Of DataRowView)().FirstOrDefault(Function(v) v.Row Is e.Row)
                 Me.RaisePropertyChanged("SelectedTemplate")
                 SaveCommand.RaiseCanExecuteChanged()
             End If

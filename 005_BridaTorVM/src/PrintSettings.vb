@@ -98,10 +98,11 @@ Public Class PrintSettings
         End Set
     End Property
     Public Sub DrawingSizeChangeHandler(ByVal s As Object, ByVal e As PropertyChangedEventArgs)
-        ' Only the badge's width and height affect spacing.
+        ' Only the badge's width and height affect spacing, and the positions that use them.
         If e.PropertyName = "Width" OrElse e.PropertyName = "Height" Then
             RaisePropertyChanged("SpacingH")
             RaisePropertyChanged("SpacingV")
+            RaisePropertyChanged("Items")
         End If
     End Sub
 
@@ -198,6 +199,7 @@ Public Class PrintSettings
                 RaisePropertyChanged("PageHeight")
                 RaisePropertyChanged("SpacingH")
                 RaisePropertyChanged("SpacingV")
+                RaisePropertyChanged("Items")
             End If
         End Set
     End Property

@@ -157,7 +157,8 @@ Public Class SQLiteDBProvider
     ''' <summary>
     ''' Writes back only rows in the Modified state; added and deleted rows are ignored. The result
     ''' comes from the last modified row executed, and any exception makes it False. Rows already
-    ''' written stay written, since there is no transaction.
+    ''' written stay written, since there is no transaction. The failure's message goes to the
+    ''' status bar.
     ''' </summary>
     Public Overrides Function ExecuteUpdate(provider As String, connString As String, dataTable As DataTable, TableName As String) As Boolean
         ' Without key columns no WHERE clause can single out a row.
@@ -170,12 +171,13 @@ Public Class SQLiteDBProvider
         Dim hasRecs As Boolean = False
 
         Try
-            ' Key columns are left out of SET and used only in WHERE. With key Id and columns Name
-            ' and Title, this builds "UPDATE T SET Name = @Name,Title = @Title WHERE Id = @Id".
-            Dim colList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) c.ColumnName))
-            Dim parmList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) $"@{c.ColumnName}"))
+            ' Key columns are left out of SET and used only in WHERE. Names are bracketed as in the
+            ' select, and parameters are named by column position. With key Id and columns Name
+            ' and Title, this builds "UPDATE [T] SET [Name] = @p1,[Title] = @p2 WHERE [Id] = @p0".
+            Dim colList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) $"[{c.ColumnName}]"))
+            Dim parmList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) $"@p{c.Ordinal}"))
             Dim strQuery As New Text.StringBuilder
-            strQuery.Append($"UPDATE {TableName} SET ")
+            strQuery.Append($"UPDATE {String.Join(".", TableName.Split("."c).Select(Function(x) $"[{x.Trim("[]".ToCharArray())}]"))} SET ")
             Dim cols = colList.Split(","c)
             Dim parms = parmList.Split(","c)
             For c = 0 To cols.Length - 1
@@ -184,7 +186,7 @@ Public Class SQLiteDBProvider
             Dim sql = strQuery.ToString.TrimEnd(","c)
             sql &= " WHERE "
             For Each c As DataColumn In dataTable.PrimaryKey
-                sql &= $"{c.ColumnName} = @{c.ColumnName} AND "
+                sql &= $"[{c.ColumnName}] = @p{c.Ordinal} AND "
             Next
             ' Drops the trailing " AND ", which is 5 characters.
             If sql.EndsWith(" AND ") Then
@@ -196,20 +198,23 @@ Public Class SQLiteDBProvider
                 connection.Open()
 
                 command = New SQLiteCommand(sql, connection)
-                For Each row As DataRow In dataTable.Rows
-                    If row.RowState = DataRowState.Modified Then
-                        ' One command is reused, so its parameters are rebuilt for every row and
-                        ' cover key and non-key columns alike.
-                        command.Parameters.Clear()
-                        For Each c As DataColumn In dataTable.Columns
-                            command.Parameters.AddWithValue($"@{c.ColumnName}", row(c))
-                        Next
-                        hasRecs = (command.ExecuteNonQuery() > 0)
-                    End If
-                Next
+                Using command
+                    For Each row As DataRow In dataTable.Rows
+                        If row.RowState = DataRowState.Modified Then
+                            ' One command is reused, so its parameters are rebuilt for every row and
+                            ' cover key and non-key columns alike.
+                            command.Parameters.Clear()
+                            For Each c As DataColumn In dataTable.Columns
+                                command.Parameters.AddWithValue($"@p{c.Ordinal}", row(c))
+                            Next
+                            hasRecs = (command.ExecuteNonQuery() > 0)
+                        End If
+                    Next
+                End Using
 
             End Using
         Catch e As Exception
+            ViewModelLocator.Main.NotifyStatusUpdate(e.Message, 0, StatusIcon.Error)
             hasRecs = False
         End Try
 

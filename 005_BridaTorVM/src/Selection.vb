@@ -227,14 +227,12 @@ Public Class Selection
                 DObj.Size.Width = Value
                 DObj.RaisePropertyChanged("Size")
                 If TypeOf DObj Is Label AndAlso CType(DObj, Label).AutoFontSize Then
-                    ' The text fitted is the selection-level text read from the first selected
-                    ' object, not each label's own text. It is DesignerText when that object
-                    ' follows its designer text, otherwise Text. Every auto-sized label in the
-                    ' selection is fitted to that one string. If the first selected object is
-                    ' not a label, or the string is Nothing or empty, no font size is
-                    ' recomputed.
-                    If Not String.IsNullOrEmpty(If(SameAsDesignerText, DesignerText, Text)) Then
-                        CType(DObj, Label).ComputeAutoFontSize(If(SameAsDesignerText, DesignerText, Text))
+                    ' Each auto-sized label is fitted to its own shown text: DesignerText when it
+                    ' follows its designer text, otherwise Text. If that string is Nothing or
+                    ' empty, no font size is recomputed.
+                    Dim lbl As Label = CType(DObj, Label)
+                    If Not String.IsNullOrEmpty(If(lbl.SameAsDesignerText, lbl.DesignerText, lbl.Text)) Then
+                        lbl.ComputeAutoFontSize(If(lbl.SameAsDesignerText, lbl.DesignerText, lbl.Text))
                     End If
                 End If
             Next DObj
@@ -254,11 +252,12 @@ Public Class Selection
             For Each DObj As DrawingObject In CurrentSelection
                 DObj.Size.Height = Value
                 DObj.RaisePropertyChanged("Size")
-                ' Same rule as Width: auto-sized labels are refitted to the first selected
-                ' object's text after the new height is stored.
+                ' Same rule as Width: auto-sized labels are refitted to their own text after the
+                ' new height is stored.
                 If TypeOf DObj Is Label AndAlso CType(DObj, Label).AutoFontSize Then
-                    If Not String.IsNullOrEmpty(If(SameAsDesignerText, DesignerText, Text)) Then
-                        CType(DObj, Label).ComputeAutoFontSize(If(SameAsDesignerText, DesignerText, Text))
+                    Dim lbl As Label = CType(DObj, Label)
+                    If Not String.IsNullOrEmpty(If(lbl.SameAsDesignerText, lbl.DesignerText, lbl.Text)) Then
+                        lbl.ComputeAutoFontSize(If(lbl.SameAsDesignerText, lbl.DesignerText, lbl.Text))
                     End If
                 End If
             Next DObj
@@ -1152,7 +1151,8 @@ Public Class Selection
     End Sub
     Private Sub ClearInternal()
         For Each DObj As DrawingObject In CurrentSelection
-            If Not IsLocked Then DObj.IsSelected = False
+            ' Each object's own lock decides whether it stays selected.
+            If Not DObj.IsLocked Then DObj.IsSelected = False
         Next DObj
     End Sub
     ''' <summary>

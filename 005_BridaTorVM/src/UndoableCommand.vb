@@ -35,7 +35,8 @@ Public Class UndoableCommand
     ''' Defines whether the command can be undone or not
     ''' </summary>
     Public Function CanUnexecute(parameter As Object) As Boolean
-        ' The parameter is ignored. Only the four-argument constructor supplies an undo guard.
-        Return _CanUndo()
+        ' The parameter is ignored. Only the four-argument constructor supplies an undo guard;
+        ' without one, undo is allowed.
+        Return _CanUndo Is Nothing OrElse _CanUndo()
     End Function
 End Class

@@ -30,11 +30,12 @@ Public Class XPB1Importer
                 'Drawing Size
                 Dim xSize As XAttribute = xml.Attribute("Size")
                 If xSize IsNot Nothing Then
-                    ' Width and height must be unsigned decimals. If the text does not match,
+                    ' Width and height must be unsigned decimals with a decimal point, read the
+                    ' same whatever the culture. If the text does not match,
                     ' the group values are empty, Double.Parse throws, and the import fails.
                     Dim size As Match = Regex.Match(xSize.Value, "{Width=(?<W>((\d*(\.\d+)?)|\d+)), Height=(?<H>((\d*(\.\d+)?)|\d+))}", RegexOptions.ExplicitCapture)
-                    retVal.Size.Width = Double.Parse(size.Groups("W").Value)
-                    retVal.Size.Height = Double.Parse(size.Groups("H").Value)
+                    retVal.Size.Width = Double.Parse(size.Groups("W").Value, Globalization.CultureInfo.InvariantCulture)
+                    retVal.Size.Height = Double.Parse(size.Groups("H").Value, Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 'Batch Parameters
@@ -66,10 +67,10 @@ Public Class XPB1Importer
                         Dim paperSize As Match = Regex.Match(xPaperSize.Value, "{Width=(?<W>((\d*(\.\d+)?)|\d+)), Height=(?<H>((\d*(\.\d+)?)|\d+))}", RegexOptions.ExplicitCapture)
 
                         If paperSize.Groups("W") IsNot Nothing Then
-                            retVal.PrintSettings.PageWidth = Double.Parse(paperSize.Groups("W").Value)
+                            retVal.PrintSettings.PageWidth = Double.Parse(paperSize.Groups("W").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                         If paperSize.Groups("H") IsNot Nothing Then
-                            retVal.PrintSettings.PageHeight = Double.Parse(paperSize.Groups("H").Value)
+                            retVal.PrintSettings.PageHeight = Double.Parse(paperSize.Groups("H").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                     End If
 
@@ -82,16 +83,16 @@ Public Class XPB1Importer
                         Dim paperMargins As Match = Regex.Match(xPaperMargins.Value, "\[Margins Left=(?<L>\d+) Right=(?<R>\d+) Top=(?<T>\d+) Bottom=(?<B>\d+)]", RegexOptions.ExplicitCapture)
 
                         If paperMargins.Groups("L") IsNot Nothing Then
-                            retVal.PrintSettings.LeftMargin = Double.Parse(paperMargins.Groups("L").Value)
+                            retVal.PrintSettings.LeftMargin = Double.Parse(paperMargins.Groups("L").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                         If paperMargins.Groups("R") IsNot Nothing Then
-                            retVal.PrintSettings.RightMargin = Double.Parse(paperMargins.Groups("R").Value)
+                            retVal.PrintSettings.RightMargin = Double.Parse(paperMargins.Groups("R").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                         If paperMargins.Groups("T") IsNot Nothing Then
-                            retVal.PrintSettings.TopMargin = Double.Parse(paperMargins.Groups("T").Value)
+                            retVal.PrintSettings.TopMargin = Double.Parse(paperMargins.Groups("T").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                         If paperMargins.Groups("B") IsNot Nothing Then
-                            retVal.PrintSettings.BottomMargin = Double.Parse(paperMargins.Groups("B").Value)
+                            retVal.PrintSettings.BottomMargin = Double.Parse(paperMargins.Groups("B").Value, Globalization.CultureInfo.InvariantCulture)
                         End If
                     End If
 
@@ -187,7 +188,8 @@ Public Class XPB1Importer
                     lbl.Text = xml.Element("Text").Value
                     lbl.DesignerText = xml.Element("DesignerText").Value
                     DeserializeFont(xml.Element("SFont").Value, lbl)
-                    If xml.Element("SBackColor").Value IsNot Nothing Then
+                    ' A label without SBackColor has no background.
+                    If xml.Element("SBackColor") IsNot Nothing Then
                         lbl.Fill = ToSolidColorBrush(Integer.Parse(xml.Element("SBackColor").Value))
                     Else
                         lbl.Fill = Nothing
@@ -409,13 +411,13 @@ Public Class XPB1Importer
             ' "R" means regular, so only family and size are applied.
             If m.Groups.Count < 4 OrElse m.Groups(3).Value = "R" Then
                 lbl.FontFamily = CType(New FontFamilyConverter().ConvertFromString(m.Groups("Font").Value), FontFamily)
-                lbl.FontSize = Single.Parse(m.Groups("Size").Value)
+                lbl.FontSize = Single.Parse(m.Groups("Size").Value, Globalization.CultureInfo.InvariantCulture)
             Else
                 'convert m.Groups(3).Value to style
                 Dim fs As Integer = If(m.Groups(3).Value.IndexOf("B") < 0, 0, 1) Or If(m.Groups(3).Value.IndexOf("I") >= 0, 2, 0) Or If(m.Groups(3).Value.IndexOf("U") >= 0, 4, 0)
 
                 lbl.FontFamily = CType(New FontFamilyConverter().ConvertFromString(m.Groups("Font").Value), FontFamily)
-                lbl.FontSize = Single.Parse(m.Groups("Size").Value)
+                lbl.FontSize = Single.Parse(m.Groups("Size").Value, Globalization.CultureInfo.InvariantCulture)
                 If (fs And 1) = 1 Then
                     lbl.FontWeight = FontWeights.Bold
                 End If
@@ -460,10 +462,10 @@ Public Class XPB1Importer
 
         'Set Size and Location Variables if d is RectangularObject
         If TypeOf d Is RectangularObject Then
-            d.Location.X = Double.Parse(xml.Element("Left").Value)
-            d.Location.Y = Double.Parse(xml.Element("Top").Value)
-            d.Size.Width = Double.Parse(xml.Element("Width").Value)
-            d.Size.Height = Double.Parse(xml.Element("Height").Value)
+            d.Location.X = Double.Parse(xml.Element("Left").Value, Globalization.CultureInfo.InvariantCulture)
+            d.Location.Y = Double.Parse(xml.Element("Top").Value, Globalization.CultureInfo.InvariantCulture)
+            d.Size.Width = Double.Parse(xml.Element("Width").Value, Globalization.CultureInfo.InvariantCulture)
+            d.Size.Height = Double.Parse(xml.Element("Height").Value, Globalization.CultureInfo.InvariantCulture)
 
             'set rotation
             CType(CObj(d), RectangularObject).Rotation = Integer.Parse(xml.Element("Rotation").Value)

@@ -87,6 +87,15 @@ Public Class SQLiteDBProviderTests
         Assert.Equal(2, ds.Table.Rows.Count)
         Assert.Equal({"Id", "Name", "Title"}, ds.ColumnNames)
     End Sub
+
+    ' Picking a table starts an async load, which first releases the rows on show: a table whose
+    ' schema cannot be read must not leave those released rows bound.
+    <Fact>
+    Public Sub UnreadableTableLeavesNoReleasedRowsBound()
+        Dim ds As New DataSource With {.SelectedProvider = "System.Data.SQLite", .ConnectionString = _ConnString}
+        ds.SelectedTable = "NoSuchTable"
+        Assert.Null(ds.Table)
+    End Sub
 End Class
 
 <Collection("Main status")>

@@ -45,6 +45,21 @@ Public Class TemplatesTests
         End Try
     End Sub
 
+    ' The window's list may be sorted: editing the selected template must keep that template
+    ' selected.
+    <Fact>
+    Public Sub EditedTemplateStaysSelectedInASortedList()
+        Dim vm As New NewDrawingWindowVM()
+        vm.Templates.AddTemplateRow("A", 0, 0, 0, 0, 1, 1, 1, 1, False, 1, 1, "")
+        vm.Templates.AddTemplateRow("B", 0, 0, 0, 0, 1, 1, 1, 1, False, 1, 1, "")
+        vm.Templates.DefaultView.Sort = "Name DESC"
+        Dim a = vm.Templates.DefaultView.Cast(Of DataRowView)().Single(Function(v) CStr(v("Name")) = "A")
+        vm.SelectedTemplate = a
+
+        CType(a.Row, dsTemplates.TemplateRow).Rows = 4
+        Assert.Same(a.Row, vm.SelectedTemplate.Row)
+    End Sub
+
     <Fact>
     Public Sub RaisesTemplateRowChanged()
         Dim t As New dsTemplates.TemplateDataTable
@@ -128,5 +143,16 @@ Public Class UndoHistoryTests
         Assert.False(history.CanRedo)
         Assert.Throws(Of IndexOutOfRangeException)(Sub() history.CurrentIndex = 3)
         Assert.Throws(Of IndexOutOfRangeException)(Sub() history.CurrentIndex = -2)
+    End Sub
+
+    ' A command made without an undo guard can always be undone.
+    <Fact>
+    Public Sub CommandWithoutUndoGuardCanBeUndone()
+        Dim undone As Boolean
+        Dim command As New UndoableCommand(Sub()
+                                           End Sub, Sub() undone = True)
+        Assert.True(command.CanUnexecute(Nothing))
+        command.Unexecute(Nothing)
+        Assert.True(undone)
     End Sub
 End Class

@@ -8,8 +8,8 @@ Imports Xunit
 ''' </summary>
 Public Class DrawingCoreTests
 
-    ' PrintSettings spaces the cards by the drawing's size: changing the size in place must
-    ' reach it, and a size it no longer holds must not.
+    ' PrintSettings spaces and places the cards by the drawing's size and the page: changing the
+    ' size in place or turning the page must reach them, and a size it no longer holds must not.
     <Fact>
     Public Sub PageSpacingFollowsTheCardSizeInPlace()
         Dim size As New SizeClass(100, 50)
@@ -19,7 +19,7 @@ Public Class DrawingCoreTests
 
         size.Width = 120
         size.Height = 100
-        Assert.Equal({"SpacingH", "SpacingV", "SpacingH", "SpacingV"}, raised)
+        Assert.Equal({"SpacingH", "SpacingV", "Items", "SpacingH", "SpacingV", "Items"}, raised)
         Assert.Equal(70.0F, ps.SpacingH)
         Assert.Equal(100.0F, ps.SpacingV)
 
@@ -28,6 +28,9 @@ Public Class DrawingCoreTests
         size.Width = 10
         Assert.Empty(raised)
         Assert.Equal(100.0F, ps.SpacingH)
+
+        ps.IsLandscape = True
+        Assert.Contains("Items", raised)
     End Sub
 
     ' The Clone command gives the new drawing a copy of the history: undoing in one and
