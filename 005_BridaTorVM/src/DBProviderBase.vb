@@ -47,4 +47,12 @@ Public MustInherit Class DBProviderBase
         Return dt.Rows.Cast(Of DataRow).Select(Function(r) String.Join(".", colNames.Select(Function(c) If(r.IsNull(c), "", r(c).ToString())).Where(Function(s) s <> ""))).ToArray()
     End Function
 
+    ''' <summary>
+    ''' Brackets each "."-separated part of a table name, keeping brackets already there: "dbo.My
+    ''' Table" and "[dbo].My Table" both give "[dbo].[My Table]".
+    ''' </summary>
+    Protected Shared Function BracketedName(name As String) As String
+        Return String.Join(".", name.Split("."c).Select(Function(x) "[" & x.Trim("[]".ToCharArray()) & "]"))
+    End Function
+
 End Class

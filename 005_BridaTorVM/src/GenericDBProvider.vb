@@ -25,7 +25,7 @@ Public Class GenericDBProvider
                         ' bracketed, so "dbo.Badges" becomes "SELECT * FROM [dbo].[Badges]".
                         ' Existing brackets are trimmed first, so "[dbo].[Badges]" gives the same
                         ' result.
-                        query = "SELECT * FROM " & String.Join(".", query.Split("."c).Select(Function(x) "[" & x.Trim("[]".ToCharArray) & "]"))
+                        query = "SELECT * FROM " & BracketedName(query)
                     End If
 
                     cmd.CommandText = query.Trim()
@@ -164,7 +164,7 @@ Public Class GenericDBProvider
 
                 Using cmd As DbCommand = factory.CreateCommand()
                     If (Not query.ToUpper.Contains("SELECT ")) Then
-                        query = "SELECT * FROM " & String.Join(".", query.Split("."c).Select(Function(x) "[" & x.Trim("[]".ToCharArray) & "]"))
+                        query = "SELECT * FROM " & BracketedName(query)
                     End If
 
                     cmd.CommandText = query.Trim()
@@ -219,7 +219,7 @@ Public Class GenericDBProvider
 
 
             Dim sb As New StringBuilder
-            sb.Append("UPDATE " & String.Join(".", TableName.Split("."c).Select(Function(x) "[" & x.Trim("[]".ToCharArray) & "]")) & " SET ")
+            sb.Append("UPDATE " & BracketedName(TableName) & " SET ")
 
             ' Both lists come from the same column sequence in the same order, so cols(i) pairs
             ' with params(i).

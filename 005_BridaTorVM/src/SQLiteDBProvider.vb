@@ -31,7 +31,7 @@ Public Class SQLiteDBProvider
                     ' part is stripped of brackets and re-bracketed, so "main.Badges" becomes
                     ' "SELECT * FROM [main].[Badges]".
                     If query.ToUpper.StartsWith("SELECT ") = False Then
-                        query = "SELECT * FROM " & String.Join(".", query.Split("."c).Select(Function(x) $"[{x.Trim("[]".ToCharArray())}]"))
+                        query = "SELECT * FROM " & BracketedName(query)
                     End If
 
                     cmd.CommandText = query.Trim()
@@ -78,7 +78,7 @@ Public Class SQLiteDBProvider
 
                 Using cmd = New SQLiteCommand()
                     If query.ToUpper.StartsWith("SELECT ") = False Then
-                        query = "SELECT * FROM " & String.Join(".", query.Split("."c).Select(Function(str) $"[{str.Trim("[]".ToCharArray())}]"))
+                        query = "SELECT * FROM " & BracketedName(query)
                     End If
 
                     cmd.CommandText = query.Trim()
@@ -114,7 +114,7 @@ Public Class SQLiteDBProvider
 
                 Using cmd = New SQLiteCommand()
                     If query.ToUpper.StartsWith("SELECT ") = False Then
-                        query = "SELECT * FROM " & String.Join(".", query.Split("."c).Select(Function(x) $"[{x.Trim("[]".ToCharArray())}]"))
+                        query = "SELECT * FROM " & BracketedName(query)
                     End If
 
                     cmd.CommandText = query.Trim()
@@ -177,7 +177,7 @@ Public Class SQLiteDBProvider
             Dim colList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) $"[{c.ColumnName}]"))
             Dim parmList As String = String.Join(",", dataTable.Columns.Cast(Of DataColumn).Where(Function(c) dataTable.PrimaryKey.Contains(c) = False).Select(Function(c) $"@p{c.Ordinal}"))
             Dim strQuery As New Text.StringBuilder
-            strQuery.Append($"UPDATE {String.Join(".", TableName.Split("."c).Select(Function(x) $"[{x.Trim("[]".ToCharArray())}]"))} SET ")
+            strQuery.Append($"UPDATE {BracketedName(TableName)} SET ")
             Dim cols = colList.Split(","c)
             Dim parms = parmList.Split(","c)
             For c = 0 To cols.Length - 1
