@@ -180,8 +180,7 @@ Public Class AssetsLibraryVM
     ''' </summary>
     Private Sub CopyToDrawing_Executed(asset As AssetItem)
         If _Drawing IsNot Nothing AndAlso asset IsNot Nothing AndAlso Not asset.IsFolder Then
-            Dim assetContent As String = asset.Content
-            Clipboard.SetData("XPBSelection", assetContent)
+            Clipboard.SetData("XPBSelection", asset.Content)
             _Drawing.PasteCommand.Execute(Nothing)
         End If
     End Sub
@@ -225,10 +224,10 @@ Public Class AssetsLibraryVM
         Dim assetFilePath As String = Path.Combine(CurrentFolder, assetName & ".dat")
         ' If the name is taken, numbered suffixes are tried from 1 up and the first free one is
         ' used, e.g. "Logo_Top_1.dat", then "Logo_Top_2.dat".
-        Dim i2 = 1
+        Dim suffix = 1
         While File.Exists(assetFilePath)
-            assetFilePath = Path.Combine(CurrentFolder, assetName & "_" & i2 & ".dat")
-            i2 += 1
+            assetFilePath = Path.Combine(CurrentFolder, assetName & "_" & suffix & ".dat")
+            suffix += 1
         End While
         Try
             Dim xm As XElement = XElement.Parse(DrawingSerializer.ExportToXML(DObjs.ToList))

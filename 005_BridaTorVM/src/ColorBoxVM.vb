@@ -30,10 +30,10 @@ Public Class ColorBoxVM
         End If
     End Sub
 
-    Private Sub UpdateColorBox(ByVal sender As Object, ByVal prop As PropertyChangedEventArgs)
+    Private Sub UpdateColorBox(ByVal sender As Object, ByVal e As PropertyChangedEventArgs)
         ' Every pane property is derived from the selection, so all of them are raised when it
         ' changes.
-        If prop.PropertyName = "Selection" Then
+        If e.PropertyName = "Selection" Then
             RaisePropertyChanged("EntireColorPaneVisibility")
             RaisePropertyChanged("FillHeader")
             RaisePropertyChanged("BorderHeader")

@@ -1,6 +1,5 @@
 Imports System.Data.Common
 Imports BridaTor.Common
-Imports BridaTor.UTIL
 Imports System.Xml.Serialization
 Imports GalaSoft.MvvmLight.Command
 Imports System.ComponentModel

@@ -74,13 +74,11 @@ Public Class DataTableSelect
     End Sub
 
     Public Sub Add(ByVal row As DataRowSelect)
-        Dim dataRow As DataRow = CType(row, DataRow)
-        Me.Rows.Add(dataRow)
+        Me.Rows.Add(row)
     End Sub
 
     Public Sub Remove(ByVal row As DataRowSelect)
-        Dim dataRow As DataRow = CType(row, DataRow)
-        Me.Rows.Remove(dataRow)
+        Me.Rows.Remove(row)
     End Sub
 
     ''' <summary>

@@ -27,12 +27,12 @@ Public Class DelimitedFileDBProvider
         ' in the path and the file check fails.
         If connString.StartsWith("data source=") Then connString = connString.Remove(0, 12)
         If Not String.IsNullOrEmpty(connString) AndAlso IO.File.Exists(connString) Then
-            Dim delimeter As Char
+            Dim delimiter As Char
             ' Any provider name other than "CSV File" is read as tab-delimited.
             If provider = "CSV File" Then
-                delimeter = ","c
+                delimiter = ","c
             Else
-                delimeter = vbTab(0)
+                delimiter = vbTab(0)
             End If
             Dim HasHeaders As Boolean
             If Not TextFileHasHeaders.HasValue Then
@@ -43,7 +43,7 @@ Public Class DelimitedFileDBProvider
             End If
             Try
                 Using p = New GenericParserAdapter(connString)
-                    p.ColumnDelimiter = delimeter
+                    p.ColumnDelimiter = delimiter
                     p.FirstRowHasHeader = HasHeaders
                     p.TextFieldType = FieldType.Delimited
                     Dim dt As DataTable = p.GetDataTable()
@@ -75,11 +75,11 @@ Public Class DelimitedFileDBProvider
         Try
             If connString.StartsWith("data source=") Then connString = connString.Remove(0, 12)
             If Not String.IsNullOrEmpty(connString) AndAlso IO.File.Exists(connString) Then
-                Dim delimeter As Char
+                Dim delimiter As Char
                 If provider = "CSV File" Then
-                    delimeter = ","c
+                    delimiter = ","c
                 Else
-                    delimeter = vbTab(0)
+                    delimiter = vbTab(0)
                 End If
                 Dim HasHeaders As Boolean
                 If Not _TextFileHasHeaders.HasValue Then
@@ -88,18 +88,18 @@ Public Class DelimitedFileDBProvider
                 Else
                     HasHeaders = _TextFileHasHeaders.Value
                 End If
-                Dim _Schema As New dsImport.QuerySchemaDataTable
+                Dim schema As New dsImport.QuerySchemaDataTable
                 Using p = New GenericParserAdapter(connString)
-                    p.ColumnDelimiter = delimeter
+                    p.ColumnDelimiter = delimiter
                     p.FirstRowHasHeader = HasHeaders
                     p.TextFieldType = FieldType.Delimited
-                    If Not _Schema Is Nothing Then _Schema.Dispose()
-                    _Schema = New dsImport.QuerySchemaDataTable
+                    If Not schema Is Nothing Then schema.Dispose()
+                    schema = New dsImport.QuerySchemaDataTable
                     ' Columns come from the first record read and are all typed System.String. An
                     ' empty file shows a message and returns an empty schema, not Nothing.
                     If p.Read() Then
                         For I = 0 To p.ColumnCount - 1
-                            _Schema.AddQuerySchemaRow(p.GetColumnName(I), "System.String", 0, True, False)
+                            schema.AddQuerySchemaRow(p.GetColumnName(I), "System.String", 0, True, False)
                         Next
                     Else
                         ViewModelLocator.DlgService.ShowMessage("Error occurred while reading the file.", True)
@@ -107,7 +107,7 @@ Public Class DelimitedFileDBProvider
                     p.Close()
                 End Using
                 ViewModelLocator.Main.NotifyStatusDefault()
-                Return _Schema
+                Return schema
             Else
                 ViewModelLocator.Main.NotifyStatusUpdate("Specified file name is incorrect or file does not exist.", 0, StatusIcon.Error)
                 Return Nothing
@@ -122,11 +122,11 @@ Public Class DelimitedFileDBProvider
         Try
             If connString.StartsWith("data source=") Then connString = connString.Remove(0, 12)
             If Not String.IsNullOrEmpty(connString) AndAlso IO.File.Exists(connString) Then
-                Dim delimeter As Char
+                Dim delimiter As Char
                 If provider = "CSV File" Then
-                    delimeter = ","c
+                    delimiter = ","c
                 Else
-                    delimeter = vbTab(0)
+                    delimiter = vbTab(0)
                 End If
                 Dim HasHeaders As Boolean
                 If Not _TextFileHasHeaders.HasValue Then
@@ -140,7 +140,7 @@ Public Class DelimitedFileDBProvider
                 Using w = New StreamWriter(connString)
                     ' The delimiter is set explicitly so the culture's list separator is not used.
                     ' Field values are still formatted with the current culture.
-                    Dim config = New CsvConfiguration(Globalization.CultureInfo.CurrentCulture) With {.Delimiter = delimeter}
+                    Dim config = New CsvConfiguration(Globalization.CultureInfo.CurrentCulture) With {.Delimiter = delimiter}
                     Using csv = New CsvWriter(w, config, True)
                         If HasHeaders Then
                             For Each col As DataColumn In dataTable.Columns

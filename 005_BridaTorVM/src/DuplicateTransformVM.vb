@@ -140,8 +140,8 @@ Public Class DuplicateTransformVM : Inherits ToolVM
                         fs = srcLabel.FontSize + _FontSize
                         ' Text and DesignerText are counted separately, and only while numeric.
                         ' Going through Double drops formatting, so "007" plus 1 becomes "8".
-                        If IsNumeric(srcLabel.Text) Then txt = CType(dObj, Label).Text + _TextValue
-                        If IsNumeric(srcLabel.DesignerText) Then txtD = CType(dObj, Label).DesignerText + _TextValue
+                        If IsNumeric(srcLabel.Text) Then txt = srcLabel.Text + _TextValue
+                        If IsNumeric(srcLabel.DesignerText) Then txtD = srcLabel.DesignerText + _TextValue
                         If TypeOf srcLabel.Fill Is SolidColorBrush Then
                             Dim scb = CType(srcLabel.Fill, SolidColorBrush)
                             ' Channels are clamped to 0..255. Example: red 250 with delta +10

@@ -25,16 +25,16 @@ Public Class ExpressionEvaluator
     Private Shared ReadOnly Engine As Interpreter = CreateEngine()
 
     Private Shared Function CreateEngine() As Interpreter
-        Dim e As New Interpreter(InterpreterOptions.DefaultCaseInsensitive)
-        e.SetFunction("UPPER", New Func(Of String, String)(Function(s) s.ToUpper()))
-        e.SetFunction("LOWER", New Func(Of String, String)(Function(s) s.ToLower()))
-        e.SetFunction("TRIM", New Func(Of String, String)(Function(s) s.Trim()))
-        e.SetFunction("LEFT", New Func(Of String, Integer, String)(Function(s, n) Strings.Left(s, n)))
-        e.SetFunction("RIGHT", New Func(Of String, Integer, String)(Function(s, n) Strings.Right(s, n)))
-        e.SetFunction("MID", New Func(Of String, Integer, Integer, String)(Function(s, start, n) Strings.Mid(s, start, n)))
-        e.SetFunction("LEN", New Func(Of String, Integer)(Function(s) Strings.Len(s)))
-        e.SetFunction("IIF", New Func(Of Boolean, Object, Object, Object)(Function(c, a, b) If(c, a, b)))
-        Return e
+        Dim interpreter As New Interpreter(InterpreterOptions.DefaultCaseInsensitive)
+        interpreter.SetFunction("UPPER", New Func(Of String, String)(Function(s) s.ToUpper()))
+        interpreter.SetFunction("LOWER", New Func(Of String, String)(Function(s) s.ToLower()))
+        interpreter.SetFunction("TRIM", New Func(Of String, String)(Function(s) s.Trim()))
+        interpreter.SetFunction("LEFT", New Func(Of String, Integer, String)(Function(s, n) Strings.Left(s, n)))
+        interpreter.SetFunction("RIGHT", New Func(Of String, Integer, String)(Function(s, n) Strings.Right(s, n)))
+        interpreter.SetFunction("MID", New Func(Of String, Integer, Integer, String)(Function(s, start, n) Strings.Mid(s, start, n)))
+        interpreter.SetFunction("LEN", New Func(Of String, Integer)(Function(s) Strings.Len(s)))
+        interpreter.SetFunction("IIF", New Func(Of Boolean, Object, Object, Object)(Function(c, a, b) If(c, a, b)))
+        Return interpreter
     End Function
 
     ''' <summary>

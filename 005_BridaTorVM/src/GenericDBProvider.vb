@@ -231,16 +231,16 @@ Public Class GenericDBProvider
             Next
 
 
-            Dim sbStr As String = sb.ToString.TrimEnd(","c)
-            sbStr &= " WHERE "
+            Dim sql As String = sb.ToString.TrimEnd(","c)
+            sql &= " WHERE "
 
             For Each column In dataTable.PrimaryKey
-                sbStr &= "[" & column.ColumnName & "] = " & String.Format("@p{0}", column.Ordinal) & " AND "
+                sql &= "[" & column.ColumnName & "] = " & String.Format("@p{0}", column.Ordinal) & " AND "
             Next
 
-            If sbStr.EndsWith(" AND ") Then
+            If sql.EndsWith(" AND ") Then
                 ' Drops the final " AND ", which is 5 characters.
-                sbStr = sbStr.Remove(sbStr.Length - 5, 5)
+                sql = sql.Remove(sql.Length - 5, 5)
             End If
 
             Using Conn = CreateDbConnection(provider, connString)
@@ -252,7 +252,7 @@ Public Class GenericDBProvider
                 Dim factory = DbProviderFactories.GetFactory(provider)
                 Using cmd = factory.CreateCommand()
                     cmd.Connection = Conn
-                    cmd.CommandText = sbStr
+                    cmd.CommandText = sql
 
                     For Each row As DataRow In dataTable.Rows
                         ' Only modified rows are written; added and deleted rows are not sent.

@@ -72,7 +72,7 @@ Public Class LivePrintVM
 
     ' Each handler is removed before it is added, so a data source or table that raises many
     ' changes is hooked once.
-    Private Sub Drawing_PropertyChanged(sender2 As Object, e2 As System.ComponentModel.PropertyChangedEventArgs)
+    Private Sub Drawing_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
         If _Drawing?.DataSource IsNot Nothing Then
             RemoveHandler _Drawing.DataSource.PropertyChanged, AddressOf DataSource_PropertyChanged
             AddHandler _Drawing.DataSource.PropertyChanged, AddressOf DataSource_PropertyChanged
@@ -199,8 +199,8 @@ Public Class LivePrintVM
         RaisePropertyChanged("LiveData")
     End Sub
 
-    Private Sub DataTableSelect_PropertyChanged(sender3 As Object, e3 As System.ComponentModel.PropertyChangedEventArgs)
-        If e3.PropertyName = "SelectedRows" Then
+    Private Sub DataTableSelect_PropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
+        If e.PropertyName = "SelectedRows" Then
             UpdateLiveData()
             RaisePropertyChanged("BakedDrawing")
         End If
@@ -237,7 +237,7 @@ Public Class LivePrintVM
             ' The "/" in a custom format is replaced by the current culture's date separator. For
             ' 5 March the result is "03/05" followed by the four-digit year, or "03.05" plus the
             ' year where the separator is a dot.
-            Return CDate(item.Value).ToString("MM/dd/yyyy")
+            Return CDate(item.Value).ToString(General.DATE_FORMAT)
         Else
             Return item.Value?.ToString()
         End If
@@ -378,13 +378,11 @@ End Class
 Public Class EditableKeyValue
     Inherits GalaSoft.MvvmLight.ObservableObject
 
-    ' 'Variable with lowest degree of visibility inside this class are declared as private. Using Private keyword.
     Private _key As String
     Private _value As Object
     Private _valueType As EditableValueType
     Private _DropDownValues As String()
 
-    ' Public constructor.
     Public Sub New(ByVal k As String, ByVal v As Object)
         Key = k
         Value = v

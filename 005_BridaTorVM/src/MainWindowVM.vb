@@ -109,13 +109,13 @@ Public Class MainWindowVM
 
 #Region " Command "
 
-    Private mLastGeneratedDrawingNumber As Integer = 1
+    Private _NextDrawingNumber As Integer = 1
 
     Private _drawings As New ObservableCollection(Of DrawingVM)
     ''' <summary>
     ''' This is a read-only view over _drawings, so all changes go through _drawings.
     ''' </summary>
-    Private _readonyDrawings As New ReadOnlyObservableCollection(Of DrawingVM)(_drawings)
+    Private _readonlyDrawings As New ReadOnlyObservableCollection(Of DrawingVM)(_drawings)
 
     Private Sub Register_Executed()
 
@@ -231,29 +231,29 @@ Public Class MainWindowVM
         RaisePropertyChanged("MRU")
     End Sub
 
-    Private Sub SetActiveWindow_Executed(p As PaneVM)
-        If p Is Nothing Then Exit Sub
+    Private Sub SetActiveWindow_Executed(pane As PaneVM)
+        If pane Is Nothing Then Exit Sub
 
         ' This toggles the pane: a hidden pane is shown and activated, and a visible one is
         ' hidden.
-        If p.IsVisible = False Then 'file window is currently closed
+        If pane.IsVisible = False Then 'file window is currently closed
 
-            p.IsVisible = True
+            pane.IsVisible = True
 
-            If p.IsActive = False Then p.IsActive = True
+            If pane.IsActive = False Then pane.IsActive = True
 
         Else    'already open, close it
 
-            p.IsVisible = False
+            pane.IsVisible = False
 
         End If
     End Sub
 
-    Private Sub New_Executed(p As Boolean)
+    Private Sub New_Executed(useDefaultTemplate As Boolean)
 
         Dim selectedTemplate As dsTemplates.TemplateRow = Nothing
 
-        If p Then
+        If useDefaultTemplate Then
             selectedTemplate = ViewModelLocator.NewDrawing.DefaultTemplate
         Else
             ' Only a callback that runs before Send returns can set the template. Otherwise
@@ -266,7 +266,7 @@ Public Class MainWindowVM
 
         ' The counter starts at 1 and is never reused after a drawing closes, so the third new
         ' drawing is Drawing3.badge. The temp folder is used when no default path is set.
-        Dim d As New DrawingVM(Path.Combine(If(String.IsNullOrEmpty(My.Settings.DefaultDrawingsPath), Path.GetTempPath, My.Settings.DefaultDrawingsPath), "Drawing" & mLastGeneratedDrawingNumber.ToString & ".badge"))
+        Dim d As New DrawingVM(Path.Combine(If(String.IsNullOrEmpty(My.Settings.DefaultDrawingsPath), Path.GetTempPath, My.Settings.DefaultDrawingsPath), "Drawing" & _NextDrawingNumber.ToString & ".badge"))
 
         d.InitPrintSettings(selectedTemplate)
         ' The base undo entry is taken again, so that it holds the template's size and page.
@@ -286,7 +286,7 @@ Public Class MainWindowVM
 
         _drawings.Add(d)
 
-        mLastGeneratedDrawingNumber += 1
+        _NextDrawingNumber += 1
         ActiveDrawing = _drawings.Last
 
     End Sub
@@ -450,8 +450,8 @@ Public Class MainWindowVM
     Public ReadOnly Property Drawings As ReadOnlyObservableCollection(Of DrawingVM)
         Get
             If _drawings Is Nothing Then _drawings = New ObservableCollection(Of DrawingVM)
-            If _readonyDrawings Is Nothing Then _readonyDrawings = New ReadOnlyObservableCollection(Of DrawingVM)(_drawings)
-            Return _readonyDrawings
+            If _readonlyDrawings Is Nothing Then _readonlyDrawings = New ReadOnlyObservableCollection(Of DrawingVM)(_drawings)
+            Return _readonlyDrawings
         End Get
     End Property
 

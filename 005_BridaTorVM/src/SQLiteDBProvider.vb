@@ -43,13 +43,13 @@ Public Class SQLiteDBProvider
                     adapter.MissingSchemaAction = MissingSchemaAction.AddWithKey
                     adapter.SelectCommand = cmd
 
-                    Dim ds As New DataTable
+                    Dim table As New DataTable
 
-                    adapter.Fill(ds)
+                    adapter.Fill(table)
 
                     conn.Close()
                     ViewModelLocator.Main.NotifyStatusDefault()
-                    Return ds
+                    Return table
                 End Using
             End Using
 
@@ -213,8 +213,8 @@ Public Class SQLiteDBProvider
                 End Using
 
             End Using
-        Catch e As Exception
-            ViewModelLocator.Main.NotifyStatusUpdate(e.Message, 0, StatusIcon.Error)
+        Catch ex As Exception
+            ViewModelLocator.Main.NotifyStatusUpdate(ex.Message, 0, StatusIcon.Error)
             hasRecs = False
         End Try
 
