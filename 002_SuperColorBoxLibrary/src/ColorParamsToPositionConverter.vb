@@ -12,7 +12,7 @@ Public Class ColorParamsToPositionConverter
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
         ' Missing or unset inputs return 0.0, which leaves the marker at the origin until every
         ' binding resolves.
-        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function([value]) ([value] Is Nothing) OrElse ([value] Is DependencyProperty.UnsetValue)) Then
+        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function(value) (value Is Nothing) OrElse (value Is DependencyProperty.UnsetValue)) Then
             Return 0.0
         End If
 

@@ -13,7 +13,7 @@ Public Class ColorVariantConverter
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
 
         ' Binding.DoNothing keeps the current target value until every input is set.
-        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function([value]) ([value] Is Nothing) OrElse ([value] Is DependencyProperty.UnsetValue)) Then
+        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function(value) (value Is Nothing) OrElse (value Is DependencyProperty.UnsetValue)) Then
             Return Binding.DoNothing
         End If
 
@@ -22,10 +22,10 @@ Public Class ColorVariantConverter
         If TypeOf values(2) Is ColorChannel Then
 
             If DirectCast(values(2), ColorChannel) = ColorChannel.Value Then
-                Return [HelperFunctions].GetValueVariant(DirectCast(values(0), Color), CDbl(values(1)))
+                Return HelperFunctions.GetValueVariant(DirectCast(values(0), Color), CDbl(values(1)))
 
             ElseIf DirectCast(values(2), ColorChannel) = ColorChannel.Transparency Then
-                Return [HelperFunctions].GetTransparencyVariant(DirectCast(values(0), Color), CDbl(values(1)))
+                Return HelperFunctions.GetTransparencyVariant(DirectCast(values(0), Color), CDbl(values(1)))
 
             Else
                 Throw New ArgumentException("parameter must be Value or Transparency")

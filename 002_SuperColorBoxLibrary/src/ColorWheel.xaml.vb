@@ -17,7 +17,7 @@ Public Class ColorWheel
 
     Public Sub New()
         InitializeComponent()
-        ColorWheel.Fill = New ImageBrush(WheelBitmap())
+        WheelEllipse.Fill = New ImageBrush(WheelBitmap())
     End Sub
 
     ''' <summary>
@@ -40,8 +40,8 @@ Public Class ColorWheel
         Return bmp
     End Function
 
-    Public Function PointToColor([p] As Point, value As Double) As Color
-        Dim distFromCenter = HelperFunctions.Distance(_Center, [p])
+    Public Function PointToColor(p As Point, value As Double) As Color
+        Dim distFromCenter = HelperFunctions.Distance(_Center, p)
 
         ' Only the ring strictly between radius 18 and 90 yields a color; the hole and the area
         ' outside return Transparent. Saturation runs from 0 at the inner edge to 1 at the outer
@@ -49,14 +49,12 @@ Public Class ColorWheel
         If (distFromCenter > _InnerRadius) AndAlso (distFromCenter < _OuterRadius) Then
 
             ' Find hue from angle between X-axis and pointer.
-            Dim hue = HelperFunctions.AngleBetween([p], _Center)
+            Dim hue = HelperFunctions.AngleBetween(p, _Center)
 
             ' Find saturation from distance.
             Dim saturation = (distFromCenter - _InnerRadius) / (_OuterRadius - _InnerRadius)
 
-            Dim pointColor As Color = HelperFunctions.ColorFromHSV(hue, saturation, value)
-
-            Return pointColor
+            Return HelperFunctions.ColorFromHSV(hue, saturation, value)
         End If
 
         Return Colors.Transparent

@@ -94,8 +94,8 @@ Public Class ColorsComboBox
     ''' The text must already have passed the numeric pattern. Three parts give an opaque color, and
     ''' four put alpha first. Any other count returns a default Color.
     ''' </summary>
-    Private Function ToColor(clr As String) As Color
-        Dim fragments = clr.Split(","c)
+    Private Function ToColor(colorText As String) As Color
+        Dim fragments = colorText.Split(","c)
         Dim values = fragments.Select(Function(sFragment) Byte.Parse(sFragment.Trim())).ToArray()
         Select Case values.Length
             Case 3
@@ -109,7 +109,7 @@ Public Class ColorsComboBox
     ' Okay to use Enter key to select currently highlighted text.
     Private Sub ComboBox_KeyDown(sender As Object, e As KeyEventArgs)
 
-        If e.Key = Key.[Return] Then
+        If e.Key = Key.Return Then
 
             ' Each number is limited to 0 to 255, so Byte.Parse in ToColor cannot overflow.
             Dim pattern = "(1?[0-9]{1,2}|2[0-4][0-9]|25[0-5])"
@@ -132,7 +132,7 @@ Public Class ColorsComboBox
             If match IsNot Nothing Then
                 SelectedColorWithAlpha = match.Color
             ElseIf Regex.IsMatch(Text, $"^{pattern}\s*,\s*{pattern}\s*,\s*{pattern}(\s*,\s*{pattern})?$") Then
-                SelectedColorWithAlpha = ToColor([Text])
+                SelectedColorWithAlpha = ToColor(Text)
             ElseIf Regex.IsMatch(Text.Trim, "^#[0-9A-F]{6}([0-9A-F]{2})?$", RegexOptions.IgnoreCase) Then
                 ' This accepts #RRGGBB or #AARRGGBB, and the eight-digit form is read with alpha
                 ' first.

@@ -47,7 +47,7 @@ Partial Public Class LinearGradientDesigner
     Public Event SelectedGradientStopChanged As Action
 
     ''' <summary>
-    ''' Creates a new instance of GradientDesigner.
+    ''' Creates a new instance of LinearGradientDesigner.
     ''' </summary>
     Public Sub New()
         InitializeComponent()
@@ -127,9 +127,9 @@ Partial Public Class LinearGradientDesigner
     ''' BrushChanged.
     ''' </summary>
     Private Shared Sub SelectedGradientStopColorChangedHandler(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim SelectedColorExtractor As ListBox = CType(d, ListBox)
-        If SelectedColorExtractor.SelectedItem IsNot Nothing Then
-            CType(SelectedColorExtractor.SelectedItem, GradientStop).Color = CType(e.NewValue, Media.Color)
+        Dim ColorDesigner As ListBox = CType(d, ListBox)
+        If ColorDesigner.SelectedItem IsNot Nothing Then
+            CType(ColorDesigner.SelectedItem, GradientStop).Color = CType(e.NewValue, Media.Color)
         End If
     End Sub
 
@@ -146,11 +146,11 @@ Partial Public Class LinearGradientDesigner
         ' Pixels are converted to relative brush units. With a width of 200, a 20 px drag is 0.1.
         Dim dpx = e.HorizontalChange / ActualWidth ' The change in the X-direction.
         Dim dpy = e.VerticalChange / ActualHeight ' The change in the Y-direction.
-        Dim anglebetweenstartpointandendpoint = HelperFunctions.RadiansAngleBetween(StartPoint.ToPoint(), EndPoint.ToPoint())
+        Dim gradientAngle = HelperFunctions.RadiansAngleBetween(StartPoint.ToPoint(), EndPoint.ToPoint())
 
         ' The drag is projected onto the start-to-end direction. For a horizontal gradient dp =
         ' dpx, and vertical drags do nothing.
-        Dim dp As Double = Math.Cos(anglebetweenstartpointandendpoint) * dpx + Math.Sin(anglebetweenstartpointandendpoint) * dpy
+        Dim dp As Double = Math.Cos(gradientAngle) * dpx + Math.Sin(gradientAngle) * dpy
 
         ' The offset is pinned to 0 to 1, however far the drag goes.
         If (CurrentGradientStop.Offset + dp < 0) Then

@@ -13,12 +13,12 @@ Public Class LinearSliderYConverter
         End If
 
         Dim value = CDbl(values(0)),
-            min = CDbl(values(1)),
-            range = CDbl(values(2))
+            sliderHeight = CDbl(values(1)),
+            thumbHeight = CDbl(values(2))
 
-        ' The inputs are value, min and range, in that order. For example, value 0.25, min 200 and
-        ' range 10 give 0.75 * 200 - 5 = 145.
-        Return (1 - value) * min - range / 2
+        ' The inputs are value, slider height and thumb height, in that order. For example, value
+        ' 0.25, slider height 200 and thumb height 10 give 0.75 * 200 - 5 = 145.
+        Return (1 - value) * sliderHeight - thumbHeight / 2
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type(), parameter As Object, culture As Globalization.CultureInfo) As Object() Implements IMultiValueConverter.ConvertBack

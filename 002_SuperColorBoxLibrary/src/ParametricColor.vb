@@ -6,7 +6,7 @@ Public Class ParametricColor
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
 
-    Private Shadows _Color As Windows.Media.Color
+    Private _Color As Windows.Media.Color
 
 
     Public Property R As Byte

@@ -62,9 +62,9 @@ Partial Public Class RadialGradientDesigner
     ''' Writes into the selected GradientStop, which is part of Brush.
     ''' </summary>
     Private Shared Sub SelectedGradientStopColorChangedHandler(d As DependencyObject, e As DependencyPropertyChangedEventArgs)
-        Dim SelectedColorExtractor As ListBox = CType(d, ListBox)
-        If SelectedColorExtractor.SelectedItem IsNot Nothing Then
-            CType(SelectedColorExtractor.SelectedItem, GradientStop).Color = CType(e.NewValue, Media.Color)
+        Dim ColorDesigner As ListBox = CType(d, ListBox)
+        If ColorDesigner.SelectedItem IsNot Nothing Then
+            CType(ColorDesigner.SelectedItem, GradientStop).Color = CType(e.NewValue, Media.Color)
         End If
     End Sub
 

@@ -6,7 +6,7 @@ Public Class RadialGradientRadiusConverter
     Implements IMultiValueConverter
 
     Public Function Convert(values() As Object, targetType As Type, parameter As Object, culture As System.Globalization.CultureInfo) As Object Implements IMultiValueConverter.Convert
-        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function([value]) ([value] Is Nothing) OrElse ([value] Is DependencyProperty.UnsetValue)) Then
+        If values Is Nothing OrElse values.Length = 0 OrElse values.Any(Function(value) (value Is Nothing) OrElse (value Is DependencyProperty.UnsetValue)) Then
             Return Binding.DoNothing
         End If
 

@@ -63,7 +63,7 @@ Partial Public Class SuperBrushBox
 
 #End Region
 
-#Region "TC.SelectetIndex changed"
+#Region "TC.SelectedIndex changed"
     ''' <summary>
     ''' Switching tabs publishes the brush kept on the newly selected tab and loads its colour into
     ''' SCB.

@@ -30,15 +30,15 @@ Public Class SuperColorBox
     Public Sub New()
 
         InitializeComponent()
-        Dim myparcolor As New ParametricColor With {.Color = Colors.Yellow}
-        Me.ParametricColor = myparcolor
+        Dim startColor As New ParametricColor With {.Color = Colors.Yellow}
+        Me.ParametricColor = startColor
 
         ' Colour edits on the initial instance reach SelectedColorWithAlpha with the flag held,
         ' leaving the wheel and sliders as they are.
-        AddHandler myparcolor.PropertyChanged, Sub(sender, e)
+        AddHandler startColor.PropertyChanged, Sub(sender, e)
                                                    If e.PropertyName = "Color" Then
                                                        _SelectedColorWithAlphaSetInternally = True
-                                                       SelectedColorWithAlpha = myparcolor.Color
+                                                       SelectedColorWithAlpha = startColor.Color
                                                        _SelectedColorWithAlphaSetInternally = False
                                                    End If
                                                End Sub
@@ -108,13 +108,13 @@ Public Class SuperColorBox
         SuperColorBox.SetCurrentValue(ParametricColorProperty, New ParametricColor With {.Color = CType(e.NewValue, Color)})
         SuperColorBox.RaiseColorChangedEvent()
 
-        Dim clrKnownColors As Color = CType(e.NewValue, Color)
+        Dim newColor As Color = CType(e.NewValue, Color)
         ' Known colours must match all four ARGB bytes exactly. Otherwise the box shows #AARRGGBB,
         ' e.g. alpha 128 red gives "#80FF0000".
-        Dim knCol = SuperColorBox._KnownColors.FirstOrDefault(Function(c) c.Color = clrKnownColors)
+        Dim knCol = SuperColorBox._KnownColors.FirstOrDefault(Function(c) c.Color = newColor)
 
         If knCol Is Nothing Then
-            SuperColorBox.ColorSearchTextBox.Text = $"#{clrKnownColors.A.ToString("X2")}{clrKnownColors.R.ToString("X2")}{clrKnownColors.G.ToString("X2")}{clrKnownColors.B.ToString("X2")}"
+            SuperColorBox.ColorSearchTextBox.Text = $"#{newColor.A.ToString("X2")}{newColor.R.ToString("X2")}{newColor.G.ToString("X2")}{newColor.B.ToString("X2")}"
             SuperColorBox.KnownColorsListBox.SelectedItem = Nothing
         Else
             SuperColorBox.ColorSearchTextBox.Text = knCol.Name
@@ -170,24 +170,24 @@ Public Class SuperColorBox
     Private Shared Sub ParametricColorChanged(ByVal d As DependencyObject, ByVal e As DependencyPropertyChangedEventArgs)
 
         Dim SuperColorBox = CType(d, SuperColorBox)
-        Dim Color = CType(e.NewValue, ParametricColor)
+        Dim newParametricColor = CType(e.NewValue, ParametricColor)
         ' A binding may set Nothing, which has no edits to follow.
-        If Color Is Nothing Then Return
+        If newParametricColor Is Nothing Then Return
         ' Edits to this instance's Color are copied into all three colour properties and both
         ' sliders, the wheel taking the hue at full value. The flag is held so the callback does
         ' not derive them a second time.
-        AddHandler Color.PropertyChanged, Sub(sender, e2)
+        AddHandler newParametricColor.PropertyChanged, Sub(sender, e2)
 
-                                              If e2.PropertyName = "Color" Then
-                                                  SuperColorBox._SelectedColorWithAlphaSetInternally = True
-                                                  SuperColorBox.SelectedWheelColor = GetValueVariant(Color.Color, 1)
-                                                  SuperColorBox.SelectedColor = Color.Color
-                                                  SuperColorBox.SelectedColorWithAlpha = Color.Color
-                                                  SuperColorBox.TransparencySlider.Value = Color.A / 255.0
-                                                  SuperColorBox.ValueSlider.Value = Color.V
-                                                  SuperColorBox._SelectedColorWithAlphaSetInternally = False
-                                              End If
-                                          End Sub
+                                                           If e2.PropertyName = "Color" Then
+                                                               SuperColorBox._SelectedColorWithAlphaSetInternally = True
+                                                               SuperColorBox.SelectedWheelColor = GetValueVariant(newParametricColor.Color, 1)
+                                                               SuperColorBox.SelectedColor = newParametricColor.Color
+                                                               SuperColorBox.SelectedColorWithAlpha = newParametricColor.Color
+                                                               SuperColorBox.TransparencySlider.Value = newParametricColor.A / 255.0
+                                                               SuperColorBox.ValueSlider.Value = newParametricColor.V
+                                                               SuperColorBox._SelectedColorWithAlphaSetInternally = False
+                                                           End If
+                                                       End Sub
 
     End Sub
     Public ReadOnly Property KnownColors As KnownColors
@@ -197,7 +197,7 @@ Public Class SuperColorBox
     End Property
     Private Sub Thumb_DragDelta(ByVal sender As Object, ByVal e As DragDeltaEventArgs)
 
-        SetSelectedColorFromPosition(Mouse.GetPosition(CVS))
+        SetSelectedColorFromPosition(Mouse.GetPosition(ThumbCanvas))
 
     End Sub
     Private Sub KnownColor_MouseDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
@@ -215,7 +215,7 @@ Public Class SuperColorBox
     End Sub
 
     Private Sub MyColorWheel_MouseDown(ByVal sender As Object, ByVal e As MouseButtonEventArgs)
-        SetSelectedColorFromPosition(e.GetPosition(CVS))
+        SetSelectedColorFromPosition(e.GetPosition(ThumbCanvas))
 
     End Sub
 
@@ -227,7 +227,7 @@ Public Class SuperColorBox
 
             ' The order matters: the hue comes first at full value, then it is scaled by the value
             ' slider, then transparency is applied.
-            SelectedWheelColor = MyColorWheel.PointToColor(New Point(pos.X, pos.Y), 1.0)
+            SelectedWheelColor = MyColorWheel.PointToColor(pos, 1.0)
             SelectedColor = GetValueVariant(SelectedWheelColor, ValueSlider.Value)
             _SelectedColorWithAlphaSetInternally = True
             SelectedColorWithAlpha = GetTransparencyVariant(SelectedColor, TransparencySlider.Value)
@@ -305,8 +305,8 @@ Public Class SuperColorBox
 
         End If
     End Sub
-    Private Function ToColor(ByVal clr As String) As Color
-        Dim sNumbers = clr.Split(","c)
+    Private Function ToColor(ByVal colorText As String) As Color
+        Dim sNumbers = colorText.Split(","c)
         Dim bNumbers As Byte() = sNumbers.Select(Function(sFragment) Byte.Parse(sFragment.Trim())).ToArray()
         ' This default is returned only for a count other than 3 or 4, which the pattern rules
         ' out.
