@@ -89,18 +89,18 @@ Public Class Application
     Private Sub Application_UnhandledException(sender As Object,
                               e As UnhandledExceptionEventArgs)
         If e.IsTerminating Then
-            Dim logFileFullPath As String = ""
-            WriteToLogFile(TryCast(e.ExceptionObject, Exception), logFileFullPath)
+            Dim hardwareInfo As String = ""
+            WriteToLogFile(TryCast(e.ExceptionObject, Exception), hardwareInfo)
             ' The static flag skips the dialogs if another terminating exception arrives while the
             ' first message is still open.
-            Static RecursiveCounter As Boolean = False
-            If RecursiveCounter Then Return
-            RecursiveCounter = True
-            ' logFileFullPath holds the text that WriteToLogFile put in its ByRef argument.
+            Static showingMessage As Boolean = False
+            If showingMessage Then Return
+            showingMessage = True
+            ' hardwareInfo holds the hardware list that WriteToLogFile put in its ByRef argument.
             ViewModelLocator.DlgService.ShowMessage("Critical Application Error Log saved to desktop file." + vbNewLine +
-            logFileFullPath + vbNewLine +
+            hardwareInfo + vbNewLine +
             "Please email this file to support@ralvaria.example and describe what you were doing.", True)
-            RecursiveCounter = False
+            showingMessage = False
             ' Only drawings with unsaved changes get a Save As prompt.
             If ViewModelLocator.DlgService.AskBooleanQuestion("Do you want to save your work? Application is going to be terminated so this is your last chance.") Then
                 For Each d In ViewModelLocator.Main.Drawings

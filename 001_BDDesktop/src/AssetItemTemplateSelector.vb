@@ -12,24 +12,24 @@ Public Class AssetItemTemplateSelector
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
 
-    Private _FDT As DataTemplate
-    Private _FDT2 As DataTemplate
+    Private _FolderDataTemplate As DataTemplate
+    Private _FileDataTemplate As DataTemplate
     Public Property FolderDataTemplate As DataTemplate
         Get
-            Return Me._FDT
+            Return Me._FolderDataTemplate
         End Get
         Set(value As DataTemplate)
-            Me._FDT = value
+            Me._FolderDataTemplate = value
 
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("FolderDataTemplate"))
         End Set
     End Property
     Public Property FileDataTemplate As DataTemplate
         Get
-            Return Me._FDT2
+            Return Me._FileDataTemplate
         End Get
         Set(value As DataTemplate)
-            Me._FDT2 = value
+            Me._FileDataTemplate = value
 
             RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("FileDataTemplate"))
         End Set

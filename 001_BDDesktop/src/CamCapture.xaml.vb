@@ -298,9 +298,9 @@ Partial Public Class CamCapture
 
         ' GetImage returns Nothing when the clipboard holds no image. The tick then leaves the
         ' previous frame displayed.
-        Dim bitmpa As System.Drawing.Image = System.Windows.Forms.Clipboard.GetImage()
-        If bitmpa IsNot Nothing Then
-            src = bitmpa
+        Dim clipboardImage As System.Drawing.Image = System.Windows.Forms.Clipboard.GetImage()
+        If clipboardImage IsNot Nothing Then
+            src = clipboardImage
         Else
             src = Nothing
         End If
@@ -326,11 +326,11 @@ Partial Public Class CamCapture
     End Function
 
     Private Sub Write(target As WriteableBitmap, source As Bitmap)
-        Dim bmountantdata = source.LockBits(New Rectangle(0, 0, source.Width, source.Height), ImageLockMode.[ReadOnly], System.Drawing.Imaging.PixelFormat.Format32bppArgb)
+        Dim bitmapData = source.LockBits(New Rectangle(0, 0, source.Width, source.Height), ImageLockMode.[ReadOnly], System.Drawing.Imaging.PixelFormat.Format32bppArgb)
         Try
-            target.WritePixels(New Int32Rect(0, 0, source.Width, source.Height), bmountantdata.Scan0, bmountantdata.Stride * bmountantdata.Height, bmountantdata.Stride)
+            target.WritePixels(New Int32Rect(0, 0, source.Width, source.Height), bitmapData.Scan0, bitmapData.Stride * bitmapData.Height, bitmapData.Stride)
         Finally
-            source.UnlockBits(bmountantdata)
+            source.UnlockBits(bitmapData)
         End Try
     End Sub
 

@@ -23,26 +23,26 @@ Public Class CamCaptureWrapper
         InitializeComponent()
         ' The service hands out one shared player. It can have only one parent, so it is moved
         ' here instead of being created anew.
-        Dim cmc As WpfCap.CapPlayer = ViewModelLocator.CamCaptureService
-        cmc.FrameRate = 10
+        Dim player As WpfCap.CapPlayer = ViewModelLocator.CamCaptureService
+        player.FrameRate = 10
 
         ' Stretch the image uniformly to fill the destination dimensions.
-        cmc.Stretch = Stretch.Uniform
+        player.Stretch = Stretch.Uniform
 
-        cmc.HorizontalAlignment = HorizontalAlignment.Stretch
-        cmc.VerticalAlignment = VerticalAlignment.Stretch
+        player.HorizontalAlignment = HorizontalAlignment.Stretch
+        player.VerticalAlignment = VerticalAlignment.Stretch
         ' This assumes any previous parent is a Grid. A different panel type makes this cast
         ' throw.
-        Dim parent = CType(cmc.Parent, Grid)
+        Dim parent = CType(player.Parent, Grid)
         If Not parent Is Nothing Then
-            parent.Children.Remove(cmc)
+            parent.Children.Remove(player)
             ' The player is detached and stopped before being added, because adding an element
             ' that still has a parent throws.
-            cmc.StopStreaming()
+            player.StopStreaming()
 
         End If
-        mainGrid.Children.Add(cmc)
-        Grid.SetRow(cmc, 1)
+        mainGrid.Children.Add(player)
+        Grid.SetRow(player, 1)
         ' VM stays Nothing until a DataContext is assigned. Every handler below dereferences it.
         AddHandler DataContextChanged, Sub()
                                            VM = CType(DataContext, CamCaptureVM)
@@ -85,7 +85,7 @@ Public Class CamCaptureWrapper
         PlayCaptureSound()
         ' When no row is selected, Nothing is passed as the row.
         Dim selectedRows = ViewModelLocator.Main.ActiveDrawing.DataSource.Table.SelectedRows
-        ' We know there is only 1 selectedd row
+        ' We know there is only 1 selected row
         VM.CaptureCommand.Execute((If(selectedRows.Count > 0, selectedRows(0), Nothing), -1, VM.ShowCrop))
     End Sub
 
@@ -93,11 +93,11 @@ Public Class CamCaptureWrapper
         Dim resourceStream = Application.GetResourceStream(New Uri("pack://application:,,,/BDDesktop;component/Resources/CameraShutter.wav"))
         If Not resourceStream Is Nothing Then
             Using stream As Stream = resourceStream.Stream
-                Dim playbox As New SoundPlayer(stream)
+                Dim soundPlayer As New SoundPlayer(stream)
                 ' Load reads the whole sound before the Using block closes the stream. Play then
                 ' runs without blocking the click.
-                playbox.Load()
-                playbox.Play()
+                soundPlayer.Load()
+                soundPlayer.Play()
             End Using
         End If
     End Sub

@@ -89,7 +89,7 @@ Public Class DataPreview
         With DirectCast(Me.DataContext, DataPreviewVM)
             If .Drawing IsNot Nothing AndAlso .Drawing.DataSource IsNot Nothing AndAlso .Drawing.DataSource.Table IsNot Nothing Then
                 ' The loop runs by table row index, so an empty table changes nothing.
-                For x As Integer = 0 To CType(.Drawing.DataSource.Table, System.Data.DataTable).Rows.Count - 1
+                For x As Integer = 0 To .Drawing.DataSource.Table.Rows.Count - 1
                     .Drawing.DataSource.Table(x).SelectedForPrinting = True
                 Next
             End If
@@ -100,7 +100,7 @@ Public Class DataPreview
     Private Sub SelectNone_Click(sender As Object, e As RoutedEventArgs)
         With DirectCast(Me.DataContext, DataPreviewVM)
             If .Drawing IsNot Nothing AndAlso .Drawing.DataSource IsNot Nothing AndAlso .Drawing.DataSource.Table IsNot Nothing Then
-                For x As Integer = 0 To CType(.Drawing.DataSource.Table, System.Data.DataTable).Rows.Count - 1
+                For x As Integer = 0 To .Drawing.DataSource.Table.Rows.Count - 1
                     .Drawing.DataSource.Table(x).SelectedForPrinting = False
                 Next
             End If
@@ -109,14 +109,14 @@ Public Class DataPreview
     End Sub
 
     Private Sub SelectAlternate_Click(sender As Object, e As RoutedEventArgs)
-        Dim Indx As Boolean = True
+        Dim selected As Boolean = True
         With DirectCast(Me.DataContext, DataPreviewVM)
             If .Drawing IsNot Nothing AndAlso .Drawing.DataSource IsNot Nothing AndAlso .Drawing.DataSource.Table IsNot Nothing Then
                 ' This marks table rows 0, 2, 4 and clears the odd ones. For 5 rows, headers 1, 3
                 ' and 5 end up selected. It follows table order, not the grid's sort order.
-                For x As Integer = 0 To CType(.Drawing.DataSource.Table, System.Data.DataTable).Rows.Count - 1
-                    .Drawing.DataSource.Table(x).SelectedForPrinting = Indx
-                    Indx = Not Indx
+                For x As Integer = 0 To .Drawing.DataSource.Table.Rows.Count - 1
+                    .Drawing.DataSource.Table(x).SelectedForPrinting = selected
+                    selected = Not selected
                 Next
             End If
         End With

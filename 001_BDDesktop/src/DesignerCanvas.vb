@@ -207,19 +207,19 @@ Public Class DesignerCanvas
         If ViewModelLocator.Main.ToolBox.SelectedTool IsNot Nothing Then
             Dim VM = CType(DataContext, DrawingVM)
             If ViewModelLocator.Main.ActiveDrawing Is VM Then
-                ' s is the top-left and e the bottom-right, whichever way the user dragged. For
+                ' topLeft and bottomRight are the box's corners, whichever way the user dragged. For
                 ' example, dragging from (50,40) to (10,10) gives location (10,10) and size 40 x
                 ' 30.
-                Dim s As New Point(Math.Min(r.Left, r.Right), Math.Min(r.Top, r.Bottom))
-                Dim e As New Point(Math.Max(r.Left, r.Right), Math.Max(r.Top, r.Bottom))
-                Dim w = ViewModelLocator.Main.ToolBox.GetSelectedToolClone()
-                If TypeOf w Is RectangularObject Then
-                    Dim ro = CType(w, RectangularObject)
-                    ro.Location = PointClass.FromPoint(s)
-                    ro.Size.Width = e.X - s.X
-                    ro.Size.Height = e.Y - s.Y
-                ElseIf TypeOf w Is Line Then
-                    Dim lin = CType(w, Line)
+                Dim topLeft As New Point(Math.Min(r.Left, r.Right), Math.Min(r.Top, r.Bottom))
+                Dim bottomRight As New Point(Math.Max(r.Left, r.Right), Math.Max(r.Top, r.Bottom))
+                Dim newObject = ViewModelLocator.Main.ToolBox.GetSelectedToolClone()
+                If TypeOf newObject Is RectangularObject Then
+                    Dim ro = CType(newObject, RectangularObject)
+                    ro.Location = PointClass.FromPoint(topLeft)
+                    ro.Size.Width = bottomRight.X - topLeft.X
+                    ro.Size.Height = bottomRight.Y - topLeft.Y
+                ElseIf TypeOf newObject Is Line Then
+                    Dim lin = CType(newObject, Line)
                     ' A Rect built from two points is normalised, so the line always runs from the
                     ' top-left to the bottom-right corner of the dragged box.
                     lin.X1 = r.Left
@@ -227,9 +227,9 @@ Public Class DesignerCanvas
                     lin.X2 = r.Right
                     lin.Y2 = r.Bottom
                 End If
-                VM.AddDrawingObjectCommand.Execute(New Tuple(Of DrawingObject, Boolean)(w, True))
-                VM.SaveStateAndMarkDirty(Nothing, "", w.Name + " added")
-                VM.Selection.SelectItem(w)
+                VM.AddDrawingObjectCommand.Execute(New Tuple(Of DrawingObject, Boolean)(newObject, True))
+                VM.SaveStateAndMarkDirty(Nothing, "", newObject.Name + " added")
+                VM.Selection.SelectItem(newObject)
                 Cursor = Cursors.Arrow
                 ' Clearing the tool makes it one-shot, so the next drag on the canvas no longer
                 ' creates an object.
@@ -245,11 +245,11 @@ Public Class DesignerCanvas
         ' ".PNG" does not match. Other file types leave src as Nothing, and the event stays
         ' unhandled.
         If e.Data.GetFormats().Contains("FileDrop") Then
-            Dim ff = CType(e.Data.GetData("FileDrop"), String())(0)
-            If {".png", ".bmp", ".jpg", ".gif"}.Contains(Path.GetExtension(ff)) Then
-                src = New DragObject With {.DrawingObject = New BridaTor.VM.Image With {.Source = ff, .DesignerSource = ff}}
-            ElseIf Path.GetExtension(ff) = ".txt" Then
-                Dim txt = File.ReadAllText(ff)
+            Dim fileName = CType(e.Data.GetData("FileDrop"), String())(0)
+            If {".png", ".bmp", ".jpg", ".gif"}.Contains(Path.GetExtension(fileName)) Then
+                src = New DragObject With {.DrawingObject = New BridaTor.VM.Image With {.Source = fileName, .DesignerSource = fileName}}
+            ElseIf Path.GetExtension(fileName) = ".txt" Then
+                Dim txt = File.ReadAllText(fileName)
                 src = New DragObject With {.DrawingObject = New BridaTor.VM.Label With {.Text = txt, .DesignerText = txt}}
             End If
         Else

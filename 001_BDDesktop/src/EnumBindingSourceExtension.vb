@@ -13,11 +13,11 @@ Public Class EnumBindingSourceExtension
             ' the field changes.
             If value IsNot Me._enumType Then
                 If value IsNot Nothing Then
-                    Dim enumType__1 As Type = Nullable.GetUnderlyingType(value)
-                    If enumType__1 Is Nothing Then
-                        enumType__1 = value
+                    Dim actualEnumType As Type = Nullable.GetUnderlyingType(value)
+                    If actualEnumType Is Nothing Then
+                        actualEnumType = value
                     End If
-                    If Not enumType__1.IsEnum Then Throw New ArgumentException("Type must be for an Enum.")
+                    If Not actualEnumType.IsEnum Then Throw New ArgumentException("Type must be for an Enum.")
                 End If
 
                 Me._enumType = value

@@ -33,12 +33,8 @@ Public Class FolderDialogBehavior
 
     Private Sub OnClick(sender As Object, e As RoutedEventArgs)
         Using dialog As System.Windows.Forms.FolderBrowserDialog = New System.Windows.Forms.FolderBrowserDialog()
-            Dim result
-
-            result = dialog.ShowDialog()
-
             ' On Cancel, the bound property is left untouched.
-            If result <> System.Windows.Forms.DialogResult.OK Then
+            If dialog.ShowDialog() <> System.Windows.Forms.DialogResult.OK Then
                 Exit Sub
             End If
 

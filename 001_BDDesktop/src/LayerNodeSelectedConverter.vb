@@ -10,7 +10,7 @@ Public Class LayerNodeSelectedConverter : Implements IMultiValueConverter
         If value.Length = 2 AndAlso TypeOf value(0) Is VM.Layer AndAlso TypeOf value(1) Is VM.Layer Then
             ' Red when both bindings hold the very same Layer instance and black otherwise.
             ' Equal-looking copies count as different.
-            Return If(CType(value(0), VM.Layer) Is CType(value(1), VM.Layer), Brushes.Red, Brushes.Black)
+            Return If(value(0) Is value(1), Brushes.Red, Brushes.Black)
         Else
             ' Any other count or type of values throws.
             Throw New InvalidCastException("value(0) And value(1) must be Of type Guid")

@@ -99,7 +99,6 @@ Public Class MainWindow
                                                                                         ' on its DataContext.
                                                                                         Dim frame = frames.FirstOrDefault(Function(dcf) dcf.DataContext Is m.Content)
                                                                                         If frame IsNot Nothing Then
-                                                                                            Dim d = m.Content
                                                                                             ' Takes the second such items control in the frame.
                                                                                             ' First throws if there are fewer than two.
                                                                                             Dim ic = (From x In VisualTreeExtensions.GetVisualDescendents(Of BD_Desktop.Controls.ItemsControlWithoutCP)(frame) Skip 1).First
@@ -172,41 +171,41 @@ Public Class MainWindow
             End Sub
 
         ' Stays True until the default layout has been cleaned and loaded without error.
-        Dim load_layout_farm = True
+        Dim loadDesignLayout = True
 
         If IO.File.Exists(General.DEFAULT_LAYOUT_PATH) Then
             Try
                 Dim x = XElement.Load(General.DEFAULT_LAYOUT_PATH)
                 ' The marker elements written by SaveLayout sit right after "Hidden". A missing
                 ' "Hidden" throws here and is handled by the catch.
-                Dim rn = x.Element("Hidden").NextNode
+                Dim marker = x.Element("Hidden").NextNode
                 Dim vm = DirectCast(Me.DataContext, MainWindowVM)
-                While rn IsNot Nothing
+                While marker IsNot Nothing
 
-                    Dim s = vm.Tools.FirstOrDefault(Function(t) t.ContentId = DirectCast(rn, XElement).Name)
-                    If s IsNot Nothing Then
+                    Dim tool = vm.Tools.FirstOrDefault(Function(t) t.ContentId = DirectCast(marker, XElement).Name)
+                    If tool IsNot Nothing Then
                         ' Each marker names a tool that was visible when the layout was saved.
-                        If Not s.IsVisible Then
-                            s.IsVisible = True
+                        If Not tool.IsVisible Then
+                            tool.IsVisible = True
                         End If
                     End If
                     ' The next node is read before removal, because a detached node has no
                     ' NextNode.
-                    Dim rc = rn
-                    rn = rn.NextNode
-                    rc.Remove()
+                    Dim current = marker
+                    marker = marker.NextNode
+                    current.Remove()
 
 
                 End While
                 ' The markers are written out of the file before the serializer reads it.
                 x.Save(General.DEFAULT_LAYOUT_PATH)
                 layoutSerializer.Deserialize(General.DEFAULT_LAYOUT_PATH)
-                load_layout_farm = False
+                loadDesignLayout = False
             Catch ex As Exception
                 WriteToLogFile(ex, "")
             End Try
             ' A default layout that failed to load is deleted, so it is not tried again.
-            If load_layout_farm Then
+            If loadDesignLayout Then
                 IO.File.Delete(General.DEFAULT_LAYOUT_PATH)
             End If
 
@@ -214,7 +213,7 @@ Public Class MainWindow
 
         ' Without a usable default layout, the design layout shipped beside the program is loaded
         ' instead.
-        If load_layout_farm Then
+        If loadDesignLayout Then
             Dim vm = DirectCast(Me.DataContext, MainWindowVM)
             Dim designLayout = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Design.Layout.xml")
             If vm.LoadLayoutCommand.CanExecute(designLayout) Then
@@ -255,12 +254,12 @@ Public Class MainWindow
             r.Close()
 
             Dim vm = DirectCast(Me.DataContext, MainWindowVM)
-            For Each at In vm.Tools
-                If at.IsVisible Then
+            For Each tool In vm.Tools
+                If tool.IsVisible Then
                     ' Adds a visibility marker right after "Hidden" for the constructor to read
                     ' back. Each marker is inserted at the front, so markers end up in reverse
                     ' tool order.
-                    x.Element("Hidden").AddAfterSelf(New XElement(at.ContentId, ""))
+                    x.Element("Hidden").AddAfterSelf(New XElement(tool.ContentId, ""))
                 End If
             Next
 

@@ -14,8 +14,8 @@ Public Class MultiSelectionAdorner
         ' Draws one box per selected object at its Location. An object with no Size gets a 10 by
         ' 10 box.
         Dim selectedItems = AdornedElement.DataContext.Selection.GetItemsOfType(Of DrawingObject)()
-        For Each g In selectedItems
-            Dim adornerRect = New Rect With {.Location = g.Location.ToPoint, .Size = If(g.Size Is Nothing, New Size(10, 10), New Size(g.Size.Width, g.Size.Height))}
+        For Each item In selectedItems
+            Dim adornerRect = New Rect With {.Location = item.Location.ToPoint, .Size = If(item.Size Is Nothing, New Size(10, 10), New Size(item.Size.Width, item.Size.Height))}
             drawingContext.DrawRectangle(Brushes.Transparent, New Pen(Brushes.LightBlue, 1 / AdornedElement.DataContext.Zoom), adornerRect)
         Next
     End Sub

@@ -26,13 +26,11 @@ Public Class PanesStyleSelector
         ' The checks run in order, so a view-model that matches both types gets the tool style.
         If TypeOf item Is ToolVM Then
 
-            Dim res = ToolStyle
-            Return res
+            Return ToolStyle
 
         ElseIf TypeOf item Is DrawingVM Then
 
-            Dim res = DrawingStyle
-            Return res
+            Return DrawingStyle
 
         End If
 

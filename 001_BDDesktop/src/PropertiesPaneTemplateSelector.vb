@@ -16,9 +16,9 @@ Public Class PropertiesPaneTemplateSelector
         ' Other types share "DrawingPropertiesDataTemplate".
         If TypeOf item Is BridaTor.VM.Selection Then
 
-            Dim ST As Type = CType(item, BridaTor.VM.Selection).Type
-            If GetType(BridaTor.VM.DrawingObject).IsAssignableFrom(ST) Then
-                dataTemplateKey = ST.Name & "PropertiesDataTemplate"
+            Dim selectionType As Type = CType(item, BridaTor.VM.Selection).Type
+            If GetType(BridaTor.VM.DrawingObject).IsAssignableFrom(selectionType) Then
+                dataTemplateKey = selectionType.Name & "PropertiesDataTemplate"
             Else
                 dataTemplateKey = "DrawingPropertiesDataTemplate"
             End If

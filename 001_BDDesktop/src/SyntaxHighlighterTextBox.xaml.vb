@@ -47,8 +47,8 @@ Partial Public Class SyntaxHighlighterTextBox
 
     Private Sub CheckWordsInRun(textRun As Run)
         Dim text = textRun.Text
-        Dim startspace As Integer = 0
-        Dim endspace As Integer = 0
+        Dim wordStart As Integer = 0
+        Dim wordEnd As Integer = 0
         For i As Integer = 0 To text.Length - 1
             ' Skips a bracketed name so keywords inside it are not coloured. A bracket with no
             ' match is not skipped.
@@ -63,20 +63,20 @@ Partial Public Class SyntaxHighlighterTextBox
             ' word.
             If Char.IsWhiteSpace(text(i)) Or SQLSyntaxProvider.Specials.Contains(text(i)) Then
                 If i > 0 AndAlso Not (Char.IsWhiteSpace(text(i - 1)) Or SQLSyntaxProvider.Specials.Contains(text(i - 1))) Then
-                    endspace = i - 1
-                    ' For "select a", i reaches the space at 6, so endspace is 5 and the word is
+                    wordEnd = i - 1
+                    ' For "select a", i reaches the space at 6, so wordEnd is 5 and the word is
                     ' Substring(0, 6), which is "select".
-                    If SQLSyntaxProvider.IsKnownTag(text.Substring(startspace, endspace - startspace + 1)) Then
-                        Dim range As New TextRange(textRun.ContentStart.GetPositionAtOffset(startspace, LogicalDirection.Forward), textRun.ContentStart.GetPositionAtOffset(endspace + 1, LogicalDirection.Backward))
+                    If SQLSyntaxProvider.IsKnownTag(text.Substring(wordStart, wordEnd - wordStart + 1)) Then
+                        Dim range As New TextRange(textRun.ContentStart.GetPositionAtOffset(wordStart, LogicalDirection.Forward), textRun.ContentStart.GetPositionAtOffset(wordEnd + 1, LogicalDirection.Backward))
                         m_tags.Add(range)
                     End If
                 End If
-                startspace = i + 1
+                wordStart = i + 1
             End If
         Next
         ' The last word has no trailing separator, so it is checked here.
-        If SQLSyntaxProvider.IsKnownTag(text.Substring(startspace)) Then
-            Dim range As New TextRange(textRun.ContentStart.GetPositionAtOffset(startspace, LogicalDirection.Forward), textRun.ContentStart.GetPositionAtOffset(text.Length, LogicalDirection.Backward))
+        If SQLSyntaxProvider.IsKnownTag(text.Substring(wordStart)) Then
+            Dim range As New TextRange(textRun.ContentStart.GetPositionAtOffset(wordStart, LogicalDirection.Forward), textRun.ContentStart.GetPositionAtOffset(text.Length, LogicalDirection.Backward))
             m_tags.Add(range)
         End If
 

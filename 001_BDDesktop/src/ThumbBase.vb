@@ -89,25 +89,25 @@ Public MustInherit Class ThumbBase
 
     Protected Function GetNearestGuidelines(delta As Vector) As Vector
 
-        Dim RV As Vector = delta
+        Dim result As Vector = delta
 
         ' A snap happens only within 20 units of a guide. The first match in list order wins,
         ' not the nearest guide, and each axis snaps on its own. Example: Location.Y 100,
         ' delta.Y 15, guide at 118: |118-115| = 3, so the returned Y is 18.
-        Dim HMatch = Me._DVM.HGuides.FirstOrDefault(Function(g) (Math.Abs(g.Value - (Me._DrawingObject.Location.Y + delta.Y))) <= 20)
-        Dim VMatch = Me._DVM.VGuides.FirstOrDefault(Function(g) (Math.Abs(g.Value - (Me._DrawingObject.Location.X + delta.X))) <= 20)
+        Dim HMatch = Me._DVM.HGuides.FirstOrDefault(Function(g) (Math.Abs(g.Value - (Me._DrawingObject.Location.Y + delta.Y))) <= BridaTor.VM.General.SNAP_THRESHOLD)
+        Dim VMatch = Me._DVM.VGuides.FirstOrDefault(Function(g) (Math.Abs(g.Value - (Me._DrawingObject.Location.X + delta.X))) <= BridaTor.VM.General.SNAP_THRESHOLD)
 
         If HMatch IsNot Nothing Then
             'snap to guideline
-            RV.Y = HMatch.Value - Me._DrawingObject.Location.Y
+            result.Y = HMatch.Value - Me._DrawingObject.Location.Y
         End If
 
         If VMatch IsNot Nothing Then
             'snap to guideline
-            RV.X = VMatch.Value - Me._DrawingObject.Location.X
+            result.X = VMatch.Value - Me._DrawingObject.Location.X
         End If
 
-        Return RV
+        Return result
 
     End Function
 

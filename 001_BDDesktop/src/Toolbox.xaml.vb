@@ -43,11 +43,11 @@ Partial Public Class ToolBox
 		MyBase.OnPreviewMouseDown(e)
 
         If TypeOf e.OriginalSource Is FrameworkElement Then
-            Dim listBoxItem As FrameworkElement = CType(e.OriginalSource, FrameworkElement)
+            Dim element As FrameworkElement = CType(e.OriginalSource, FrameworkElement)
 
-            If TypeOf listBoxItem.DataContext Is DrawingObject Then
+            If TypeOf element.DataContext Is DrawingObject Then
                 dragStartPoint = e.GetPosition(Me)
-                dragItem = CType(listBoxItem.DataContext, DrawingObject)
+                dragItem = CType(element.DataContext, DrawingObject)
             End If
         End If
 

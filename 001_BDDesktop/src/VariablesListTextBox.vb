@@ -76,9 +76,9 @@ Partial Public Class VariablesListTextBox
                 Me.LST.FillDropDownItems()
                 ' The popup is placed at the caret's character rectangle, shifted 200 to the
                 ' right.
-                Dim PO As Rect = Me.GetRectFromCharacterIndex(Me.CaretIndex)
-                PO.X += 200
-                Me.POP.PlacementRectangle = PO
+                Dim placement As Rect = Me.GetRectFromCharacterIndex(Me.CaretIndex)
+                placement.X += 200
+                Me.POP.PlacementRectangle = placement
                 Me.POP.IsOpen = True
 
                 ' Selecting and focusing the first entry sends arrow keys and typed letters to

@@ -45,17 +45,17 @@ Partial Public Class VariablesListTextBoxPopup
                          Where(Function(x) x.ToLower.Contains(Me.Filter.Text.ToLower)).
                          Select(Function(s) New DropDownItem With {.Type = DropDownItemType.SystemVariable, .Name = s}))
 
-        Dim DSVM As BridaTor.VM.DrawingVM = BridaTor.VM.ViewModelLocator.Main.ActiveDrawing
+        Dim drawing As BridaTor.VM.DrawingVM = BridaTor.VM.ViewModelLocator.Main.ActiveDrawing
 
         ' With no active drawing, data source or columns, only functions and variables are
         ' listed.
-        If DSVM IsNot Nothing AndAlso
-                DSVM.DataSource IsNot Nothing AndAlso
-                DSVM.DataSource.Columns IsNot Nothing Then
+        If drawing IsNot Nothing AndAlso
+                drawing.DataSource IsNot Nothing AndAlso
+                drawing.DataSource.Columns IsNot Nothing Then
 
             ' The filter matches the bare column name, but "[@Name]" is what gets inserted.
             ' For example, column Id matches "i" and inserts "[@Id]".
-            NewList.AddRange(DSVM.DataSource.Columns.
+            NewList.AddRange(drawing.DataSource.Columns.
                          Where(Function(x) x.Name.ToLower.Contains(Me.Filter.Text.ToLower)).
                          Select(Function(row) New DropDownItem With {.Type = DropDownItemType.DatabaseVariable, .Name = "[@" & row.Name & "]"}))
 

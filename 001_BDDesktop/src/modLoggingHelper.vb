@@ -9,8 +9,8 @@ Public Module modLoggingHelper
     ''' the query yields no objects.
     ''' </summary>
     Public Function GetHardwareInfo(ByVal vstrWMIClass As String, ByVal vstrWMIItem As String) As String
-        Using searchProcedure As New ManagementObjectSearcher(
-          "SELECT * FROM " & vstrWMIClass), items As ManagementObjectCollection = searchProcedure.Get()
+        Using searcher As New ManagementObjectSearcher(
+          "SELECT * FROM " & vstrWMIClass), items As ManagementObjectCollection = searcher.Get()
             Dim item As ManagementObject
             Dim itemProperties As PropertyDataCollection
 
@@ -39,15 +39,15 @@ Public Module modLoggingHelper
     ''' </summary>
     Public Function GetHardwareCSVList() As String
         Dim strHardwareDevices As String
-        Dim commaDelimiter As Char = ControlChars.Tab 'since O is the csv delimiter use tab separated list of devices' properties.
+        Dim delimiter As Char = ControlChars.Tab 'since a comma is the csv delimiter use tab separated list of devices' properties.
 
         ' This header row has five named columns followed by "ETC,". The device rows that follow
         ' use the same tab delimiter.
-        strHardwareDevices = "SECTION" & commaDelimiter & _
-         "NAME" & commaDelimiter & _
-         "MANUFACTURER" & commaDelimiter & _
-         "PROPERTY_3" & commaDelimiter & _
-         "PROPERTY_4" & commaDelimiter & _
+        strHardwareDevices = "SECTION" & delimiter & _
+         "NAME" & delimiter & _
+         "MANUFACTURER" & delimiter & _
+         "PROPERTY_3" & delimiter & _
+         "PROPERTY_4" & delimiter & _
          "ETC," & vbCrLf
 
         '#Region "Processor"
@@ -60,11 +60,11 @@ Public Module modLoggingHelper
         Dim processorDeviceID As String = _
  GetHardwareInfo("Win32_Processor", "DeviceID")
         strHardwareDevices = strHardwareDevices & _
-         "PROCESSOR" & commaDelimiter & _
-         processorName & commaDelimiter & _
-         processorManufacturer & commaDelimiter & _
-         processorCaption & commaDelimiter & _
-         processorDeviceID & commaDelimiter & _
+         "PROCESSOR" & delimiter & _
+         processorName & delimiter & _
+         processorManufacturer & delimiter & _
+         processorCaption & delimiter & _
+         processorDeviceID & delimiter & _
          vbCrLf
 
         '#End Region
@@ -77,10 +77,10 @@ Public Module modLoggingHelper
         Dim graphicsControllerVideoProcessor As String = _
  GetHardwareInfo("Win32_VideoController", "VideoProcessor")
         strHardwareDevices = strHardwareDevices & _
-             "GRAPHICS CONTROLLER" & commaDelimiter & _
-             graphicsControllerName & commaDelimiter & _
-             graphicsControllerCaption & commaDelimiter & _
-             graphicsControllerVideoProcessor & commaDelimiter & _
+             "GRAPHICS CONTROLLER" & delimiter & _
+             graphicsControllerName & delimiter & _
+             graphicsControllerCaption & delimiter & _
+             graphicsControllerVideoProcessor & delimiter & _
              vbCrLf
 
         '#End Region
@@ -125,15 +125,15 @@ Public Module modLoggingHelper
 
             ' Each drive entry spans two lines, because PNPDeviceID begins the line after the
             ' vbCrLf.
-            strHardwareDevices = strHardwareDevices & "HARD DRIVE" & commaDelimiter & _
+            strHardwareDevices = strHardwareDevices & "HARD DRIVE" & delimiter & _
              "DRIVE LETTER: " & strDriveAssignedLetter & _
-                commaDelimiter & _
-                diskDrive.GetPropertyValue("Model") & commaDelimiter & _
+                delimiter & _
+                diskDrive.GetPropertyValue("Model") & delimiter & _
              diskDrive.GetPropertyValue("Model") & " S/N: " & _
-               diskDrive.GetPropertyValue("SerialNumber") & commaDelimiter & _
+               diskDrive.GetPropertyValue("SerialNumber") & delimiter & _
              diskDrive.GetPropertyValue("InterfaceType") & _
-             commaDelimiter & vbCrLf & _
-             diskDrive.GetPropertyValue("PNPDeviceID") & commaDelimiter
+             delimiter & vbCrLf & _
+             diskDrive.GetPropertyValue("PNPDeviceID") & delimiter
 
 
         Next
