@@ -29,10 +29,6 @@ Public Class DrawingSerializer
     Private Shared DSSerializerForSelection As New DataContractSerializer(GetType(List(Of DrawingObject)), AllObjectTypes, Int16.MaxValue, False, True, Nothing)
 
     Public Shared Function ExportToXML(drawing As DrawingVM, selectedOnly As Boolean) As String
-        ' Create an XmlSerializerNamespaces object.
-        Dim ns As New XmlSerializerNamespaces()
-        ns.Add(String.Empty, String.Empty)
-
         Dim xsb As New StringBuilder
         Using sw As New StringWriter(xsb)
             Using xw = XmlWriter.Create(sw, New XmlWriterSettings With {.Indent = False, .OmitXmlDeclaration = True})
@@ -50,18 +46,14 @@ Public Class DrawingSerializer
         Return xsb.ToString()
     End Function
 
-    Public Shared Function ExportToXML(DObjs As List(Of DrawingObject)) As String
-        ' Create an XmlSerializerNamespaces object.
-        Dim ns As New XmlSerializerNamespaces()
-        ns.Add(String.Empty, String.Empty)
-
+    Public Shared Function ExportToXML(drawingObjects As List(Of DrawingObject)) As String
         Dim xsb As New StringBuilder
         Using sw As New StringWriter(xsb)
             Using xw = XmlWriter.Create(sw, New XmlWriterSettings With {.Indent = False, .OmitXmlDeclaration = True})
                 ' This serializer does not preserve references, so a shared object is written
                 ' once per reference and no z:Id attributes appear.
-                Dim DSSer As New DataContractSerializer(GetType(List(Of DrawingObject)), AllObjectTypes, Int16.MaxValue, False, False, Nothing)
-                DSSer.WriteObject(xw, DObjs)
+                Dim serializer As New DataContractSerializer(GetType(List(Of DrawingObject)), AllObjectTypes, Int16.MaxValue, False, False, Nothing)
+                serializer.WriteObject(xw, drawingObjects)
                 xw.Close()
             End Using
             sw.Close()
@@ -89,7 +81,7 @@ Public Class DrawingSerializer
 
                 xele = XElement.Parse(xml)
 
-                'fix cornerradius issue
+                ' Each CornerRadius takes the value of the element nested in it.
                 Dim list = xele.Descendants(xele.GetDefaultNamespace() + "CornerRadius").ToList()
                 For Each item In list
                     item.Value = DirectCast(item.FirstNode, XElement).Value

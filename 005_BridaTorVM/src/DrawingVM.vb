@@ -7,8 +7,6 @@ Imports System.Windows.Threading
 Imports CsvHelper
 Imports GalaSoft.MvvmLight.Command
 Imports BridaTor.Common
-Imports BridaTor.DAL
-Imports Selection = BridaTor.Common.Selection
 Imports System.Windows.Media
 Imports DynamicExpresso
 Imports System.Collections.ObjectModel
@@ -730,40 +728,40 @@ Partial Public Class DrawingVM
     End Class
 
 
-    Public Sub New(fp As String)
+    Public Sub New(filePath As String)
         Me.New()
         ' Blocks undo snapshots while the path is assigned, so any SaveStateAndMarkDirty call
         ' triggered meanwhile is ignored.
         SaveStateDisabled = True
-        FullPath = fp
+        FullPath = filePath
         SaveStateDisabled = False
     End Sub
 
     ''' <summary>
-    ''' Template values are in inches and are scaled by FactorToMM into the current unit before
+    ''' Template values are in inches and are scaled by inchesToUnit into the current unit before
     ''' FromUnits. The factor is 2.54 when the unit is centimetres and 1 for inches, so a template
     ''' Left of 10 becomes 25.4 or 10.
     ''' </summary>
     Public Sub InitPrintSettings(template As dsTemplates.TemplateRow)
-        Dim FactorToMM As Double
+        Dim inchesToUnit As Double
         If ViewModelLocator.Main.Unit = Unit.Centimeter Then
-            FactorToMM = 1 / 0.3937007874
+            inchesToUnit = 1 / 0.3937007874
         Else
-            FactorToMM = 1
+            inchesToUnit = 1
         End If
         With PrintSettings
-            .LeftMargin = ViewModelLocator.Main.FromUnits(template.Left * FactorToMM)
-            .RightMargin = ViewModelLocator.Main.FromUnits(template.Right * FactorToMM)
-            .TopMargin = ViewModelLocator.Main.FromUnits(template.Top * FactorToMM)
-            .BottomMargin = ViewModelLocator.Main.FromUnits(template.Bottom * FactorToMM)
-            .PageWidth = ViewModelLocator.Main.FromUnits(template.PageWidth * FactorToMM)
-            .PageHeight = ViewModelLocator.Main.FromUnits(template.PageHeight * FactorToMM)
+            .LeftMargin = ViewModelLocator.Main.FromUnits(template.Left * inchesToUnit)
+            .RightMargin = ViewModelLocator.Main.FromUnits(template.Right * inchesToUnit)
+            .TopMargin = ViewModelLocator.Main.FromUnits(template.Top * inchesToUnit)
+            .BottomMargin = ViewModelLocator.Main.FromUnits(template.Bottom * inchesToUnit)
+            .PageWidth = ViewModelLocator.Main.FromUnits(template.PageWidth * inchesToUnit)
+            .PageHeight = ViewModelLocator.Main.FromUnits(template.PageHeight * inchesToUnit)
             .Rows = template.Rows
             .Columns = template.Columns
         End With
         'set size to one from template
-        Size.Width = ViewModelLocator.Main.FromUnits(template.LabelWidth * FactorToMM)
-        Size.Height = ViewModelLocator.Main.FromUnits(template.LabelHeight * FactorToMM)
+        Size.Width = ViewModelLocator.Main.FromUnits(template.LabelWidth * inchesToUnit)
+        Size.Height = ViewModelLocator.Main.FromUnits(template.LabelHeight * inchesToUnit)
         ' Attached only after the margins, page size and grid are assigned, so those
         ' assignments do not reach PrintSettings_PropertyChanged through this subscription.
         AddHandler _PrintSettings.PropertyChanged, AddressOf PrintSettings_PropertyChanged
@@ -829,42 +827,42 @@ Partial Public Class DrawingVM
             ' For .bdz and .xml the expected entry is the file's own name with a .xml
             ' extension, e.g. "Visitor.bdz" gives "Visitor.xml". Other extensions expect an
             ' entry with the unchanged file name.
-            Dim saveToExtension As String = filePath
+            Dim entryPath As String = filePath
             Select Case Path.GetExtension(filePath).ToLower
                 Case ".bdz", ".xml"
-                    saveToExtension = Path.ChangeExtension(filePath, ".xml")
+                    entryPath = Path.ChangeExtension(filePath, ".xml")
             End Select
             ' Every extension except .xml is treated as a zip archive. An .xml file is copied
             ' into the temp folder so that both cases read from there.
             If Not Path.GetExtension(filePath).ToLower = ".xml" Then
                 System.IO.Compression.ZipFile.ExtractToDirectory(filePath, tmpPath)
             Else
-                File.Copy(filePath, Path.Combine(tmpPath, Path.GetFileName(saveToExtension)))
+                File.Copy(filePath, Path.Combine(tmpPath, Path.GetFileName(entryPath)))
             End If
             If notifyProgress Then ViewModelLocator.Main.NotifyStatusUpdate("Opening drawing", 30, StatusIcon.Message)
-            Dim fileInArchive As String = Path.Combine(tmpPath, Path.GetFileName(saveToExtension))
+            Dim fileInArchive As String = Path.Combine(tmpPath, Path.GetFileName(entryPath))
 
             ' When the expected entry is absent, the first *.badge file returned by GetFiles
             ' is used. If there is none, the user is told and Open returns Nothing.
             If Not File.Exists(fileInArchive) Then
-                Dim xml = Directory.GetFiles(tmpPath, "*.badge")
-                If xml.Length > 0 Then
-                    fileInArchive = xml(0)
+                Dim badgeFiles = Directory.GetFiles(tmpPath, "*.badge")
+                If badgeFiles.Length > 0 Then
+                    fileInArchive = badgeFiles(0)
                 Else
                     ViewModelLocator.DlgService.ShowMessage("There was an error trying to open the selected badge file. The badge file is corrupt.",
                                            True)
                     Return Nothing
                 End If
             End If
-            Dim badgeD = File.ReadAllText(fileInArchive)
+            Dim drawingXml = File.ReadAllText(fileInArchive)
 
             ' Maps the older namespace name in the serialized text to BridaTor.VM. The recovery
             ' calls below re-read the file, so they get the text without this mapping.
-            If badgeD.Contains("BD_Desktop_VM") Then badgeD = badgeD.Replace("BD_Desktop_VM", "BridaTor.VM")
+            If drawingXml.Contains("BD_Desktop_VM") Then drawingXml = drawingXml.Replace("BD_Desktop_VM", "BridaTor.VM")
 
             ' Text containing "Size xmlns:" is the old format. A drawing recovered here counts
             ' as new, as a converted one does, so saving it asks for a path.
-            If badgeD.Contains("Size xmlns:") Then
+            If drawingXml.Contains("Size xmlns:") Then
                 If ViewModelLocator.DlgService.AskBooleanQuestion("File appears to be in old format. Try to recover the file?") Then
                     drawing = DrawingSerializer.ImportFromXML(File.ReadAllText(fileInArchive), True)
                     If drawing Is Nothing Then ViewModelLocator.DlgService.ShowMessage("Badge file could not be recovered.", True)
@@ -877,7 +875,7 @@ Partial Public Class DrawingVM
                 End If
             Else
                 ' The second argument is True only on the recovery attempts.
-                drawing = DrawingSerializer.ImportFromXML(badgeD, False)
+                drawing = DrawingSerializer.ImportFromXML(drawingXml, False)
                 Dim loadSuccess = False
                 If drawing Is Nothing Then
                     If ViewModelLocator.DlgService.AskBooleanQuestion(

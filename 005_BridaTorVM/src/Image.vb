@@ -288,17 +288,17 @@ Public Class Image
     End Function
 
     Public Overrides Function GetVariables() As String()
-        Dim v As String() = MyBase.GetVariables()
-        Dim pv As String() = ExpressionEvaluator.GetVariables(Me.Source)
-        Dim sv As String() = New String(-1) {}
+        Dim baseVars As String() = MyBase.GetVariables()
+        Dim sourceVars As String() = ExpressionEvaluator.GetVariables(Me.Source)
+        Dim bindingVars As String() = New String(-1) {}
 
         ' When Source is bound, the binding's variables are added after those of the literal
         ' Source.
         If ExpressionBindings.ContainsKey("Source") Then
-            sv = ExpressionEvaluator.GetVariables(ExpressionBindings("Source"))
+            bindingVars = ExpressionEvaluator.GetVariables(ExpressionBindings("Source"))
         End If
 
-        Return v.Concat(pv).Concat(sv).ToArray()
+        Return baseVars.Concat(sourceVars).Concat(bindingVars).ToArray()
     End Function
 
     Friend Shared Function ReplacePhotoVariable(ByVal propValue As String, ByVal photos As String(), Optional ByVal escapeBackslash As Boolean = False) As String

@@ -78,16 +78,16 @@ Inherits BridaTor.VM.RectangularObject
         Dim ub As Double = REDUCED_RECT_HEIGHT
         While ub - lb > 0.1
             Dim midSize As Double = (lb + ub) / 2
-            Dim text_ As Media.FormattedText
+            Dim formattedText As Media.FormattedText
 
-            text_ = New Media.FormattedText(value, Globalization.CultureInfo.CurrentCulture, System.Windows.FlowDirection.LeftToRight, New Media.Typeface(FontFamily, FontStyle, FontWeight, FontStretch), midSize, Stroke, ViewModelLocator.ScreenService.GetPixelsPerDip()) With {.Trimming = TextTrimming.None}
+            formattedText = New Media.FormattedText(value, Globalization.CultureInfo.CurrentCulture, System.Windows.FlowDirection.LeftToRight, New Media.Typeface(FontFamily, FontStyle, FontWeight, FontStretch), midSize, Stroke, ViewModelLocator.ScreenService.GetPixelsPerDip()) With {.Trimming = TextTrimming.None}
 
             ' With wrapping, lines break at the reduced width, so in practice the height decides
             ' the fit. Without wrapping, the single line's width is compared directly.
             If TextWrapping = TextWrapping.Wrap OrElse TextWrapping = TextWrapping.WrapWithOverflow Then
-                text_.MaxTextWidth = REDUCED_RECT_WIDTH
+                formattedText.MaxTextWidth = REDUCED_RECT_WIDTH
             End If
-            If text_.Width <= REDUCED_RECT_WIDTH AndAlso text_.Height <= REDUCED_RECT_HEIGHT Then
+            If formattedText.Width <= REDUCED_RECT_WIDTH AndAlso formattedText.Height <= REDUCED_RECT_HEIGHT Then
                 lb = midSize
             Else
                 ub = midSize
@@ -423,8 +423,7 @@ Inherits BridaTor.VM.RectangularObject
     End Property
 
     Public Overrides Function Clone() As Object
-        Dim d As Label = DirectCast(MyBase.Clone(), Label)
-        Return d
+        Return DirectCast(MyBase.Clone(), Label)
     End Function
 
 

@@ -125,7 +125,7 @@ Public Class Layer
         mChildren.Add(d)
         ' The object is already in the list, so Count is never 0 here and its own old ZOrder
         ' counts in the maximum. Children at 0, 1, 2 plus a new one at 0 gives it 3.
-        d.ZOrder = If(mChildren.Count > 0, mChildren.Max(Function(l) l.ZOrder) + 1, 0)
+        d.ZOrder = If(mChildren.Count > 0, mChildren.Max(Function(o) o.ZOrder) + 1, 0)
         ' The CollectionChanged handler has already raised "Children" for the Add, so it is raised
         ' twice.
         RaisePropertyChanged("Children")

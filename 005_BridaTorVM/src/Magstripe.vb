@@ -97,9 +97,7 @@ Public Class Magstripe
     End Function
 
     Public Overrides Function Bake() As DrawingObject
-        Dim db = MyBase.Bake()
-        Dim mag = DirectCast(db, Magstripe)
-        Return db
+        Return MyBase.Bake()
     End Function
 
     Public Overrides Function Bake(drv As DataRowView) As DrawingObject
@@ -127,26 +125,26 @@ Public Class Magstripe
     ''' </summary>
     Public Overrides Function GetVariables() As String()
         Dim baseVars = MyBase.GetVariables()
-        Dim trackvars = ExpressionEvaluator.GetVariables(Track1)
-        Dim trackvars2 = ExpressionEvaluator.GetVariables(Track2)
-        Dim trackvars3 = ExpressionEvaluator.GetVariables(Track3)
-        Dim bindingexpr = New String() {}
+        Dim track1Vars = ExpressionEvaluator.GetVariables(Track1)
+        Dim track2Vars = ExpressionEvaluator.GetVariables(Track2)
+        Dim track3Vars = ExpressionEvaluator.GetVariables(Track3)
+        Dim track1BindingVars = New String() {}
         ' A track without a binding contributes an empty array, so the Concat chain below
         ' always has six inputs.
         If ExpressionBindings.ContainsKey("Track1") Then
-            bindingexpr = ExpressionEvaluator.GetVariables(ExpressionBindings("Track1"))
+            track1BindingVars = ExpressionEvaluator.GetVariables(ExpressionBindings("Track1"))
         End If
 
-        Dim bindingexpr2 = New String() {}
+        Dim track2BindingVars = New String() {}
         If ExpressionBindings.ContainsKey("Track2") Then
-            bindingexpr2 = ExpressionEvaluator.GetVariables(ExpressionBindings("Track2"))
+            track2BindingVars = ExpressionEvaluator.GetVariables(ExpressionBindings("Track2"))
         End If
 
-        Dim bindingexpr3 = New String() {}
+        Dim track3BindingVars = New String() {}
         If ExpressionBindings.ContainsKey("Track3") Then
-            bindingexpr3 = ExpressionEvaluator.GetVariables(ExpressionBindings("Track3"))
+            track3BindingVars = ExpressionEvaluator.GetVariables(ExpressionBindings("Track3"))
         End If
-        Dim combinedVars = baseVars.Concat(trackvars).Concat(trackvars2).Concat(trackvars3).Concat(bindingexpr).Concat(bindingexpr2).Concat(bindingexpr3)
+        Dim combinedVars = baseVars.Concat(track1Vars).Concat(track2Vars).Concat(track3Vars).Concat(track1BindingVars).Concat(track2BindingVars).Concat(track3BindingVars)
         Return combinedVars.ToArray()
     End Function
 End Class

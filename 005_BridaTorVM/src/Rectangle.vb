@@ -61,8 +61,7 @@ Public Class Rectangle
 
 
     Public Overrides Function Clone() As Object
-        Dim d As Rectangle = DirectCast(MyBase.Clone(), Rectangle)
-        Return d
+        Return DirectCast(MyBase.Clone(), Rectangle)
     End Function
 
 

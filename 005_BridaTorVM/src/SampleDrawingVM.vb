@@ -19,16 +19,16 @@ Public Class SampleDrawingVM
         Me.DataSource.SelectedTable = "users"
         Me.DataSource.GetDataCommand.Execute(True)
 
-        Dim v As New DataTableSelect(Me.DataSource.Table)
+        Dim rows As New DataTableSelect(Me.DataSource.Table)
         ' Indexes 0, 2, 3 and 4 need at least five rows. Row 1 gets no photo, while rows 2 and 3
         ' get several.
-        Me._MatchedPhotos.AddPhotoItem(v(0), New PhotoItem("C:\Samples\SampleImages\Images\03DSCF0003.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(2), New PhotoItem("C:\Samples\SampleImages\Images\27DSCF0027.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(2), New PhotoItem("C:\Samples\SampleImages\Images\05DSCF0005.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(3), New PhotoItem("C:\Samples\SampleImages\Images\06DSCF0006.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(3), New PhotoItem("C:\Samples\SampleImages\Images\07DSCF0007.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(3), New PhotoItem("C:\Samples\SampleImages\Images\08DSCF0008.JPG"), -1)
-        Me._MatchedPhotos.AddPhotoItem(v(4), New PhotoItem("C:\Samples\SampleImages\Images\09DSCF0009.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(0), New PhotoItem("C:\Samples\SampleImages\Images\03DSCF0003.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(2), New PhotoItem("C:\Samples\SampleImages\Images\27DSCF0027.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(2), New PhotoItem("C:\Samples\SampleImages\Images\05DSCF0005.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(3), New PhotoItem("C:\Samples\SampleImages\Images\06DSCF0006.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(3), New PhotoItem("C:\Samples\SampleImages\Images\07DSCF0007.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(3), New PhotoItem("C:\Samples\SampleImages\Images\08DSCF0008.JPG"), -1)
+        Me._MatchedPhotos.AddPhotoItem(rows(4), New PhotoItem("C:\Samples\SampleImages\Images\09DSCF0009.JPG"), -1)
         Me._OrphanPhotos.Add(New PhotoItem("C:\Samples\SampleImages\Images\18DSCF0018.JPG"))
         Me._OrphanPhotos.Add(New PhotoItem("C:\Samples\SampleImages\Images\19DSCF0019.JPG"))
         Me._OrphanPhotos.Add(New PhotoItem("C:\Samples\SampleImages\Images\20DSCF0020.JPG"))

@@ -1055,8 +1055,7 @@ Public Class Selection
         If filename <> "" Then
             For Each DObj As DrawingObject In CurrentSelection
                 If TypeOf DObj Is Image Then
-                    Dim Img As Image = CType(DObj, Image)
-                    Img.Source = filename
+                    CType(DObj, Image).Source = filename
                 End If
             Next DObj
         End If
@@ -1099,8 +1098,7 @@ Public Class Selection
         ' Only DesignerSource is cleared. Source is not touched.
         For Each DObj As DrawingObject In CurrentSelection
             If TypeOf DObj Is Image Then
-                Dim Img As Image = CType(DObj, Image)
-                Img.DesignerSource = Nothing
+                CType(DObj, Image).DesignerSource = Nothing
             End If
         Next DObj
     End Sub

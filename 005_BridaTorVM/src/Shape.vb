@@ -99,13 +99,13 @@ Public MustInherit Class Shape : Inherits RectangularObject
 
 #Region "Functions"
     Public Overrides Function Clone() As Object
-        Dim t = DirectCast(MyBase.Clone(), Shape)
+        Dim copy = DirectCast(MyBase.Clone(), Shape)
 
         ' Every listener on this object is removed from the copy, so changes to the copy reach
         ' none of the original's subscribers.
         If MyBase.PropertyChangedHandler IsNot Nothing Then
-            For Each d In MyBase.PropertyChangedHandler.GetInvocationList()
-                RemoveHandler t.PropertyChanged, DirectCast(d, PropertyChangedEventHandler)
+            For Each handler In MyBase.PropertyChangedHandler.GetInvocationList()
+                RemoveHandler copy.PropertyChanged, DirectCast(handler, PropertyChangedEventHandler)
             Next
         End If
 
@@ -114,17 +114,17 @@ Public MustInherit Class Shape : Inherits RectangularObject
             ' queued, so the returned copy can still hold the original brushes until the
             ' queued work runs.
             DispatcherHelper.CheckBeginInvokeOnUI(Sub()
-                                                      t.Stroke = Me.Stroke.Clone
+                                                      copy.Stroke = Me.Stroke.Clone
                                                   End Sub)
         End If
 
         If Me.Fill Is Nothing = False Then
             DispatcherHelper.CheckBeginInvokeOnUI(Sub()
-                                                      t.Fill = Me.Fill.Clone
+                                                      copy.Fill = Me.Fill.Clone
                                                   End Sub)
         End If
 
-        Return t
+        Return copy
     End Function
 
     Public Overloads Overrides Function Bake() As DrawingObject

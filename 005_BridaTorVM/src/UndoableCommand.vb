@@ -12,15 +12,15 @@ Public Class UndoableCommand
     Private _CanUndo As Func(Of Boolean)
 
     ' Public Interface
-    Public Sub New(signatureExecute As Action, signatureUndo As Action)
-        MyBase.New(signatureExecute)
-        _Undo = signatureUndo
+    Public Sub New(execute As Action, undo As Action)
+        MyBase.New(execute)
+        _Undo = undo
     End Sub
 
-    Public Sub New(signatureExecute As Action, signatureCanExecute As Func(Of Boolean), signatureUndo As Action, signatureCanUndo As Func(Of Boolean))
-        MyBase.New(signatureExecute, signatureCanExecute)
-        _Undo = signatureUndo
-        _CanUndo = signatureCanUndo
+    Public Sub New(execute As Action, canExecute As Func(Of Boolean), undo As Action, canUndo As Func(Of Boolean))
+        MyBase.New(execute, canExecute)
+        _Undo = undo
+        _CanUndo = canUndo
     End Sub
 
     ''' <summary>

@@ -414,17 +414,17 @@ Public Class XPB1Importer
                 lbl.FontSize = Single.Parse(m.Groups("Size").Value, Globalization.CultureInfo.InvariantCulture)
             Else
                 'convert m.Groups(3).Value to style
-                Dim fs As Integer = If(m.Groups(3).Value.IndexOf("B") < 0, 0, 1) Or If(m.Groups(3).Value.IndexOf("I") >= 0, 2, 0) Or If(m.Groups(3).Value.IndexOf("U") >= 0, 4, 0)
+                Dim styleFlags As Integer = If(m.Groups(3).Value.IndexOf("B") < 0, 0, 1) Or If(m.Groups(3).Value.IndexOf("I") >= 0, 2, 0) Or If(m.Groups(3).Value.IndexOf("U") >= 0, 4, 0)
 
                 lbl.FontFamily = CType(New FontFamilyConverter().ConvertFromString(m.Groups("Font").Value), FontFamily)
                 lbl.FontSize = Single.Parse(m.Groups("Size").Value, Globalization.CultureInfo.InvariantCulture)
-                If (fs And 1) = 1 Then
+                If (styleFlags And 1) = 1 Then
                     lbl.FontWeight = FontWeights.Bold
                 End If
-                If (fs And 2) = 2 Then
+                If (styleFlags And 2) = 2 Then
                     lbl.FontStyle = FontStyles.Italic
                 End If
-                If (fs And 4) = 4 Then
+                If (styleFlags And 4) = 4 Then
                     lbl.TextDecoration = TextDecorationType.Underline
                 End If
             End If
