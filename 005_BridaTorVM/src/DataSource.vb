@@ -21,17 +21,17 @@ Public Class DataSource : Inherits ObservableObject
         ' below use Dictionary.Add, which throws on a duplicate key.
         _Providers = DBProviderBase.GetProviderFactoryClasses.AsEnumerable.ToDictionary(Of String, String)(Function(r) r.Field(Of String)("InvariantName"), Function(r) r.Field(Of String)("Name"))
 
-        [_Providers].Add("CSV File", "CSV File")
-        [_Providers].Add("Tab-delimited File", "Tab-delimited File")
+        _Providers.Add("CSV File", "CSV File")
+        _Providers.Add("Tab-delimited File", "Tab-delimited File")
         ' SQLite is added only when it is not registered as a factory, because a second Add
         ' with the same key would throw.
-        If Not [_Providers].Any(Function(p) p.Key = "System.Data.SQLite") Then
-            [_Providers].Add("System.Data.SQLite", "SQLite database")
+        If Not _Providers.Any(Function(p) p.Key = "System.Data.SQLite") Then
+            _Providers.Add("System.Data.SQLite", "SQLite database")
         End If
     End Sub
 
     Private _DVM As DrawingVM
-    Public Property [Drawing] As DrawingVM
+    Public Property Drawing As DrawingVM
         Get
             Return _DVM
         End Get
@@ -41,26 +41,26 @@ Public Class DataSource : Inherits ObservableObject
     End Property
 
     Private _SelectedProvider As String = "System.Data.OleDb"
-    Public Property [SelectedProvider] As String
+    Public Property SelectedProvider As String
         Get
-            Return [_SelectedProvider]
+            Return _SelectedProvider
         End Get
         Set(ByVal value As String)
-            If [_SelectedProvider] <> value Then
-                [_SelectedProvider] = value
+            If _SelectedProvider <> value Then
+                _SelectedProvider = value
                 RaisePropertyChanged("SelectedProvider")
             End If
         End Set
     End Property
 
     Private _ConnectionString As String = ""
-    Public Property [ConnectionString] As String
+    Public Property ConnectionString As String
         Get
-            Return [_ConnectionString]
+            Return _ConnectionString
         End Get
         Set(ByVal value As String)
-            If [_ConnectionString] <> value Then
-                [_ConnectionString] = value
+            If _ConnectionString <> value Then
+                _ConnectionString = value
                 RaisePropertyChanged("ConnectionString")
                 Me.RefreshTablesCommand.RaiseCanExecuteChanged()
             End If
@@ -81,13 +81,13 @@ Public Class DataSource : Inherits ObservableObject
     End Property
 
     Private _IsQuery As Boolean = False
-    Public Property [IsQuery] As Boolean
+    Public Property IsQuery As Boolean
         Get
-            Return [_IsQuery]
+            Return _IsQuery
         End Get
         Set(ByVal value As Boolean)
-            If [_IsQuery] <> value Then
-                [_IsQuery] = value
+            If _IsQuery <> value Then
+                _IsQuery = value
                 RaisePropertyChanged("IsQuery")
                 Me.RefreshTablesCommand.RaiseCanExecuteChanged()
                 Me.GetDataCommand.RaiseCanExecuteChanged()
@@ -101,13 +101,13 @@ Public Class DataSource : Inherits ObservableObject
     End Property
 
     Private _Query As String = ""
-    Public Property [Query] As String
+    Public Property Query As String
         Get
-            Return [_Query]
+            Return _Query
         End Get
         Set(ByVal value As String)
-            If [_Query] <> value Then
-                [_Query] = value
+            If _Query <> value Then
+                _Query = value
                 RaisePropertyChanged("Query")
                 Me.GetDataCommand.RaiseCanExecuteChanged()
             End If
@@ -115,13 +115,13 @@ Public Class DataSource : Inherits ObservableObject
     End Property
 
     Private _IsQueryExecuting As Boolean = False
-    Public Property [IsQueryExecuting] As Boolean
+    Public Property IsQueryExecuting As Boolean
         Get
-            Return [_IsQueryExecuting]
+            Return _IsQueryExecuting
         End Get
         Set(ByVal value As Boolean)
-            If [_IsQueryExecuting] <> value Then
-                [_IsQueryExecuting] = value
+            If _IsQueryExecuting <> value Then
+                _IsQueryExecuting = value
                 RaisePropertyChanged("IsQueryExecuting")
             End If
         End Set
@@ -129,13 +129,13 @@ Public Class DataSource : Inherits ObservableObject
 
     Private _Providers As Dictionary(Of String, String) = Nothing
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [Providers] As Dictionary(Of String, String)
+    Public Property Providers As Dictionary(Of String, String)
         Get
-            Return [_Providers]
+            Return _Providers
         End Get
         Set(ByVal value As Dictionary(Of String, String))
-            If [_Providers] IsNot value Then
-                [_Providers] = value
+            If _Providers IsNot value Then
+                _Providers = value
                 RaisePropertyChanged("Providers")
             End If
         End Set
@@ -143,26 +143,26 @@ Public Class DataSource : Inherits ObservableObject
 
     Private _Tables() As Tuple(Of String, Boolean)
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [Tables] As Tuple(Of String, Boolean)()
+    Public Property Tables As Tuple(Of String, Boolean)()
         Get
-            Return [_Tables]
+            Return _Tables
         End Get
         Set(ByVal value As Tuple(Of String, Boolean)())
-            If [_Tables] IsNot value Then
-                [_Tables] = value
+            If _Tables IsNot value Then
+                _Tables = value
                 RaisePropertyChanged("Tables")
             End If
         End Set
     End Property
 
     Private _SelectedTable As String = ""
-    Public Property [SelectedTable] As String
+    Public Property SelectedTable As String
         Get
-            Return [_SelectedTable]
+            Return _SelectedTable
         End Get
         Set(ByVal value As String)
-            If [_SelectedTable] <> value Then
-                [_SelectedTable] = value
+            If _SelectedTable <> value Then
+                _SelectedTable = value
                 RaisePropertyChanged("SelectedTable")
                 Me.GetDataCommand.RaiseCanExecuteChanged()
                 ' Picking a table starts an async load. While a load runs,
@@ -177,9 +177,9 @@ Public Class DataSource : Inherits ObservableObject
 
     Private _Columns As dsImport.QuerySchemaDataTable = Nothing
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [Columns] As dsImport.QuerySchemaDataTable
+    Public Property Columns As dsImport.QuerySchemaDataTable
         Get
-            Return [_Columns]
+            Return _Columns
         End Get
         Set(ByVal value As dsImport.QuerySchemaDataTable)
             ' Set raises the Columns change only when the value differs. ColumnNames is
@@ -201,28 +201,28 @@ Public Class DataSource : Inherits ObservableObject
         Get
             ' A delimited file counts as a source without a table or query, because the file
             ' itself holds the rows.
-            Return (If(_IsQuery, _Query <> "", _SelectedTable <> "")) OrElse [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File"
+            Return (If(_IsQuery, _Query <> "", _SelectedTable <> "")) OrElse _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File"
         End Get
     End Property
 
     Private _Table As New DataTableSelect(New DataTable())
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [Table] As DataTableSelect
+    Public Property Table As DataTableSelect
         Get
-            Return [_Table]
+            Return _Table
         End Get
         Set(ByVal value As DataTableSelect)
-            If [_Table] IsNot value Then
+            If _Table IsNot value Then
                 ' The old table is unhooked before it is disposed, so its events no longer
                 ' reach this object. Nothing is a valid new value.
-                If [_Table] IsNot Nothing Then
-                    RemoveHandler [_Table].SelectionColumnChanging, AddressOf Table_SelectionChanging
-                    [_Table].Dispose()
+                If _Table IsNot Nothing Then
+                    RemoveHandler _Table.SelectionColumnChanging, AddressOf Table_SelectionChanging
+                    _Table.Dispose()
                 End If
-                [_Table] = value
-                If [_Table] IsNot Nothing Then AddHandler [_Table].SelectionColumnChanging, AddressOf Table_SelectionChanging
+                _Table = value
+                If _Table IsNot Nothing Then AddHandler _Table.SelectionColumnChanging, AddressOf Table_SelectionChanging
                 RaisePropertyChanged("Table")
-                [Messenger].Default.Send(ApplicationMessageType.DataSourceChanged)
+                Messenger.Default.Send(ApplicationMessageType.DataSourceChanged)
             End If
         End Set
     End Property
@@ -254,31 +254,31 @@ Public Class DataSource : Inherits ObservableObject
     End Property
 
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [BrowseConnectionStringCommand] As RelayCommand = New RelayCommand(AddressOf BrowseConnectionString_Executed, Function() True)
+    Public Property BrowseConnectionStringCommand As RelayCommand = New RelayCommand(AddressOf BrowseConnectionString_Executed, Function() True)
 
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [RefreshTablesCommand] As RelayCommand = New RelayCommand(AddressOf RefreshTables_Executed, AddressOf RefreshTables_CanExecute)
+    Public Property RefreshTablesCommand As RelayCommand = New RelayCommand(AddressOf RefreshTables_Executed, AddressOf RefreshTables_CanExecute)
 
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [GetDataCommand] As RelayCommand = New RelayCommand(AddressOf GetData_Executed, AddressOf GetData_CanExecute)
+    Public Property GetDataCommand As RelayCommand = New RelayCommand(AddressOf GetData_Executed, AddressOf GetData_CanExecute)
 
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [GetDataAsyncCommand] As RelayCommand = New RelayCommand(AddressOf GetDataAsync_Executed, AddressOf GetDataAsync_CanExecute)
+    Public Property GetDataAsyncCommand As RelayCommand = New RelayCommand(AddressOf GetDataAsync_Executed, AddressOf GetDataAsync_CanExecute)
 
     <XmlIgnore()> <IgnoreDataMember()> _
-    Public Property [UpdateDataSourceCommand] As RelayCommand = New RelayCommand(AddressOf UpdateDataSource_Executed, Function() True)
+    Public Property UpdateDataSourceCommand As RelayCommand = New RelayCommand(AddressOf UpdateDataSource_Executed, Function() True)
 
     Private Function RefreshTables_CanExecute() As Boolean
         ' Only database providers have a table list, and only in table mode with a connection
         ' string set.
-        Return [_SelectedProvider] <> "" AndAlso [_SelectedProvider] <> "CSV File" AndAlso [_SelectedProvider] <> "Tab-delimited File" AndAlso [_ConnectionString] <> "" AndAlso Not [_IsQuery]
+        Return _SelectedProvider <> "" AndAlso _SelectedProvider <> "CSV File" AndAlso _SelectedProvider <> "Tab-delimited File" AndAlso _ConnectionString <> "" AndAlso Not _IsQuery
     End Function
 
     Private Sub BrowseConnectionString_Executed()
         Using l_Dialog As New Microsoft.Data.ConnectionUI.DataConnectionDialog()
             Microsoft.Data.ConnectionUI.DataSource.AddStandardDataSources(l_Dialog)
 
-            Select Case [_SelectedProvider]
+            Select Case _SelectedProvider
                 Case "System.Data.Odbc"
                     l_Dialog.SelectedDataSource = Microsoft.Data.ConnectionUI.DataSource.OdbcDataSource
                     l_Dialog.SelectedDataProvider = Microsoft.Data.ConnectionUI.DataProvider.OdbcDataProvider
@@ -304,7 +304,7 @@ Public Class DataSource : Inherits ObservableObject
                                 Me.RefreshTablesCommand.Execute(Nothing)
                                 ' Selecting the first table goes through the SelectedTable
                                 ' setter, which starts the async load.
-                                If [_Tables] IsNot Nothing AndAlso [_Tables].Length > 0 Then Me.SelectedTable = [_Tables].First.Item1
+                                If _Tables IsNot Nothing AndAlso _Tables.Length > 0 Then Me.SelectedTable = _Tables.First.Item1
                             End If
                         Catch ex As Exception
                             ViewModelLocator.DlgService.ShowMessage("Failed to open selected database. The error message is: " & ex.Message, True)
@@ -337,7 +337,7 @@ Public Class DataSource : Inherits ObservableObject
                 Me.ConnectionString = l_Dialog.ConnectionString
                 If Me.RefreshTablesCommand.CanExecute(Nothing) Then
                     Me.RefreshTablesCommand.Execute(Nothing)
-                    If [_Tables] IsNot Nothing AndAlso [_Tables].Length > 0 Then Me.SelectedTable = [_Tables].First.Item1
+                    If _Tables IsNot Nothing AndAlso _Tables.Length > 0 Then Me.SelectedTable = _Tables.First.Item1
                 End If
             End If
         End Using
@@ -348,9 +348,9 @@ Public Class DataSource : Inherits ObservableObject
         Dim l_DB As DBProviderBase
         ' This provider choice is repeated in GetData_Executed, UpdateDataSource_Executed and
         ' GetDataAsync_Executed; a new provider type must be added in all four places.
-        If [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File" Then
+        If _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File" Then
             l_DB = New DelimitedFileDBProvider
-        ElseIf [_SelectedProvider] = "System.Data.SQLite" Then
+        ElseIf _SelectedProvider = "System.Data.SQLite" Then
             l_DB = New SQLiteDBProvider
         Else
             l_DB = New GenericDBProvider
@@ -358,11 +358,11 @@ Public Class DataSource : Inherits ObservableObject
 
         ' Delimited files have no table list; clearing Tables and requerying the command is
         ' all that is done.
-        If [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File" Then
+        If _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File" Then
             Me.Tables = Nothing
             Me.GetDataCommand.RaiseCanExecuteChanged()
         Else
-            Dim DBCon As DbConnection = l_DB.CreateDbConnection([_SelectedProvider], [_ConnectionString])
+            Dim DBCon As DbConnection = l_DB.CreateDbConnection(_SelectedProvider, _ConnectionString)
             If DBCon IsNot Nothing Then
                 'We might get an exception while trying to open connection - trap it
                 Try
@@ -373,7 +373,7 @@ Public Class DataSource : Inherits ObservableObject
                 ' State is checked because a failed Open is caught above and leaves the
                 ' connection closed.
                 If DBCon.State = ConnectionState.Open Then
-                    Me.Tables = l_DB.GetAllTablesAndViews([_SelectedProvider], DBCon)
+                    Me.Tables = l_DB.GetAllTablesAndViews(_SelectedProvider, DBCon)
                     Me.GetDataCommand.RaiseCanExecuteChanged()
                 Else
                     ViewModelLocator.DlgService.ShowMessage("Database connection could not be opened. Make sure you have selected correct provider and the connection string is valid.", True)
@@ -390,15 +390,15 @@ Public Class DataSource : Inherits ObservableObject
         Dim l_DB As DBProviderBase
         ' For delimited files the backing fields are reset directly, so no setter runs and no
         ' other fetch starts. The notifications are raised at the end of this method.
-        If [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File" Then
+        If _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File" Then
             l_DB = New DelimitedFileDBProvider With {
-                .TextFileHasHeaders = [_TextFileHasHeaders]
+                .TextFileHasHeaders = _TextFileHasHeaders
             }
             'Just to be on the safe side; reset query and table name
-            [_Query] = ""
-            [_IsQuery] = False
-            [_SelectedTable] = ""
-        ElseIf [_SelectedProvider] = "System.Data.SQLite" Then
+            _Query = ""
+            _IsQuery = False
+            _SelectedTable = ""
+        ElseIf _SelectedProvider = "System.Data.SQLite" Then
             l_DB = New SQLiteDBProvider
         Else
             l_DB = New GenericDBProvider
@@ -406,10 +406,10 @@ Public Class DataSource : Inherits ObservableObject
 
         ' The same argument is either the SQL text or a table name, depending on IsQuery. A
         ' Nothing schema means the source could not be read, and Table is then cleared.
-        Me.Columns = l_DB.GetQuerySchema([_SelectedProvider], [_ConnectionString], If([_IsQuery], [_Query], [_SelectedTable]))
+        Me.Columns = l_DB.GetQuerySchema(_SelectedProvider, _ConnectionString, If(_IsQuery, _Query, _SelectedTable))
         If Me.Columns IsNot Nothing Then
             'Columns schema successfully retrieved. Attempt to get data
-            Dim l_Table As DataTable = l_DB.ExecuteQuery([_SelectedProvider], [_ConnectionString], If([_IsQuery], [_Query], [_SelectedTable]))
+            Dim l_Table As DataTable = l_DB.ExecuteQuery(_SelectedProvider, _ConnectionString, If(_IsQuery, _Query, _SelectedTable))
             Try
                 'The DataTableSelect existing instance should be disposed BEFORE we claim new memory for a new instance (if we're replacing)
                 Me.Table = New DataTableSelect(l_Table)
@@ -446,29 +446,29 @@ Public Class DataSource : Inherits ObservableObject
         End If
 
         Dim l_DB As DBProviderBase
-        If [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File" Then
+        If _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File" Then
             l_DB = New DelimitedFileDBProvider With {
-                .TextFileHasHeaders = [_TextFileHasHeaders]
+                .TextFileHasHeaders = _TextFileHasHeaders
             }
             'Just to be on the safe side; reset query and table name
-            [_Query] = ""
-            [_IsQuery] = False
-            [_SelectedTable] = ""
-        ElseIf [_SelectedProvider] = "System.Data.SQLite" Then
+            _Query = ""
+            _IsQuery = False
+            _SelectedTable = ""
+        ElseIf _SelectedProvider = "System.Data.SQLite" Then
             l_DB = New SQLiteDBProvider
         Else
             l_DB = New GenericDBProvider
         End If
 
         ' For delimited files the table name passed here is empty, because of the reset above.
-        l_DB.ExecuteUpdate(Me.[SelectedProvider], Me.[ConnectionString], Me.Table, Me.SelectedTable)
+        l_DB.ExecuteUpdate(Me.SelectedProvider, Me.ConnectionString, Me.Table, Me.SelectedTable)
     End Sub
 
 
     Private Function GetData_CanExecute() As Boolean
         ' HasSource already accepts both delimited-file providers, so the provider checks
         ' after it add nothing when the names match exactly.
-        Return [_SelectedProvider] <> "" AndAlso [_ConnectionString] <> "" AndAlso (Me.HasSource OrElse Me.[_SelectedProvider] = "CSV File" OrElse Me.[_SelectedProvider] = "Tab-Delimited File") AndAlso Not Me.IsQueryExecuting
+        Return _SelectedProvider <> "" AndAlso _ConnectionString <> "" AndAlso (Me.HasSource OrElse Me._SelectedProvider = "CSV File" OrElse Me._SelectedProvider = "Tab-Delimited File") AndAlso Not Me.IsQueryExecuting
     End Function
 
     Private Sub GetDataAsync_Executed()
@@ -476,17 +476,17 @@ Public Class DataSource : Inherits ObservableObject
         ' The current rows are released before the new fetch starts, so memory can be
         ' reclaimed while the query runs.
         If Table IsNot Nothing Then Table.Dispose()
-        If [_SelectedProvider] = "CSV File" OrElse [_SelectedProvider] = "Tab-delimited File" Then
+        If _SelectedProvider = "CSV File" OrElse _SelectedProvider = "Tab-delimited File" Then
             l_DB = New DelimitedFileDBProvider With {
-                .TextFileHasHeaders = [_TextFileHasHeaders]
+                .TextFileHasHeaders = _TextFileHasHeaders
             }
-        ElseIf [_SelectedProvider] = "System.Data.SQLite" Then
+        ElseIf _SelectedProvider = "System.Data.SQLite" Then
             l_DB = New SQLiteDBProvider
         Else
             l_DB = New GenericDBProvider
         End If
 
-        Me.Columns = l_DB.GetQuerySchema([_SelectedProvider], [_ConnectionString], If([_IsQuery], [_Query], [_SelectedTable]))
+        Me.Columns = l_DB.GetQuerySchema(_SelectedProvider, _ConnectionString, If(_IsQuery, _Query, _SelectedTable))
         ' No fetch starts when the schema cannot be read, and IsQueryExecuting stays False. As in
         ' GetData_Executed, Table is then cleared, since its rows were released above.
         If Me.Columns IsNot Nothing Then
@@ -494,7 +494,7 @@ Public Class DataSource : Inherits ObservableObject
             ' below lets bound controls disable.
             IsQueryExecuting = True
             Me.GetDataAsyncCommand.RaiseCanExecuteChanged()
-            l_DB.ExecuteQueryAsync([_SelectedProvider], [_ConnectionString], If([_IsQuery], [_Query], [_SelectedTable])).ContinueWith(
+            l_DB.ExecuteQueryAsync(_SelectedProvider, _ConnectionString, If(_IsQuery, _Query, _SelectedTable)).ContinueWith(
                 Sub(Tsk As System.Threading.Tasks.Task(Of DataTable))
                     ' The continuation runs off the UI thread. It is marshalled back because
                     ' the Table setter raises property changes and sends a message.
@@ -502,7 +502,7 @@ Public Class DataSource : Inherits ObservableObject
                         Sub()
                             ' The flag is cleared before Result is read, so a failed load does
                             ' not leave the command disabled.
-                            [IsQueryExecuting] = False
+                            IsQueryExecuting = False
                             Me.GetDataAsyncCommand.RaiseCanExecuteChanged()
                             Try
                                 'The DataTableSelect existing instance (if any) should be disposed BEFORE we claim new memory for a new instance
@@ -531,7 +531,7 @@ Public Class DataSource : Inherits ObservableObject
 
     Private Function GetDataAsync_CanExecute() As Boolean
         'Reenter can execute when query/table execution has ended
-        Return [_SelectedProvider] <> "" AndAlso [_ConnectionString] <> "" AndAlso (Me.HasSource OrElse Me.[_SelectedProvider] = "CSV File" OrElse Me.[_SelectedProvider] = "Tab-Delimited File") AndAlso Not Me.IsQueryExecuting
+        Return _SelectedProvider <> "" AndAlso _ConnectionString <> "" AndAlso (Me.HasSource OrElse Me._SelectedProvider = "CSV File" OrElse Me._SelectedProvider = "Tab-Delimited File") AndAlso Not Me.IsQueryExecuting
     End Function
 
 End Class

@@ -1010,7 +1010,7 @@ Partial Public Class DrawingVM
     End Property
 
     <XmlIgnore, IgnoreDataMember>
-    Public Property [IsNew] As Boolean
+    Public Property IsNew As Boolean
         Get
             Return _isNew
         End Get
