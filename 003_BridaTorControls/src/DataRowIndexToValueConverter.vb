@@ -19,9 +19,9 @@ Public Class DataRowIndexToValueConverter
 			values(1) Is DependencyProperty.UnsetValue) Then
 			Return DependencyProperty.UnsetValue
 		Else
-			Dim dvIPB As System.Data.DataRowView = CType(values(0), System.Data.DataRowView)
+			Dim rowView As System.Data.DataRowView = CType(values(0), System.Data.DataRowView)
 			Dim index As Integer = DirectCast(values(1), Integer)
-			Return dvIPB.Item(index)
+			Return rowView.Item(index)
 		End If
 	End Function
 

@@ -20,14 +20,14 @@ Public Class DrawingPrinter
         ' keepTargetAlive is False, so the messenger holds this instance only weakly.
         ' Something else, such as the IoC container, must keep it alive, or messages stop
         ' arriving.
-        Messenger.Default.Register(Of ApplicationMessage(Of PrintMessageArgs))(Me, AddressOf RegisterMessageHandler, False)
+        Messenger.Default.Register(Of ApplicationMessage(Of PrintMessageArgs))(Me, AddressOf HandlePrintMessage, False)
 
     End Sub
 
     ''' <summary>
     ''' Message types other than these three are ignored.
     ''' </summary>
-    Private Sub RegisterMessageHandler(m As ApplicationMessage(Of PrintMessageArgs))
+    Private Sub HandlePrintMessage(m As ApplicationMessage(Of PrintMessageArgs))
         If m.Message = ApplicationMessageType.PrintDrawing Then
             PrintDrawing(m.Content.Drawing, m.Content.DesignerVersion)
         ElseIf m.Message = ApplicationMessageType.PrintPreview Then
@@ -56,27 +56,27 @@ Public Class DrawingPrinter
     ''' </summary>
     Friend Sub PrintDrawing(dvm As DrawingVM, designerVersion As Boolean, Optional settings As System.Drawing.Printing.PageSettings = Nothing, Optional RaiseExceptionOnError As Boolean = False)
 
-        Dim pr As New System.Windows.Controls.PrintDialog
+        Dim printDialog As New System.Windows.Controls.PrintDialog
         Dim capabilities As PrintCapabilities
-        Dim paginator1 As DrawingPaginator
+        Dim paginator As DrawingPaginator
         If settings Is Nothing Then
-            If pr.ShowDialog() <> True Then Return
-            capabilities = pr.PrintQueue.GetPrintCapabilities(pr.PrintTicket)
+            If printDialog.ShowDialog() <> True Then Return
+            capabilities = printDialog.PrintQueue.GetPrintCapabilities(printDialog.PrintTicket)
             If capabilities Is Nothing Then Return
             Dim requestedDuplexing As System.Printing.Duplexing = System.Printing.Duplexing.OneSided
             ' A ticket that leaves duplexing unset is treated as one-sided.
-            If pr.PrintTicket.Duplexing IsNot Nothing Then
-                requestedDuplexing = pr.PrintTicket.Duplexing.Value
+            If printDialog.PrintTicket.Duplexing IsNot Nothing Then
+                requestedDuplexing = printDialog.PrintTicket.Duplexing.Value
             End If
             CheckAndReportDuplex(capabilities.DuplexingCapability, requestedDuplexing, dvm)
-            pr.PrintTicket.Duplexing = requestedDuplexing
+            printDialog.PrintTicket.Duplexing = requestedDuplexing
             ' The orientation is set before the printable area is read, so a landscape drawing
             ' is laid out on landscape pages.
             If dvm.PrintSettings.IsLandscape Then
-                pr.PrintTicket.PageOrientation = PageOrientation.Landscape
+                printDialog.PrintTicket.PageOrientation = PageOrientation.Landscape
             End If
-            paginator1 = New DrawingPaginator(dvm, capabilities)
-            paginator1.PageSize = New Size(pr.PrintableAreaWidth, pr.PrintableAreaHeight)
+            paginator = New DrawingPaginator(dvm, capabilities)
+            paginator.PageSize = New Size(printDialog.PrintableAreaWidth, printDialog.PrintableAreaHeight)
 
         Else
             Dim types As EnumeratedPrintQueueTypes() = New EnumeratedPrintQueueTypes() {EnumeratedPrintQueueTypes.Local, EnumeratedPrintQueueTypes.Connections}
@@ -93,7 +93,7 @@ Public Class DrawingPrinter
                 End If
                 Throw New Exception("No Matchin Printer Found")
             End If
-            pr.PrintQueue = pq
+            printDialog.PrintQueue = pq
             capabilities = pq.GetPrintCapabilities()
             If capabilities Is Nothing Then
                 If Not RaiseExceptionOnError Then
@@ -109,20 +109,20 @@ Public Class DrawingPrinter
 
             ' This replaces the ticket wholesale. Copy count and orientation must be set after
             ' this line, or they are lost.
-            pr.PrintTicket = pq.DefaultPrintTicket
-            pr.PrintTicket.CopyCount = settings.PrinterSettings.Copies
+            printDialog.PrintTicket = pq.DefaultPrintTicket
+            printDialog.PrintTicket.CopyCount = settings.PrinterSettings.Copies
             CheckAndReportDuplex(capabilities.DuplexingCapability, requestedDuplexing, dvm)
-            pr.PrintTicket.Duplexing = requestedDuplexing
+            printDialog.PrintTicket.Duplexing = requestedDuplexing
             If settings.Landscape = True Then
-                pr.PrintTicket.PageOrientation = PageOrientation.Landscape
+                printDialog.PrintTicket.PageOrientation = PageOrientation.Landscape
             Else
-                pr.PrintTicket.PageOrientation = PageOrientation.Portrait
+                printDialog.PrintTicket.PageOrientation = PageOrientation.Portrait
             End If
 
-            paginator1 = New DrawingPaginator(dvm, capabilities)
+            paginator = New DrawingPaginator(dvm, capabilities)
             ' The printable area is read after the queue and ticket above are assigned, so it
             ' reflects the chosen printer.
-            paginator1.PageSize = New Size(pr.PrintableAreaWidth, pr.PrintableAreaHeight)
+            paginator.PageSize = New Size(printDialog.PrintableAreaWidth, printDialog.PrintableAreaHeight)
         End If
 
 
@@ -130,10 +130,10 @@ Public Class DrawingPrinter
         ' capabilities. Otherwise the paginator itself is printed. In both cases the job name
         ' is the drawing's file path.
         If designerVersion Then
-            Dim doc As System.Windows.Documents.FixedDocument = paginator1.ExportToFixedDocument(True, capabilities)
-            pr.PrintDocument(doc.DocumentPaginator, dvm.FullPath)
+            Dim doc As System.Windows.Documents.FixedDocument = paginator.ExportToFixedDocument(True, capabilities)
+            printDialog.PrintDocument(doc.DocumentPaginator, dvm.FullPath)
         Else
-            pr.PrintDocument(paginator1, dvm.FullPath)
+            printDialog.PrintDocument(paginator, dvm.FullPath)
         End If
 
     End Sub

@@ -246,14 +246,14 @@ Public Class DrawingViewer
     Public Function GetReplaceParameters(front As Boolean) As List(Of String)
         Dim Params As New List(Of String)
         If m_DVM IsNot Nothing Then
-            Dim bk As System.Collections.ObjectModel.ReadOnlyCollection(Of BridaTor.VM.DrawingObject)
+            Dim children As System.Collections.ObjectModel.ReadOnlyCollection(Of BridaTor.VM.DrawingObject)
             If front Then
-                bk = m_DVM.FrontChildren
+                children = m_DVM.FrontChildren
             Else
-                bk = m_DVM.BackChildren
+                children = m_DVM.BackChildren
             End If
-            If bk IsNot Nothing AndAlso bk.Count > 0 Then
-                For Each dobj In bk
+            If children IsNot Nothing AndAlso children.Count > 0 Then
+                For Each dobj In children
                     If TypeOf dobj Is BridaTor.VM.Barcode Then
                         Dim b = DirectCast(dobj, BridaTor.VM.Barcode)
                         If b.Data.Contains("[@") Then

@@ -21,8 +21,8 @@ Public Class ExpressionToBrushConverter
             Not values(1) Is DependencyProperty.UnsetValue AndAlso
             TypeOf values(0) Is BridaTor.VM.Selection AndAlso
             TypeOf values(1) Is String) Then
-			Dim OSD As BridaTor.VM.Selection = CType(values(0), BridaTor.VM.Selection)
-			Dim d As Dictionary(Of String, String) = OSD.FirstSelectedObject?.ExpressionBindings
+			Dim selection As BridaTor.VM.Selection = CType(values(0), BridaTor.VM.Selection)
+			Dim d As Dictionary(Of String, String) = selection.FirstSelectedObject?.ExpressionBindings
 			Dim key As String = DirectCast(values(1), String)
 			If d IsNot Nothing AndAlso d.ContainsKey(key) Then
 				Return Brushes.Orange

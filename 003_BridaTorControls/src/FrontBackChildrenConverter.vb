@@ -18,16 +18,16 @@ Public Class FrontBackChildrenConverter
 		End If
 
 		Dim bIsFront As Boolean = DirectCast(values(0), Boolean)
-		Dim DrawingVM As BridaTor.VM.ReadonlyDrawingVM = TryCast(values(1), BridaTor.VM.ReadonlyDrawingVM)
+		Dim drawing As BridaTor.VM.ReadonlyDrawingVM = TryCast(values(1), BridaTor.VM.ReadonlyDrawingVM)
 
-		If DrawingVM Is Nothing Then
+		If drawing Is Nothing Then
 			Return Nothing
 		End If
 
 		If Not bIsFront Then
-			Return DrawingVM.BackChildren
+			Return drawing.BackChildren
 		Else
-			Return DrawingVM.FrontChildren
+			Return drawing.FrontChildren
 		End If
 
 	End Function

@@ -24,17 +24,17 @@ Public Class Helpers
                 ' below the panel's 1. Width is therefore the base, giving 297 wide by 198 high.
                 If iHeight > iContainerHeight Or iWidth > iContainerWidth Then
 
-                    Dim dBadgePorportion As Decimal = CDec(iHeight / iWidth)
+                    Dim dBadgeProportion As Decimal = CDec(iHeight / iWidth)
                     Dim dContainerProportion As Double = iContainerHeight / iContainerWidth
 
                     Dim bUseHeightAsBase As Boolean = False
                     ' When badge and panel differ in orientation, the badge's long side is fitted.
                     ' Otherwise the side with the larger height-to-width ratio decides.
-                    If dBadgePorportion > 1 And dContainerProportion < 1 Then
+                    If dBadgeProportion > 1 And dContainerProportion < 1 Then
                         bUseHeightAsBase = True
-                    ElseIf dBadgePorportion < 1 And dContainerProportion > 1 Then
+                    ElseIf dBadgeProportion < 1 And dContainerProportion > 1 Then
                         bUseHeightAsBase = False
-                    ElseIf dBadgePorportion > dContainerProportion Then
+                    ElseIf dBadgeProportion > dContainerProportion Then
                         bUseHeightAsBase = True
                     Else
                         bUseHeightAsBase = False
@@ -44,7 +44,7 @@ Public Class Helpers
                         cpBorder.Height = iContainerHeight - 3
                         cpBorder.Width = CInt((iContainerHeight - 3) * (iWidth / iHeight))
                     Else
-                        cpBorder.Height = CInt(dBadgePorportion * (iContainerWidth - 3))
+                        cpBorder.Height = CInt(dBadgeProportion * (iContainerWidth - 3))
                         cpBorder.Width = iContainerWidth - 3
                     End If
                 Else

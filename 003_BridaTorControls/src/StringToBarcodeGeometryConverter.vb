@@ -35,17 +35,16 @@ Public Class StringToBarcodeGeometryConverter
             Dim width As Double = DirectCast(values(2), Double)
             Dim height As Double = DirectCast(values(3), Double)
             If (Not String.IsNullOrEmpty(sContent)) Then
-                Dim s As New BarcodeWriterGeometry()
+                Dim writer As New BarcodeWriterGeometry()
 
-                s.Format = barFormat
+                writer.Format = barFormat
                 ' CInt rounds to whole pixels with banker's rounding, e.g. 120.5 gives 120 and
                 ' 121.5 gives 122. A margin of 0 lets the bars fill the whole area.
-                s.Options = New EncodingOptions() With {.Width = CInt(width), .Height = CInt(height), .Margin = 0}
-                Dim scanner As BarcodeWriterGeometry = s
+                writer.Options = New EncodingOptions() With {.Width = CInt(width), .Height = CInt(height), .Margin = 0}
                 ' Content the chosen format cannot encode throws here. The message goes to the
                 ' status bar and an empty geometry is drawn.
                 Try
-                    Return scanner.Write(sContent)
+                    Return writer.Write(sContent)
                 Catch ex As Exception
                     BridaTor.VM.ViewModelLocator.Main.NotifyStatusUpdate(ex.Message, 0, BridaTor.VM.StatusIcon.Error)
                     Return Geometry.Empty

@@ -15,12 +15,12 @@ Public Class DrawingPaginator
     Inherits System.Windows.Documents.DocumentPaginator
 
     Private _DVM As DrawingVM
-    Private _PC As PrintCapabilities
-    Private _SZ As Size
+    Private _Capabilities As PrintCapabilities
+    Private _PageSize As Size
 
     Public Sub New(ByVal dvm As DrawingVM, Optional ByVal pc As PrintCapabilities = Nothing)
         _DVM = dvm
-        _PC = pc
+        _Capabilities = pc
     End Sub
 
     ''' <summary>
@@ -36,22 +36,22 @@ Public Class DrawingPaginator
         Get
             ' Example: 10 selected rows on a 3 x 3 grid gives ceiling(10 / 9) = 2 pages, or 4 with
             ' back sides.
-            Dim ppp% = Math.Ceiling(_DVM.DataSource.Table.SelectedRowsCount / (_DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns))
+            Dim gridPageCount% = Math.Ceiling(_DVM.DataSource.Table.SelectedRowsCount / (_DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns))
 
             If _DVM.BackChildren.Count > 0 Then
-                Return ppp * 2
+                Return gridPageCount * 2
             Else
-                Return ppp
+                Return gridPageCount
             End If
         End Get
     End Property
 
     Public Overrides Property PageSize() As System.Windows.Size
         Get
-            Return _SZ
+            Return _PageSize
         End Get
         Set(ByVal value As System.Windows.Size)
-            _SZ = value
+            _PageSize = value
         End Set
     End Property
 
@@ -75,17 +75,17 @@ Public Class DrawingPaginator
         cnv.IsHitTestVisible = False
         cnv.Margin = _DVM.PrintSettings.Margins
         If backside Then InvertMarginsForBackside(cnv)
-        SetCurPageCanvasTopLeft(cnv, _PC)
+        SetCurPageCanvasTopLeft(cnv, _Capabilities)
         AddTransparentOverlay(cnv, _DVM.PrintSettings.PageWidth, _DVM.PrintSettings.PageHeight)
         For i As Integer = 0 To bakedItems.Count - 1
-            Dim ai = PrintAlbumItem(bakedItems(i), i, _DVM.PrintSettings.Columns, _DVM.Size.Width, _DVM.Size.Height, spacing.Width, spacing.Height, backside, _PC)
+            Dim ai = PrintAlbumItem(bakedItems(i), i, _DVM.PrintSettings.Columns, _DVM.Size.Width, _DVM.Size.Height, spacing.Width, spacing.Height, backside, _Capabilities)
             cnv.Children.Add(ai)
         Next
         cnv.UpdateLayout()
 
-        For Each [cobj] In cnv.Children
-            If TypeOf [cobj] Is AlbumItem Then
-                Dim ai As AlbumItem = [cobj]
+        For Each child In cnv.Children
+            If TypeOf child Is AlbumItem Then
+                Dim ai As AlbumItem = child
                 ' Expects the AlbumItem's first child to be the ItemsControl holding the design
                 ' items; only the first magstripe is handled.
                 Dim m As Magstripe = CType(ai.Children(0), ItemsControl).Items.OfType(Of Magstripe)().FirstOrDefault
@@ -110,8 +110,8 @@ Public Class DrawingPaginator
         cnv.UpdateLayout()
 
         ' PageSize must be set before pages are requested; otherwise the page is 0 x 0.
-        Dim R As New Rect(_SZ)
-        Return New System.Windows.Documents.DocumentPage(cnv, _SZ, R, R)
+        Dim R As New Rect(_PageSize)
+        Return New System.Windows.Documents.DocumentPage(cnv, _PageSize, R, R)
 
     End Function
 
@@ -188,18 +188,17 @@ Public Class DrawingPaginator
         Else
             Dim bakedItems = GetCurrentPageBakedItems(Nothing)
             Dim spacing = ComputeSpacing()
-            ' previousPageIndex is the page being filled; railedPageIndex is the slot on that
-            ' page.
-            Dim previousPageIndex = -1, railedPageIndex = 0
+            ' pageIndex is the page being filled; slotIndex is the slot on that page.
+            Dim pageIndex = -1, slotIndex = 0
             Dim isBackside As Boolean
 
             Dim cnv As Canvas = Nothing
 
             For i As Integer = 0 To bakedItems.Count - 1
-                If railedPageIndex = 0 Then
-                    previousPageIndex += 1
+                If slotIndex = 0 Then
+                    pageIndex += 1
 
-                    isBackside = _DVM.BackChildren.Count > 0 AndAlso previousPageIndex Mod 2 = 1
+                    isBackside = _DVM.BackChildren.Count > 0 AndAlso pageIndex Mod 2 = 1
 
                     cnv = New Canvas
                     cnv.IsHitTestVisible = False
@@ -220,18 +219,18 @@ Public Class DrawingPaginator
                     result.Pages.Add(pageContent)
                 End If
 
-                Dim ai = PrintAlbumItem(bakedItems(i), railedPageIndex, _DVM.PrintSettings.Columns, _DVM.Size.Width, _DVM.Size.Height, spacing.Width, spacing.Height, isBackside, pc)
+                Dim ai = PrintAlbumItem(bakedItems(i), slotIndex, _DVM.PrintSettings.Columns, _DVM.Size.Width, _DVM.Size.Height, spacing.Width, spacing.Height, isBackside, pc)
                 cnv.Children.Add(ai)
 
-                railedPageIndex += 1
+                slotIndex += 1
                 ' A page closes when all slots are used or the last row is placed. A zero-slot
                 ' grid counts as one slot per page.
-                If railedPageIndex = If(_DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns = 0, 1, _DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns) OrElse i = bakedItems.Count - 1 Then
+                If slotIndex = If(_DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns = 0, 1, _DVM.PrintSettings.Rows * _DVM.PrintSettings.Columns) OrElse i = bakedItems.Count - 1 Then
                     ' After a front page, i goes back to that page's first row so the same rows
                     ' fill the next, back page. Example: with 9 slots, i = 8 becomes -1 and Next
                     ' resumes at 0.
-                    If _DVM.BackChildren.Count > 0 AndAlso previousPageIndex Mod 2 = 0 Then i -= railedPageIndex
-                    railedPageIndex = 0
+                    If _DVM.BackChildren.Count > 0 AndAlso pageIndex Mod 2 = 0 Then i -= slotIndex
+                    slotIndex = 0
 
                 End If
             Next
@@ -274,12 +273,12 @@ Public Class DrawingPaginator
 
     End Function
 
-    Private Function PrintAlbumItem(ByVal rodvm As ReadonlyDrawingVM, ByVal curPageIndex As Integer, ByVal columns As Integer, ByVal drawingWidth As Double, ByVal drawingHeight As Double, ByVal SpacingH As Double, ByVal SpacingV As Double, ByVal IsBackside As Boolean, ByVal pc As PrintCapabilities) As AlbumItem
+    Private Function PrintAlbumItem(ByVal rodvm As ReadonlyDrawingVM, ByVal slotIndex As Integer, ByVal columns As Integer, ByVal drawingWidth As Double, ByVal drawingHeight As Double, ByVal SpacingH As Double, ByVal SpacingV As Double, ByVal IsBackside As Boolean, ByVal pc As PrintCapabilities) As AlbumItem
 
         Dim ai As New AlbumItem
         ' Zero columns counts as one, so there is no division by zero.
-        Dim iItemRow% = curPageIndex \ If(columns = 0, 1, columns)
-        Dim iItemColumn% = curPageIndex Mod If(columns = 0, 1, columns)
+        Dim iItemRow% = slotIndex \ If(columns = 0, 1, columns)
+        Dim iItemColumn% = slotIndex Mod If(columns = 0, 1, columns)
         If IsBackside Then
             ' Back pages reverse the column order so each back lands behind its front; with 3
             ' columns, column 0 becomes column 2.
@@ -301,10 +300,10 @@ Public Class DrawingPaginator
     ''' z-index; it draws nothing visible.
     ''' </summary>
     Private Sub AddTransparentOverlay(container As System.Windows.Markup.IAddChild, W As Double, H As Double)
-        Dim re As New Shapes.Rectangle With {.Width = W, .Height = H, .Fill = Brushes.Transparent, .IsHitTestVisible = True}
-        re.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
-        re.Arrange(New Rect(New Point(0, 0), re.DesiredSize))
-        container.AddChild(re)
-        Panel.SetZIndex(re, 10000000)
+        Dim overlay As New Shapes.Rectangle With {.Width = W, .Height = H, .Fill = Brushes.Transparent, .IsHitTestVisible = True}
+        overlay.Measure(New Size(Double.PositiveInfinity, Double.PositiveInfinity))
+        overlay.Arrange(New Rect(New Point(0, 0), overlay.DesiredSize))
+        container.AddChild(overlay)
+        Panel.SetZIndex(overlay, 10000000)
     End Sub
 End Class
