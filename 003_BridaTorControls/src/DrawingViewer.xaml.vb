@@ -159,13 +159,10 @@ Public Class DrawingViewer
                                              .IsQuery = True
                                             }
             If ds.Table IsNot Nothing AndAlso ds.Table.Rows.Count > 0 Then
-                Dim tbl As System.Data.DataTable = ds.Table
-                ' This cast and the one below succeed only if DataSource builds its table from
-                ' DataRowSelect rows and a DataTableSelect table. Otherwise
-                ' InvalidCastException is thrown.
-                DirectCast(tbl.Rows(0), DataRowSelect).SelectedForPrinting = True 'we assume there is a minimum of 1 rows
+                ' This cast succeeds only if DataSource builds its table from DataRowSelect rows.
+                ' Otherwise InvalidCastException is thrown.
+                DirectCast(ds.Table.Rows(0), DataRowSelect).SelectedForPrinting = True 'we assume there is a minimum of 1 rows
 
-                ds.Table = DirectCast(tbl, DataTableSelect)
                 m_DVM.DataSource = ds
                 If m_DVM.PrintBatchCommand.CanExecute(Nothing) Then
                     m_DVM.PrintBatchCommand.Execute(Nothing)
@@ -197,10 +194,8 @@ Public Class DrawingViewer
                                              .IsQuery = True
                                             }
             If ds.Table IsNot Nothing AndAlso ds.Table.Rows.Count > 0 Then
-                Dim tbl As System.Data.DataTable = ds.Table
-                DirectCast(tbl.Rows(0), DataRowSelect).SelectedForPrinting = True 'we assume there is a minimum of 1 rows
+                DirectCast(ds.Table.Rows(0), DataRowSelect).SelectedForPrinting = True 'we assume there is a minimum of 1 rows
 
-                ds.Table = DirectCast(tbl, DataTableSelect)
                 m_DVM.DataSource = ds
                 If m_DVM.PrintBatchWithConfigCommand.CanExecute(Nothing) Then
                     m_DVM.PrintBatchWithConfigCommand.Execute(settings)
